@@ -2,6 +2,12 @@ Imports System.Xml
 Imports Libreria.XML.Facturacion.ModUtil
 Partial Public Class GeneraNCXML_2_1
 
+    'Prefijos de los elementos UBL y tipo de mensaje (obligatorio/condicional) del detalle
+    Private Const _cac As String = "cac:"
+    Private Const _cbc As String = "cbc:"
+    Private Const intUnionCampo As String = ConstantesOperaciones.TipoMensaje.obligatorio
+    Private Const intUnionCampoNulo As String = ConstantesOperaciones.TipoMensaje.condicional
+
     Private Sub p_Genera_Detalles(ByRef writer As XmlTextWriter,
                                   ByVal comprobanteDetalles As List(Of ENComprobanteDetalle),
                                   ByVal comprobante As ENComprobante)

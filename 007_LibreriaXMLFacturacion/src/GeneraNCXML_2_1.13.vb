@@ -6,7 +6,7 @@ Imports Interfases.E_Facturador.ENComprobante
 Partial Public Class GeneraNCXML_2_1
 #Region "Documentos del Emisor"
 
-    Private Sub p_Genera_AutenticacionCorreo(ByRef writer As Xml.XmlTextWriter, ByVal comprobante As ENComprobante, ByVal Ruc As String) '#
+    Private Sub p_Genera_AutenticacionCorreo(ByRef writer As System.Xml.XmlTextWriter, ByVal comprobante As ENComprobante, ByVal Ruc As String) '#
 
         _strGrupo = "p_Genera_AutenticacionCorreo"
 
@@ -35,7 +35,7 @@ Partial Public Class GeneraNCXML_2_1
     End Sub
 #End Region
 
-    Private Sub p_Genera_Notas(ByRef writer As Xml.XmlTextWriter, ByVal comprobante As ENComprobante) '#
+    Private Sub p_Genera_Notas(ByRef writer As System.Xml.XmlTextWriter, ByVal comprobante As ENComprobante) '#
 
         _strGrupo = "p_Genera_Notas"
         Try
@@ -137,7 +137,7 @@ Partial Public Class GeneraNCXML_2_1
 
 #Region "Documentos Adicionales"
 
-    Private Sub p_Genera_DatosDocumentoAdicionalReferencia(ByRef writer As Xml.XmlTextWriter, ByVal listaOtrosDocumentos As List(Of ENComprobantesOtrosDocumentos), ByVal comprobante As ENComprobante) '#
+    Private Sub p_Genera_DatosDocumentoAdicionalReferencia(ByRef writer As System.Xml.XmlTextWriter, ByVal listaOtrosDocumentos As List(Of ENComprobantesOtrosDocumentos), ByVal comprobante As ENComprobante) '#
 
         _strGrupo = "p_Genera_DatosDocumentoAdicionalReferencia"
 
@@ -182,7 +182,7 @@ Partial Public Class GeneraNCXML_2_1
     End Sub
 #End Region
 
-    Private Sub p_Genera_FechaVencimientoExtension(ByRef writer As Xml.XmlTextWriter, ByVal comprobante As ENComprobante) '#
+    Private Sub p_Genera_FechaVencimientoExtension(ByRef writer As System.Xml.XmlTextWriter, ByVal comprobante As ENComprobante) '#
 
         _strGrupo = "p_Genera_FechaVencimientoExtension"
 

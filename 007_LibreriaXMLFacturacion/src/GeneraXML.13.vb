@@ -90,6 +90,7 @@ Public Class ErrorLog
         MiError = 1
         MiAdvertencia = 2
         MiAviso = 3
+        ErrorAccesoDatos = 4
     End Enum
 #End Region
 

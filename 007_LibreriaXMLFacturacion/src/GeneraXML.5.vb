@@ -427,7 +427,7 @@ Partial Public Class GeneraXML
                     Dim rutaArchivo As String = strRutaArchivo & "\" & strNombreArchivo
 
                     Try
-                        Firma.FirmaXML.Firmar(rutaArchivo, motivo)
+                        FirmaXML.Firmar(rutaArchivo, motivo)
                         log.Info("Se firmó nativamente.")
                     Catch ex As Exception
                         log.Error("No se pudo firmar utilizando el certificado.", ex)

@@ -20,6 +20,12 @@ Public Module ModGeneral
         NotaDebito = 3
         ConsolidadoBoletas = 4
         NumeradoNoEmitido = 5
+        'Otros nombres de los mismos documentos (mismo valor, mismo generador)
+        Invoice = Factura
+        ResumenBoletas = ConsolidadoBoletas
+        ResumenDiario = ConsolidadoBoletas
+        ComunicacionBaja = NumeradoNoEmitido
+        ComunicadoBaja = NumeradoNoEmitido
     End Enum
 #End Region
 

@@ -67,7 +67,7 @@ Public Class ValGenProc
                             If TypeOf (categoria) Is XmlElement Then
                                 If CType(categoria, XmlElement).Name.ToString().Equals(tagCategoria.Trim()) Then
 
-                                    For Each schema In categoria.ChildNodes
+                                    For Each schema As XmlNode In categoria.ChildNodes
                                         If TypeOf (schema) Is XmlElement Then
                                             If CType(schema, XmlElement).Name.ToString().Equals(tagSchema.Trim()) Then
 
@@ -308,7 +308,7 @@ Public Class ValGenProc
     Public Function ObtenerFirma_archivoXML(ByVal archivo As String, ByVal objdocumento As General_Xml, ByRef valorHash As String, ByRef strFirma As String, Optional tblPrefijos As DataTable = Nothing) As Integer
         Dim xmlDoc As New XmlDocument()
         If tblPrefijos IsNot Nothing Then
-            xmlDoc = New FormatearXML().m(archivo, tblPrefijos)
+            xmlDoc = New FormatearXML().FormatearXML(archivo, tblPrefijos)
         Else
             xmlDoc.XmlResolver = Nothing
             xmlDoc.Load(archivo)
