@@ -239,7 +239,7 @@ Public Class ADComprobante
     ''' Columns before it are already decrypted and later ones still hold ciphertext. A DataSet that
     ''' is Nothing or has no tables also gives False.
     ''' </summary>
-    Private Shared Function DesencriptarDatos_DataSet(ByRef dt As DataSet) As Boolean
+    Public Shared Function DesencriptarDatos_DataSet(ByRef dt As DataSet) As Boolean
         If dt Is Nothing Then : Return False : End If
         If dt.Tables.Count < 1 Then : Return False : End If
 
@@ -264,7 +264,7 @@ Public Class ADComprobante
     ''' Nothing as the failure signal. Failures include text that is not Base64 and bytes that do
     ''' not unpad under this key.
     ''' </summary>
-    Private Shared Function fstr_Desencriptar(ByVal CadenaCifrada As String) As String
+    Public Shared Function fstr_Desencriptar(ByVal CadenaCifrada As String) As String
         Dim sClave As String = "<CLAVE_CIFRADO>"
         Dim sCadenaDecifrada As String = Nothing
         Dim des As New TripleDESCryptoServiceProvider
