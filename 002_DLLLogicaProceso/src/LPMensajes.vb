@@ -42,7 +42,7 @@ Partial Public Class LPMensajes
             If IO.File.Exists(ruta) = True Then
                 Dim dsDatos As New DataSet
                 dsDatos.ReadXml(ruta)
-                Dim _ClsUtil As New ClsUtil
+                Dim _ClsUtil As New ADComprobante
                 If _ClsUtil.DesencriptarDatos_DataSet(dsDatos) = False Then Return False
                 If dsDatos.Tables.Count > 0 Then
                     'INFORMACION DE CORREOS UTILIZADO PARA ALERTAS
@@ -87,7 +87,7 @@ Partial Public Class LPMensajes
             If IO.File.Exists(ruta) = True Then
                 Dim dsDatos As New DataSet
                 dsDatos.ReadXml(ruta)
-                Dim _ClsUtil As New ClsUtil
+                Dim _ClsUtil As New ADComprobante
                 ' A decryption failure here still allows sending, just without extra recipients.
                 If _ClsUtil.DesencriptarDatos_DataSet(dsDatos) = False Then Return True
                 If dsDatos.Tables.Count > 0 Then

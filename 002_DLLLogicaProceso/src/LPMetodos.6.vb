@@ -132,15 +132,40 @@ Partial Public Class LPMetodos
     Public Function ConfirmarRespuestaComprobante(ByVal oSolicitud As ENSConfirmarRespuestaComprobante) As ENRConfirmarRespuestaComprobante
 
         Dim oBController As New ConfirmarRespuestaComprobante()
-        Return oBController.ConsultarRespuesta_Comprobante(oSolicitud)
+        Return oBController.ConfirmarRespuestaComprobante(oSolicitud)
 
     End Function
 
     Public Function ConfirmarRespuestaResumen(ByVal oSolicitud As ENSConfirmarRespuestaResumen) As ENRConfirmarRespuestaResumen
 
         Dim oBController As New ConfirmarRespuestaResumen()
-        Return oBController.ConsultaRespuesta_Resumen(oSolicitud)
+        Return oBController.ConfirmarRespuestaResumen(oSolicitud)
 
+    End Function
+
+    Public Function ConsultarXMLComprobante(ByVal oSolicitud As DLL_EntidadNegocio.ConsultarXML.ENSConsultarXMLComprobante) As ENRConsultarXMLComprobante
+
+        Dim oBController As New ConsultarRespuestaSunatXML()
+        Return oBController.ConsultarXMLComprobante(oSolicitud)
+
+    End Function
+
+    Public Function ConsultarRespuestaComprobante(ByVal oSolicitud As DLL_EntidadNegocio.ConsultarRespuestaComprobante.ENSConsultarRespuestaComprobante) As DLL_EntidadNegocio.ConsultarRespuestaComprobante.ENRConsultarRespuestaComprobante
+
+        Dim oBController As New ConsultarRespuestaComprobante()
+        Return oBController.ConsultarRespuestaComprobante(oSolicitud)
+
+    End Function
+
+    Public Function ConsultarRespuestaResumen(ByVal oSolicitud As DLL_EntidadNegocio.ConsultarRespuestaResumen.ENSConsultarRespuestaResumen) As DLL_EntidadNegocio.ConsultarRespuestaResumen.ENRConsultarRespuestaResumen
+
+        Dim oBController As New ConsultarRespuestaResumen()
+        Return oBController.ConsultarRespuestaResumen(oSolicitud)
+
+    End Function
+
+    Public Function ValidarCorteResumenDiario(ByVal ruc As String) As Boolean
+        Return oADComprobante.ValidarCorteResumenDiario(ruc)
     End Function
 
 
@@ -268,7 +293,7 @@ Partial Public Class LPMetodos
                     Return Nothing
                 End If
 
-                Dim oClsUtil As New ClsUtil
+                Dim oClsUtil As New ADComprobante
                 Dim strm As Stream = New MemoryStream(oENComprobante.ArchivoXML)
                 Dim loStreamReader As New StreamReader(strm)
                 Dim lcXMLCniv As String = loStreamReader.ReadToEnd.Trim()

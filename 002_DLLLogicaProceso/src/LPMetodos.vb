@@ -21,7 +21,7 @@ Imports System.Net.Mime
 Partial Public Class LPMetodos
 
     Public oENxmlFACT As New ENxmlFACT
-    Private oClsUtil As New ClsUtil
+    Private oClsUtil As New ValidationDocument
     Private log As log4net.ILog = log4net.LogManager.GetLogger(GetType(LPMetodos))
     Private oADComprobante As New ADComprobante
     Private oADNumeradosNoEmitidos As New DLL_AccesoDatos.ADNumeradosNoEmitidosCab
@@ -291,6 +291,86 @@ Partial Public Class LPMetodos
 
 
         Return result
+    End Function
+
+    ''' <summary>
+    ''' Text of the request received, for the log. The arguments stand in the order of
+    ''' LogEVDARIA.Iniciar (007), whose text this repeats: each caller passes one request and
+    ''' Nothing for the rest.
+    ''' </summary>
+    Private Shared Function CapturarParametros(ByVal oENEnvioTipoCambio As ENEnvioTipoCambio, ByVal oENPeticion As ENPeticion, ByVal oENResumen As ENResumen,
+                                               ByVal oENPeticionRespuestaResumen As ENPeticionRespuestaResumen, ByVal oENPeticionRpta As ENPeticionRpta,
+                                               ByVal oENPeticionEstadoComprobante As ENPeticionEstadoComprobante, ByVal oENPeticionConfirmacion As ENPeticionConfirmacion,
+                                               ByVal oENComprobante As Libreria.XML.Facturacion.ENComprobante, ByVal oENComprobanteConsulta As ENComprobanteConsulta,
+                                               ByVal oENSRegistrarAdjunto As ENSRegistrarAdjunto, ByVal oENPeticionComprobanteAdjunto As ENPeticionComprobanteAdjunto,
+                                               ByVal oENPeticionAdjunto As ENPeticionAdjunto, ByVal oENPeticionOtorgamiento As ENPeticionOtorgamiento,
+                                               ByVal oENPeticionInformacionComprobante As ENPeticionInformacionComprobante, ByVal oGeneral As Libreria.XML.Facturacion.General) As String
+        Dim parametros As String = ""
+        If oENEnvioTipoCambio IsNot Nothing Then
+            With oENEnvioTipoCambio
+                parametros = "Ruc: " & .Ruc & "| CodigoMoneda: " & .CodigoMoneda & "| TipoCambio: " & .TipoCambio & "| FechaTipoCambio: " & .FechaTipoCambio
+            End With
+        End If
+        If oENPeticion IsNot Nothing Then
+            With oENPeticion
+                parametros = "Ruc: " & .Ruc & "| TipoComprobante: " & .TipoComprobante & "| Serie: " & .Serie & "| Numero: " & .Numero
+            End With
+        End If
+        If oENResumen IsNot Nothing Then
+            With oENResumen
+                parametros = "Ruc: " & .RucEmpresa & "| Correlativo: " & .Correlativo & "| TipoDocumento: " & .TipoDocumento & "| FechaEmision: " & .FechaEmision & "| FechaGeneracion: " & .FechaGeneracion
+            End With
+        End If
+        If oENPeticionRespuestaResumen IsNot Nothing Then
+            With oENPeticionRespuestaResumen
+                parametros = "Ruc: " & .RucEmpresa & "| Codigo: " & .Codigo & "| FechaPeticion: " & .FechaPeticion
+            End With
+        End If
+        If oENPeticionRpta IsNot Nothing Then
+            With oENPeticionRpta
+                parametros = "Ruc: " & .RucEmpresa & "| Codigo: " & .Codigo & "| FechaPeticion: " & .FechaPeticion
+            End With
+        End If
+        If oENPeticionEstadoComprobante IsNot Nothing Then
+            parametros = "Ruc: " & oENPeticionEstadoComprobante.RucEmpresa & "| CantidadComprobantes: " & oENPeticionEstadoComprobante.CantidadComprobantes
+        End If
+        If oENPeticionConfirmacion IsNot Nothing Then
+            parametros = "Ruc: " & oENPeticionConfirmacion.RucEmpresa & "| ListaConfirmacionComprobante: " & If(oENPeticionConfirmacion.ListaConfirmacionComprobante Is Nothing, "", oENPeticionConfirmacion.ListaConfirmacionComprobante.Count.ToString())
+        End If
+        If oENComprobante IsNot Nothing Then
+            parametros = "Comprobante  " & oENComprobante.Ruc & "-" & oENComprobante.TipoComprobante & "-" & oENComprobante.Serie & "-" & oENComprobante.Numero
+        End If
+        If oENComprobanteConsulta IsNot Nothing Then
+            parametros = "Ruc: " & oENComprobanteConsulta.RucEmpresa & "| TipoConsulta: " & oENComprobanteConsulta.TipoConsulta
+        End If
+        If oENSRegistrarAdjunto IsNot Nothing Then
+            With oENSRegistrarAdjunto
+                parametros = "Ruc: " & .Ruc & "| TipoComprobante: " & .TipoComprobante & "| Serie: " & .Serie & "| Numero: " & .Numero & "| ListaAdjunto: " & If(.ListaAdjunto Is Nothing, "", .ListaAdjunto.Count.ToString())
+            End With
+        End If
+        If oENPeticionComprobanteAdjunto IsNot Nothing Then
+            With oENPeticionComprobanteAdjunto
+                parametros = "Ruc: " & .Ruc & "| TipoPeticion: " & .TipoPeticion & "| Codigo: " & .Codigo & "| FechaConsulta: " & .FechaConsulta
+            End With
+        End If
+        If oENPeticionAdjunto IsNot Nothing Then
+            With oENPeticionAdjunto
+                parametros = "RucEmisor: " & .RucEmisor & "| RucReceptor: " & .RucReceptor & "| TipoComprobante: " & .TipoComprobante & "| Serie: " & .Serie & "| Numero: " & .Numero & "| TipoPeticion: " & .TipoPeticion & "| Item: " & .Item
+            End With
+        End If
+        If oENPeticionOtorgamiento IsNot Nothing Then
+            parametros = "Ruc: " & oENPeticionOtorgamiento.RucEmpresa & "| ListaAdjunto: " & If(oENPeticionOtorgamiento.ENComprobanteOtorgar Is Nothing, "", oENPeticionOtorgamiento.ENComprobanteOtorgar.Count.ToString())
+        End If
+        If oENPeticionInformacionComprobante IsNot Nothing Then
+            With oENPeticionInformacionComprobante
+                parametros = "RucEmisor: " & .RucEmisor & "| TipoComprobante: " & .TipoComprobante & "| Serie: " & .Serie & "| Numero: " & .Numero
+            End With
+        End If
+        If oGeneral IsNot Nothing Then
+            If oGeneral.oENEmpresa IsNot Nothing Then parametros = parametros & "Ruc: " & oGeneral.oENEmpresa.Ruc
+            If oGeneral.oENComprobante IsNot Nothing Then parametros = parametros & "| TipoComprobante:" & oGeneral.oENComprobante.TipoComprobante & "| Serie: " & oGeneral.oENComprobante.Serie & "-" & oGeneral.oENComprobante.Numero
+        End If
+        Return "Proceso Iniciado" & If(parametros <> String.Empty, ", parámetros recibidos: " & parametros, "")
     End Function
 
 End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' Business class over ADTipoDocumentoIdentidad; LPMetodos only creates it.
+''' </summary>
+Public Class LNTipoDocumentoIdentidad
+
+End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' Business class over ADTipoDocumentoReferencia; LPMetodos only creates it.
+''' </summary>
+Public Class LNTipoDocumentoReferencia
+
+End Class

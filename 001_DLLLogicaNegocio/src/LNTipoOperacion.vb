@@ -1,0 +1,6 @@
+''' <summary>
+''' Business class over ADTipoOperacion; LPMetodos only creates it.
+''' </summary>
+Public Class LNTipoOperacion
+
+End Class
