@@ -406,7 +406,7 @@ Public Class WSComprobante
     ''' <param name="Cadena">Devuelve error</param> 
     ''' <returns></returns>
     <WebMethod()> _
-    Public Function RecepcionarRespuestas(ByVal oENPeticionRpta As ENPeticionRpta, ByRef Cadena As String) As List(Of ENRespuesta)
+    Public Function RecepcionarRespuestas(ByVal oENPeticionRpta As ENPeticionRpta, ByRef Cadena As String) As List(Of DLL_EntidadNegocio.ENRespuesta)
         Dim oLPMetodos As New LPMetodos
         Return oLPMetodos.RecepcionarRespuestas(oENPeticionRpta, Cadena)
     End Function
@@ -541,7 +541,7 @@ Public Class WSComprobante
 #Region "Consultar Comprobante Individual"
 
     <WebMethod()> _
-    Public Function ConsultarComprobanteIndividual(ByVal oENconsulta As ENComprobanteConsulta, ByRef Cadena As String) As ENRespuesta
+    Public Function ConsultarComprobanteIndividual(ByVal oENconsulta As ENComprobanteConsulta, ByRef Cadena As String) As DLL_EntidadNegocio.ENRespuesta
         Dim oLPMetodos As New LPMetodos
         Return oLPMetodos.ConsultarComprobanteIndividual(oENconsulta, Cadena)
     End Function
