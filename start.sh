@@ -1,7 +1,9 @@
 #!/usr/bin/env bash
 # Starts the web service and everything it needs on this machine; `bash start.sh stop` stops it.
 #   PostgreSQL (schema loaded) -> SQL Server stand-in (TDS, 1433) -> SMTP sink (25)
-#   -> WSValidador stand-in (8081) -> WSComprobante under xsp4 (8080)
+#   -> WSValidador stand-in (8081) -> WSComprobante (8080)
+# Debian's xsp4 (4.2) does not start on Mono 6.8 (it needs the TLS classes that Mono.Security no longer has),
+# so each ASP.NET site runs in Mono's FastCGI server behind nginx, both from Debian.
 set -euo pipefail
 cd "$(dirname "$0")"
 raiz=$(pwd)
@@ -36,11 +38,21 @@ dotnet stubs/tds/bin/Debug/net10.0/TdsStandIn.dll > "$run/tds.log" 2>&1 & echo $
 python3 -m smtpd -n -c DebuggingServer 127.0.0.1:25 > "$datos/correo.log" 2>&1 & echo $! > "$run/smtp.pid"
 
 export MONO_IOMAP=all
-xsp4 --address 127.0.0.1 --port 8081 --root stubs/validador --nonstop > "$run/validador.log" 2>&1 & echo $! > "$run/validador.pid"
-xsp4 --address 127.0.0.1 --port 8080 --root 006_eReceptorWS/src --nonstop > "$run/ws.log" 2>&1 & echo $! > "$run/ws.pid"
+sitio() { # name, port, FastCGI port, folder
+  fastcgi-mono-server4 /applications=/:"$raiz/$4/" /socket=tcp:127.0.0.1:$3 > "$run/$1.log" 2>&1 & echo $! > "$run/$1.pid"
+  printf 'server { listen 127.0.0.1:%s; location / { fastcgi_pass 127.0.0.1:%s; include /etc/nginx/fastcgi_params;
+    fastcgi_param PATH_INFO ""; fastcgi_param SCRIPT_FILENAME $document_root$fastcgi_script_name; } }\n' $2 $3 >> "$run/nginx.conf"
+}
+printf 'daemon off; pid %s/nginx.run; error_log %s/nginx.log;\nevents {}\nhttp { access_log off; client_body_temp_path %s;\ninclude %s/sitios.conf; }\n' \
+  "$run" "$run" "$run" "$run" > "$run/nginx-main.conf"
+: > "$run/nginx.conf"
+sitio validador 8081 9001 stubs/validador
+sitio ws 8080 9000 006_eReceptorWS/src
+mv "$run/nginx.conf" "$run/sitios.conf"
+nginx -c "$run/nginx-main.conf" & echo $! > "$run/nginx.pid"
 
 for i in $(seq 60); do
-  curl -sf "http://127.0.0.1:8080/WSComprobante.asmx?wsdl" >/dev/null && break
+  curl -sf -m 120 "http://127.0.0.1:8080/WSComprobante.asmx?wsdl" >/dev/null && break
   sleep 1
 done
 echo "WSComprobante answers at http://127.0.0.1:8080/WSComprobante.asmx"

@@ -185,7 +185,7 @@ Public Class LnConsultaEstadoComprobante
 
         Try
 
-            If oConsulta.ListaConfirmacionComprobante Is Nothing Then
+            If oConsulta.ListaConfirmacionComprobante Is Nothing OrElse oConsulta.ListaConfirmacionComprobante.Count = 0 Then
                 oRespuesta.Respuesta = False
                 oRespuesta.Descripcion = "Sin datos a informar"
                 Return oRespuesta

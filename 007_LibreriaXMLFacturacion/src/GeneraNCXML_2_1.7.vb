@@ -175,8 +175,6 @@ Partial Public Class GeneraNCXML_2_1
                 End If
                 '* </cac:AccountingContact>
                 .WriteEndElement()
-                '* </cac:Party>
-                .WriteEndElement()
                 '* </cac:AccountingCustomerParty>
             End With
         Catch ex As Exception
