@@ -1,0 +1,92 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Xml
+Imports Xunit
+
+''' <summary>
+''' RecepcionarRespuestas y RecepcionarRespuestaResumen: las respuestas de SUNAT de una fecha. Las
+''' respuestas (dos comprobantes y un resumen del 2020-02-14) las siembra PruebaRespuestas.sql.
+''' </summary>
+Public Class PruebaRespuestas
+    Private Const Ns As String = "http://tempuri.org/"
+
+    Private Shared Sub Sembrar()
+        Dim archivo = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "PruebaRespuestas.sql")
+        Dim inicio As New ProcessStartInfo("psql", "-h 127.0.0.1 -U efacturacion -d efacturacion -X -q -v ON_ERROR_STOP=1 -f """ & archivo & """")
+        inicio.UseShellExecute = False
+        inicio.EnvironmentVariables("PGPASSWORD") = "efacturacion"
+        Using psql = Process.Start(inicio)
+            psql.WaitForExit()
+            Assert.Equal(0, psql.ExitCode)
+        End Using
+    End Sub
+
+    Private Shared Function Peticion(elemento As String, fecha As String, Optional ruc As String = Servicio.RucEmpresa) As String
+        Return "<" & elemento & ">" & Servicio.Autenticacion(ruc) & "<RucEmpresa>" & ruc & "</RucEmpresa><Codigo>0</Codigo><FechaPeticion>" &
+            fecha & "T00:00:00</FechaPeticion></" & elemento & ">"
+    End Function
+
+    Private Shared Function Respuestas(fecha As String, Optional ruc As String = Servicio.RucEmpresa) As XmlElement
+        Return Servicio.Llamar("RecepcionarRespuestas", Peticion("oENPeticionRpta", fecha, ruc))
+    End Function
+
+    Private Shared Function RespuestasResumen(fecha As String, Optional ruc As String = Servicio.RucEmpresa) As XmlElement
+        Return Servicio.Llamar("RecepcionarRespuestaResumen", Peticion("oENPeticionRespuestaResumen", fecha, ruc))
+    End Function
+
+    Private Shared Function Textos(nodo As XmlElement, nombre As String) As String()
+        Return nodo.GetElementsByTagName(nombre, Ns).Cast(Of XmlElement)().Select(Function(e) e.InnerText).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub ListaLasRespuestasDeLosDosComprobantesConSusMotivos()
+        Sembrar()
+        Dim respuesta = Respuestas("2020-02-14")
+        Assert.Equal("", Servicio.Valor(respuesta, "Cadena"))
+        Dim lista = respuesta.GetElementsByTagName("ENRespuesta", Ns).Cast(Of XmlElement)().ToList()
+        Assert.Equal(2, lista.Count)
+        Assert.Equal({"01", "F916", "1", "91601", "0"}, {"TipoComprobante", "Serie", "Numero", "IdDocumentoCliente", "Respuesta"}.Select(Function(n) Servicio.Valor(lista(0), n)).ToArray())
+        Assert.StartsWith("2020-02-14T09:30:00", Servicio.Valor(lista(0), "FechaRespuesta"))
+        Assert.Equal({"4252 - El dato ingresado como atributo @listName es incorrecto"}, Textos(lista(0), "string"))
+        Assert.Equal({"03", "B916", "2", "2017"}, {"TipoComprobante", "Serie", "Numero", "Respuesta"}.Select(Function(n) Servicio.Valor(lista(1), n)).ToArray())
+        Assert.Equal("La Boleta numero B916-2, ha sido rechazada", Servicio.Valor(lista(1), "DescripcionRespuesta"))
+        Assert.Equal(2, Textos(lista(1), "string").Length)
+        Assert.StartsWith("2017 - ", Textos(lista(1), "string")(0))
+    End Sub
+
+    <Fact>
+    Public Sub ListaLaRespuestaDelResumenConSusMotivos()
+        Sembrar()
+        Dim respuesta = RespuestasResumen("2020-02-14")
+        Assert.Equal("", Servicio.Valor(respuesta, "MsgError"))
+        Dim lista = respuesta.GetElementsByTagName("ENRespuestaResumen", Ns).Cast(Of XmlElement)().ToList()
+        Assert.Single(lista)
+        Assert.Equal("RC-20200213-916", Servicio.Valor(lista(0), "NombreResumen"))
+        Assert.Equal("916", Servicio.Valor(lista(0), "IdResumenCliente"))
+        Assert.Equal("2282", Servicio.Valor(lista(0), "CodigoRespuesta"))
+        Assert.StartsWith("2020-02-14T11:15:00", Servicio.Valor(lista(0), "FechaRespuesta"))
+        Assert.Equal({"2282 - Existe mas de un tag sac:AdditionalMonetaryTotal con el mismo ID"}, Textos(lista(0), "string"))
+    End Sub
+
+    <Fact>
+    Public Sub UnaFechaSinRespuestasDaUnaListaVacia()
+        Sembrar()
+        Dim comprobantes = Respuestas("2020-02-15")
+        Assert.Equal("Sin Respuestas", Servicio.Valor(comprobantes, "Cadena"))
+        Assert.Equal(0, comprobantes.GetElementsByTagName("ENRespuesta", Ns).Count)
+        Assert.Equal(1, comprobantes.GetElementsByTagName("RecepcionarRespuestasResult", Ns).Count)
+        Dim resumenes = RespuestasResumen("2020-02-15")
+        Assert.Equal("Sin Respuestas", Servicio.Valor(resumenes, "MsgError"))
+        Assert.Equal(0, resumenes.GetElementsByTagName("ENRespuestaResumen", Ns).Count)
+        Assert.Equal(1, resumenes.GetElementsByTagName("RecepcionarRespuestaResumenResult", Ns).Count)
+    End Sub
+
+    <Fact>
+    Public Sub UnRucDesconocidoDevuelveElMensajeDeLaEmpresa()
+        Dim comprobantes = Respuestas("2020-02-14", "20999999999")
+        Assert.Equal("Error El Ruc  20999999999 de la Empresa no existe", Servicio.Valor(comprobantes, "Cadena"))
+        Assert.Equal(0, comprobantes.GetElementsByTagName("ENRespuesta", Ns).Count)
+        Dim resumenes = RespuestasResumen("2020-02-14", "20999999999")
+        Assert.Equal("Error El Ruc  20999999999 de la Empresa no existe", Servicio.Valor(resumenes, "MsgError"))
+    End Sub
+End Class
