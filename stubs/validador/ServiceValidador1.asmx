@@ -3,7 +3,7 @@
 // the maker's own XML validator, which is not part of this code. It answers ValidarComprobante
 // over SOAP (namespace http://tempuri.org/) from the XML it is given: each check that the
 // document fails is one observation (Codigo, Cadena); CodigoResultado is True when there is none.
-// Served by xsp4 on 127.0.0.1:8081; the WSValidadorXML setting points at this file.
+// Served on 127.0.0.1:8081 by start.sh; the WSValidadorXML setting points at this file.
 using System;
 using System.Collections.Generic;
 using System.Text;
