@@ -440,7 +440,7 @@ Partial Public Class GeneraBXML_2_1
                         .WriteStartElement("evdaria:AdditionalInformationComex")
                         ' The header helper runs before the detail helper, both inside the same
                         ' AdditionalInformationComex element.
-                        p_Genera_DatosComercioExteriorCabecera_UBLExtensions(writer, comprobante)
+                        Call New GeneraXML_2_1().p_Genera_DatosComercioExteriorCabecera_UBLExtensions(writer, comprobante)
                         p_Genera_DatosComercioExteriorDetalle(writer, comprobante.ComprobanteDetalle)
                         .WriteEndElement()
                         .WriteEndElement()

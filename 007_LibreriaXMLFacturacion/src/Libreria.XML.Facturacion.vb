@@ -7,7 +7,7 @@ Imports System.Security.Cryptography.X509Certificates
 Partial Public Class GeneraXML_2_1
 
 #Region "XML Datos Comercio Exterior"
-    Private Sub p_Genera_DatosComercioExteriorCabecera_UBLExtensions(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
+    Friend Sub p_Genera_DatosComercioExteriorCabecera_UBLExtensions(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
         _strGrupo = "p_Genera_DatosComercioExteriorCabecera_UBLExtensions"
         Dim Writer_tmp As XmlTextWriter
         Try
