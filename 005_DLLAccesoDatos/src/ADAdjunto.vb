@@ -67,7 +67,8 @@ Public Class ADAdjunto
     End Function
 
     ''' <summary>
-    ''' Attachments of the company from FechaConsulta not yet delivered, one row per file.
+    ''' Attachments of the company's documents from FechaConsulta, one row per file; TipoConsulta 2
+    ''' gives only those not yet listed.
     ''' </summary>
     Public Function ListaDocumentoAdjunto(ByVal IdEmpresa As Integer, ByVal TipoConsulta As Integer, ByVal TipoConsultaComprobante As Integer, ByVal FechaConsulta As Date) As DataTable
         Dim cmd As New SqlCommand
@@ -94,7 +95,7 @@ Public Class ADAdjunto
             .Add(New SqlParameter("@TipoConsulta", SqlDbType.Int)).Value = TipoConsulta
             .Add(New SqlParameter("@TipoConsultaComprobante", SqlDbType.Int)).Value = TipoConsultaComprobante
             .Add(New SqlParameter("@FechaConsulta", SqlDbType.DateTime)).Value = FechaConsulta
-            .Add(New SqlParameter("@Adjuntos", SqlDbType.Structured)).Value = dtAdjuntos
+            .Add(New SqlParameter("@IddocEx", SqlDbType.Structured)).Value = dtAdjuntos
         End With
         Try
             ADMetodosADO.ExecuteNonQuery("[Facturacion].[usp_Adjunto_upd]", cmd)
