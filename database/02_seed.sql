@@ -114,8 +114,8 @@ INSERT INTO maestrogeneral.tipooperacion (codigo, descripcion) VALUES
 -----------------------------------------------------------------------------------------------
 -- Empresa emisora activa (idempresa 1).
 -- usuariocertificado: alias del certificado en el almacen JKS (RutaRepositorio).
--- contrasenacertificado ('efactstore', clave del almacen) y contrasenarepositorio ('efactkey',
--- clave de la llave) cifradas con TripleDES como las descifra ValidationDocument.fstr_Desencriptar
+-- contrasenacertificado ('efactstore', clave de la llave) y contrasenarepositorio ('efactkey',
+-- clave del almacen; SignatureBean las toma asi) cifradas con TripleDES como las descifra ValidationDocument.fstr_Desencriptar
 -- (001); contrasenacasillaorigen es '' cifrado igual.
 -- clave: la de Autenticacion.Clave ('clave123') para EstaAutenticado.
 -----------------------------------------------------------------------------------------------

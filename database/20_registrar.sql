@@ -181,6 +181,11 @@ $$;
 
 -- ADComprobante.RegistrarDetalles_A: IdComprobante 1 deja seguir; CantidadDetalle son las
 -- lineas guardadas (Item de cada una).
+CREATE SCHEMA IF NOT EXISTS tvp;
+-- Columnas de @ComprobanteDetalle en el orden en que Registrar arma la tabla.
+CREATE TYPE tvp.comprobantedetalle AS ("Item" text, "Codigo" text, "Descripcion" text, "UnidadComercial" text,
+    "Cantidad" text, "ValorVentaUnitario" text, "ValorVentaUnitarioIncIgv" text, "CodigoTipoPrecio" text,
+    "Total" text, "Determinante" text);
 CREATE OR REPLACE FUNCTION facturacion.usp_comprobante_regdet_a(
     idcomprobante integer DEFAULT 0,
     comercioexterior json DEFAULT NULL,

@@ -82,13 +82,14 @@ Public Class PruebaAccesoDatos
         Assert.Equal(0, Estado(numero, idEmpresa))
     End Sub
 
-    ' El error que levanta el procedimiento (empresa desconocida) llega como excepción con su mensaje.
+    ' El error que levanta el procedimiento (empresa desconocida) llega como excepción con su mensaje
+    ' (el SqlException de Mono repite el texto tras un salto de línea).
     <Fact>
     Public Sub DevuelveElErrorDelProcedimiento()
         Dim cmd As New SqlCommand
         cmd.Parameters.Add(New SqlParameter("@Id", SqlDbType.Int)).Direction = ParameterDirection.Output
         cmd.Parameters.Add(New SqlParameter("@RucEmpresa", SqlDbType.VarChar, 11)).Value = "20999999999"
         Dim ex = Assert.Throws(Of Exception)(Function() ADMetodosADO.ExecuteNonQuery_ReturnID("Facturacion.usp_Consolidado_Reg_WS", cmd))
-        Assert.Equal("La empresa con el ruc 20999999999 no existe", ex.Message)
+        Assert.StartsWith("La empresa con el ruc 20999999999 no existe" & vbLf, ex.Message)
     End Sub
 End Class

@@ -21,7 +21,7 @@ Public Class PruebaCorreo
             numero = Azar.Next(10000000, 99999999).ToString()
         End SyncLock
         RegistrarFactura("F024", numero)
-        Dim archivo = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "PruebaCorreo.sql")
+        Dim archivo = Path.Combine(Path.GetDirectoryName(New Uri(GetType(PruebaCorreo).Assembly.CodeBase).LocalPath), "..", "..", "PruebaCorreo.sql")
         Dim inicio As New ProcessStartInfo("psql", "-h 127.0.0.1 -U efacturacion -X -q -At -v ON_ERROR_STOP=1 -v serie=F024" &
             " -v numero=" & numero & " -f """ & archivo & """ efacturacion")
         inicio.UseShellExecute = False

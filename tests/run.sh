@@ -9,7 +9,7 @@ trap 'bash start.sh stop' EXIT
 export MONO_IOMAP=all
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 rc=0
-mono "$runner" tests/bin/Debug/Pruebas.dll -xml tests/bin/resultados.xml || rc=$?
+timeout 1200 mono "$runner" tests/bin/Debug/Pruebas.dll -xml tests/bin/resultados.xml || rc=$?
 python3 - <<'PY'
 import xml.etree.ElementTree as ET
 a = ET.parse('tests/bin/resultados.xml').getroot().find('assembly')
