@@ -10,8 +10,7 @@ Imports Xunit
 Public Class PruebaAccesoDatos
 
     Public Sub New()
-        Dim configuracion As New ENxmlFACT With {.RutaXml = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ConfiguracionBD.xml")}
-        Assert.True(ADComprobante.CargarClase(configuracion, ""))
+        CargarConfiguracion()
     End Sub
 
     ''' <summary>Resultado de Facturacion.usp_ComprobanteValidarEstado_lst (1 = ya registrado), dentro o fuera de la transacción.</summary>
@@ -43,7 +42,7 @@ Public Class PruebaAccesoDatos
     ' lo escrito se ve dentro de la transacción y deja de existir al deshacerla.
     <Fact>
     Public Sub RegistraConUnParametroDeTablaDentroDeUnaTransaccionYLaDeshace()
-        Dim numero = ((Date.Now.Ticks \ 100000) Mod 100000000).ToString()
+        Dim numero = NumeroNuevo()
         Dim idEmpresa As Integer
         Using conexion = ADMetodosADO.fcn_ObtenerConexion()
             conexion.Open()

@@ -9,14 +9,6 @@ Imports Xunit
 ''' </summary>
 Public Class PruebaBaseDatos
 
-    ''' <summary>CargarClase con el ConfiguracionBD.xml del sitio (copiado junto a las pruebas), como lo llama LPMetodos.</summary>
-    Private Shared Function CargarConfiguracion() As ENxmlFACT
-        Dim configuracion As New ENxmlFACT With {.RutaXml = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ConfiguracionBD.xml")}
-        Dim cadena As String = ""
-        Assert.True(ADComprobante.CargarClase(configuracion, cadena), cadena)
-        Return configuracion
-    End Function
-
     ' CargarClase lee el archivo y las filas de configuración; la empresa sembrada está activa y responde sus mapeos.
     <Fact>
     Public Sub CargaLaConfiguracionYAtiendeALaEmpresaSembrada()
@@ -36,7 +28,7 @@ Public Class PruebaBaseDatos
     <Fact>
     Public Sub RechazaElSegundoTemporalDelMismoComprobante()
         CargarConfiguracion()
-        Dim numero = ((Date.Now.Ticks \ 100000) Mod 100000000).ToString()
+        Dim numero = NumeroNuevo()
         Dim primero = New ADComprobante().RegistrarComprobanteTemporal(RucEmpresa, "01", "F904", numero)
         Dim segundo = New ADComprobante().RegistrarComprobanteTemporal(RucEmpresa, "01", "F904", numero)
         Assert.Equal(0, CInt(primero.Rows(0)("Resultado")))

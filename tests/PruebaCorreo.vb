@@ -1,5 +1,3 @@
-Imports System.Diagnostics
-Imports System.IO
 Imports System.Xml
 Imports Xunit
 
@@ -9,58 +7,14 @@ Imports Xunit
 ''' servicio: cada prueba registra sus facturas por el servicio y siembra sus correos con PruebaCorreo.sql.
 ''' </summary>
 Public Class PruebaCorreo
-    Private Const Ns As String = "http://tempuri.org/"
-    Private Const Receptor As String = "20512345678"
-    Private Shared ReadOnly Azar As New Random()
-
     ''' <summary>Una factura F024 de numero nuevo registrada hoy por el servicio y el correo que le envio el programa de
     ''' correos (PruebaCorreo.sql); devuelve (numero, IdCorreo).</summary>
     Private Shared Function Sembrar() As Tuple(Of String, String)
-        Dim numero As String
-        SyncLock Azar
-            numero = Azar.Next(10000000, 99999999).ToString()
-        End SyncLock
-        RegistrarFactura("F024", numero)
-        Dim archivo = Path.Combine(Path.GetDirectoryName(New Uri(GetType(PruebaCorreo).Assembly.CodeBase).LocalPath), "..", "..", "PruebaCorreo.sql")
-        Dim inicio As New ProcessStartInfo("psql", "-h 127.0.0.1 -U efacturacion -X -q -At -v ON_ERROR_STOP=1 -v serie=F024" &
-            " -v numero=" & numero & " -f """ & archivo & """ efacturacion")
-        inicio.UseShellExecute = False
-        inicio.RedirectStandardOutput = True
-        inicio.EnvironmentVariables("PGPASSWORD") = "efacturacion"
-        Using psql = Process.Start(inicio)
-            Dim salida = psql.StandardOutput.ReadToEnd().Trim()
-            psql.WaitForExit()
-            Assert.Equal(0, psql.ExitCode)
-            Assert.NotEqual("", salida)
-            Return Tuple.Create(numero, salida)
-        End Using
+        Dim numero = Servicio.RegistrarFactura("F024")
+        Dim idCorreo = Servicio.CargarSql("PruebaCorreo.sql", "serie", "F024", "numero", numero)
+        Assert.NotEqual("", idCorreo)
+        Return Tuple.Create(numero, idCorreo)
     End Function
-
-    ''' <summary>Registra por el servicio una factura UBL 2.1 de una linea (100.00 + IGV 18.00) a Receptor.</summary>
-    Private Shared Sub RegistrarFactura(serie As String, numero As String)
-        Dim respuesta = Servicio.Llamar("Registrar", "<oGeneral><oENComprobante><Ruc>" & Receptor & "</Ruc><RazonSocial>CLIENTE DE PRUEBA S.A.C.</RazonSocial>" &
-            "<Serie>" & serie & "</Serie><Numero>" & numero & "</Numero><FechaEmision>" & Date.Today.ToString("yyyy-MM-dd") & "T00:00:00</FechaEmision>" &
-            "<ImporteTotal>118.00</ImporteTotal><TipoComprobante>01</TipoComprobante><TipoDocumentoIdentidad>6</TipoDocumentoIdentidad><Moneda>PEN</Moneda>" &
-            "<ClienteDireccion>AV. AREQUIPA 123</ClienteDireccion><ComprobanteImpuestos><ENComprobanteImpuestos><ImporteTributo>18.00</ImporteTributo>" &
-            "<ImporteExplicito>18.00</ImporteExplicito><CodigoTributo>1000</CodigoTributo><DesTributo>IGV</DesTributo><CodigoUN>VAT</CodigoUN>" &
-            "<Porcentaje>18</Porcentaje><MontoBase>100.00</MontoBase></ENComprobanteImpuestos></ComprobanteImpuestos><ComprobanteDetalle>" &
-            "<ENComprobanteDetalle><Codigo>P001</Codigo><Item>1</Item><Cantidad>1</Cantidad><Total>100.00</Total><Descripcion>PRODUCTO 1</Descripcion>" &
-            "<ValorVentaUnitario>100.00</ValorVentaUnitario><UnidadComercial>NIU</UnidadComercial><ValorVentaUnitarioIncIgv>118.00</ValorVentaUnitarioIncIgv>" &
-            "<CodigoTipoPrecio>01</CodigoTipoPrecio><Determinante>1</Determinante><ComprobanteDetalleImpuestos><ENComprobanteDetalleImpuestos>" &
-            "<ImporteTributo>18.00</ImporteTributo><ImporteExplicito>18.00</ImporteExplicito><AfectacionIGV>10</AfectacionIGV><CodigoTributo>1000</CodigoTributo>" &
-            "<DesTributo>IGV</DesTributo><CodigoUN>VAT</CodigoUN><MontoBase>100.00</MontoBase><TasaAplicada>18</TasaAplicada></ENComprobanteDetalleImpuestos>" &
-            "</ComprobanteDetalleImpuestos></ENComprobanteDetalle></ComprobanteDetalle><TipoOperacion>0101</TipoOperacion><HoraEmision>10:00:00</HoraEmision>" &
-            "<TotalImpuesto>18.00</TotalImpuesto><TotalValorVenta>100.00</TotalValorVenta><TotalPrecioVenta>118.00</TotalPrecioVenta><VersionUbl>2.1</VersionUbl>" &
-            "<MontosTotales><Gravado><Total>100.00</Total><GravadoIGV><Base>100.00</Base><ValorImpuesto>18.00</ValorImpuesto><Porcentaje>18</Porcentaje>" &
-            "</GravadoIGV></Gravado></MontosTotales></oENComprobante><oENEmpresa><IdEmpresa>0</IdEmpresa><Ruc>" & Servicio.RucEmpresa & "</Ruc>" &
-            "<NombreComercial>EFACT DEMO</NombreComercial><RazonSocial>EMPRESA DEMOSTRACION EFACT S.A.C.</RazonSocial><Departamento>LIMA</Departamento>" &
-            "<Provincia>LIMA</Provincia><Distrito>LIMA</Distrito><CodDistrito>150101</CodDistrito><Urbanizacion>CERCADO DE LIMA</Urbanizacion>" &
-            "<Calle>AV. JIRON DE LA UNION 100</Calle><IdPais>0</IdPais><IdEstado>0</IdEstado><IdUsuario>0</IdUsuario><CodPais>PE</CodPais>" &
-            "<IdTipoDocumento>0</IdTipoDocumento><CodigoTipoDocumento>6</CodigoTipoDocumento><CodigoEstablecimientoSUNAT>0000</CodigoEstablecimientoSUNAT>" &
-            "</oENEmpresa><IdSeguimiento>0</IdSeguimiento>" & Servicio.Autenticacion() & "</oGeneral><oTipoComprobante>Factura</oTipoComprobante>" &
-            "<Cadena></Cadena><TipoCodigo>1</TipoCodigo><IdComprobanteCliente>1</IdComprobanteCliente><Otorgar>1</Otorgar>")
-        Assert.Equal("true", Servicio.Valor(respuesta, "RegistrarResult"))
-    End Sub
 
     Private Shared Function Consultar(Optional fecha As String = Nothing) As XmlElement
         If fecha Is Nothing Then fecha = Date.Today.ToString("yyyy/MM/dd")

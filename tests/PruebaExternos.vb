@@ -1,5 +1,3 @@
-Imports System.Diagnostics
-Imports System.IO
 Imports System.Xml
 Imports Xunit
 
@@ -8,27 +6,13 @@ Imports Xunit
 ''' comprobantes del 2020-03-10 los siembra PruebaExternos.sql.
 ''' </summary>
 Public Class PruebaExternos
-    Private Const Ns As String = "http://tempuri.org/"
-
-    Private Shared Sub Sembrar()
-        Dim archivo = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "PruebaExternos.sql")
-        Dim inicio As New ProcessStartInfo("psql", "-h 127.0.0.1 -U efacturacion -d efacturacion -X -q -v ON_ERROR_STOP=1 -f """ & archivo & """")
-        inicio.UseShellExecute = False
-        inicio.EnvironmentVariables("PGPASSWORD") = "efacturacion"
-        Using psql = Process.Start(inicio)
-            psql.WaitForExit()
-            Assert.Equal(0, psql.ExitCode)
-        End Using
-    End Sub
-
     Private Shared Function Consultar(fecha As String, Optional ruc As String = Servicio.RucEmpresa) As XmlElement
-        Return Servicio.Llamar("ConsultarComprobantesExternos", "<oENPeticionRpta>" & Servicio.Autenticacion(ruc) & "<RucEmpresa>" & ruc &
-            "</RucEmpresa><Codigo>01</Codigo><FechaPeticion>" & fecha & "T00:00:00</FechaPeticion></oENPeticionRpta>")
+        Return Servicio.Llamar("ConsultarComprobantesExternos", Servicio.PeticionPorFecha("oENPeticionRpta", "01", fecha, ruc))
     End Function
 
     <Fact>
     Public Sub ListaLosDosComprobantesRecibidosConSusDatos()
-        Sembrar()
+        Servicio.CargarSql("PruebaExternos.sql")
         Dim respuesta = Consultar("2020-03-10")
         Assert.Equal("0", Servicio.Valor(respuesta, "Respuesta"))
         Assert.Equal("Registros Disponibles", Servicio.Valor(respuesta, "Descripcion"))
@@ -39,7 +23,7 @@ Public Class PruebaExternos
 
     <Fact>
     Public Sub SinComprobantesDevuelveUnaListaVaciaYSuMensaje()
-        Sembrar()
+        Servicio.CargarSql("PruebaExternos.sql")
         Dim respuesta = Consultar("2020-03-11")
         Assert.Equal("1", Servicio.Valor(respuesta, "Respuesta"))
         Assert.Equal("Sin Registros disponibles", Servicio.Valor(respuesta, "cadena"))

@@ -7,48 +7,6 @@ Imports Xunit
 ''' </summary>
 Public Class PruebaInformacionComprobante
 
-    ''' <summary>Un número que no se repite entre corridas (centésimas de segundo, 8 dígitos).</summary>
-    Private Shared Function NumeroNuevo() As String
-        Return ((Date.Now.Ticks \ 100000) Mod 100000000).ToString()
-    End Function
-
-    Private Shared Function Linea(item As Integer, cantidad As String, precio As String, precioIgv As String, total As String, igv As String) As String
-        Return "<ENComprobanteDetalle><Codigo>P00" & item & "</Codigo><Item>" & item & "</Item><Cantidad>" & cantidad & "</Cantidad><Total>" & total &
-            "</Total><Descripcion>PRODUCTO " & item & "</Descripcion><ValorVentaUnitario>" & precio & "</ValorVentaUnitario>" &
-            "<UnidadComercial>NIU</UnidadComercial><ValorVentaUnitarioIncIgv>" & precioIgv & "</ValorVentaUnitarioIncIgv><CodigoTipoPrecio>01</CodigoTipoPrecio>" &
-            "<Determinante>1</Determinante><ComprobanteDetalleImpuestos><ENComprobanteDetalleImpuestos><ImporteTributo>" & igv & "</ImporteTributo>" &
-            "<ImporteExplicito>" & igv & "</ImporteExplicito><AfectacionIGV>10</AfectacionIGV><CodigoTributo>1000</CodigoTributo><DesTributo>IGV</DesTributo>" &
-            "<CodigoUN>VAT</CodigoUN><MontoBase>" & total & "</MontoBase><TasaAplicada>18</TasaAplicada></ENComprobanteDetalleImpuestos>" &
-            "</ComprobanteDetalleImpuestos></ENComprobanteDetalle>"
-    End Function
-
-    ''' <summary>Registra una factura UBL 2.1 de dos líneas (295.00 con IGV); devuelve su número y en registro la respuesta.</summary>
-    Private Shared Function RegistrarFactura(serie As String, ByRef registro As XmlElement) As String
-        Dim numero = NumeroNuevo()
-        Dim respuesta = Llamar("Registrar", "<oGeneral><oENComprobante><Ruc>20100070970</Ruc><RazonSocial>CLIENTE DE PRUEBA S.A.</RazonSocial><Serie>" & serie & "</Serie>" &
-            "<Numero>" & numero & "</Numero><FechaEmision>" & Date.Today.ToString("yyyy-MM-dd") & "T00:00:00</FechaEmision><ImporteTotal>295.00</ImporteTotal>" &
-            "<TipoComprobante>01</TipoComprobante><TipoDocumentoIdentidad>6</TipoDocumentoIdentidad><Moneda>PEN</Moneda>" &
-            "<ClienteDireccion>AV. AREQUIPA 123</ClienteDireccion><ComprobanteImpuestos><ENComprobanteImpuestos><ImporteTributo>45.00</ImporteTributo>" &
-            "<ImporteExplicito>45.00</ImporteExplicito><CodigoTributo>1000</CodigoTributo><DesTributo>IGV</DesTributo><CodigoUN>VAT</CodigoUN>" &
-            "<Porcentaje>18</Porcentaje><MontoBase>250.00</MontoBase></ENComprobanteImpuestos></ComprobanteImpuestos><ComprobanteDetalle>" &
-            Linea(1, "2", "100.00", "118.00", "200.00", "36.00") & Linea(2, "1", "50.00", "59.00", "50.00", "9.00") & "</ComprobanteDetalle>" &
-            "<TipoOperacion>0101</TipoOperacion><HoraEmision>10:00:00</HoraEmision><TotalImpuesto>45.00</TotalImpuesto>" &
-            "<TotalValorVenta>250.00</TotalValorVenta><TotalPrecioVenta>295.00</TotalPrecioVenta><VersionUbl>2.1</VersionUbl>" &
-            "<MontosTotales><Gravado><Total>250.00</Total><GravadoIGV><Base>250.00</Base><ValorImpuesto>45.00</ValorImpuesto><Porcentaje>18</Porcentaje>" &
-            "</GravadoIGV></Gravado></MontosTotales></oENComprobante>" &
-            "<oENEmpresa><IdEmpresa>0</IdEmpresa><Ruc>" & RucEmpresa & "</Ruc><NombreComercial>EFACT DEMO</NombreComercial>" &
-            "<RazonSocial>EMPRESA DEMOSTRACION EFACT S.A.C.</RazonSocial><Departamento>LIMA</Departamento><Provincia>LIMA</Provincia>" &
-            "<Distrito>LIMA</Distrito><CodDistrito>150101</CodDistrito><Urbanizacion>CERCADO DE LIMA</Urbanizacion><Calle>AV. JIRON DE LA UNION 100</Calle>" &
-            "<IdPais>0</IdPais><IdEstado>0</IdEstado><IdUsuario>0</IdUsuario><CodPais>PE</CodPais><IdTipoDocumento>0</IdTipoDocumento>" &
-            "<CodigoTipoDocumento>6</CodigoTipoDocumento><CodigoEstablecimientoSUNAT>0000</CodigoEstablecimientoSUNAT></oENEmpresa>" &
-            "<IdSeguimiento>0</IdSeguimiento>" & Autenticacion() & "</oGeneral>" &
-            "<oTipoComprobante>Factura</oTipoComprobante><Cadena></Cadena><TipoCodigo>1</TipoCodigo><IdComprobanteCliente>" & numero.Substring(numero.Length - 6) &
-            "</IdComprobanteCliente><Otorgar>0</Otorgar>")
-        Assert.Equal("true", Valor(respuesta, "RegistrarResult"))
-        registro = respuesta
-        Return numero
-    End Function
-
     Private Shared Function Individual(tipoConsulta As Integer, numero As String) As XmlElement
         Return Llamar("ConsultarComprobanteIndividual", "<oENconsulta>" & Autenticacion() & "<RucEmpresa>" & RucEmpresa & "</RucEmpresa><TipoConsulta>" & tipoConsulta &
             "</TipoConsulta><NComprobante><TipoComprobante>01</TipoComprobante><Serie>F221</Serie><Numero>" & numero & "</Numero>" &
@@ -93,11 +51,8 @@ Public Class PruebaInformacionComprobante
 
         Dim anulada = RegistrarFactura("F221", registro)
         Dim hoy = Date.Today
-        Assert.Equal("true", Valor(Llamar("RegistrarComunicacionBaja", "<oGeneral><oENEmpresa><Ruc>" & RucEmpresa & "</Ruc></oENEmpresa><oENNumeradosNoEmitidosCab>" &
-            "<FechaEmision>" & hoy.ToString("yyyy-MM-dd") & "</FechaEmision><FechaGeneracion>" & hoy.ToString("yyyy-MM-dd") & "</FechaGeneracion><NumeradosNoEmitidos>" &
-            "<ENNumeradosNoEmitidos><MotivoBaja>ERROR EN LA EMISION</MotivoBaja><CodigoTipoDocumento>01</CodigoTipoDocumento><Item>1</Item>" &
-            "<SerieDocumento>F221</SerieDocumento><NumeroDocumento>" & anulada & "</NumeroDocumento></ENNumeradosNoEmitidos></NumeradosNoEmitidos>" &
-            "</oENNumeradosNoEmitidosCab>" & Autenticacion() & "</oGeneral><Cadena></Cadena><IdCliente>221</IdCliente>"), "RegistrarComunicacionBajaResult"))
+        Assert.Equal("true", Valor(Llamar("RegistrarComunicacionBaja", ComunicacionBaja(hoy.ToString("yyyy-MM-dd"), hoy.ToString("yyyy-MM-dd"),
+            DocumentoBaja(1, "01", "F221", anulada))), "RegistrarComunicacionBajaResult"))
         respuesta = Individual(1, anulada)
         Assert.Equal("3", Valor(respuesta, "Respuesta"))
         Assert.StartsWith("Comprobante dado de baja en la comunicacion RA-" & hoy.ToString("yyyyMMdd") & "-", Valor(respuesta, "DescripcionRespuesta"))

@@ -1,5 +1,3 @@
-Imports System.Diagnostics
-Imports System.IO
 Imports System.Xml
 Imports Xunit
 
@@ -8,39 +6,17 @@ Imports Xunit
 ''' respuestas (dos comprobantes y un resumen del 2020-02-14) las siembra PruebaRespuestas.sql.
 ''' </summary>
 Public Class PruebaRespuestas
-    Private Const Ns As String = "http://tempuri.org/"
-
-    Private Shared Sub Sembrar()
-        Dim archivo = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "PruebaRespuestas.sql")
-        Dim inicio As New ProcessStartInfo("psql", "-h 127.0.0.1 -U efacturacion -d efacturacion -X -q -v ON_ERROR_STOP=1 -f """ & archivo & """")
-        inicio.UseShellExecute = False
-        inicio.EnvironmentVariables("PGPASSWORD") = "efacturacion"
-        Using psql = Process.Start(inicio)
-            psql.WaitForExit()
-            Assert.Equal(0, psql.ExitCode)
-        End Using
-    End Sub
-
-    Private Shared Function Peticion(elemento As String, fecha As String, Optional ruc As String = Servicio.RucEmpresa) As String
-        Return "<" & elemento & ">" & Servicio.Autenticacion(ruc) & "<RucEmpresa>" & ruc & "</RucEmpresa><Codigo>0</Codigo><FechaPeticion>" &
-            fecha & "T00:00:00</FechaPeticion></" & elemento & ">"
-    End Function
-
     Private Shared Function Respuestas(fecha As String, Optional ruc As String = Servicio.RucEmpresa) As XmlElement
-        Return Servicio.Llamar("RecepcionarRespuestas", Peticion("oENPeticionRpta", fecha, ruc))
+        Return Servicio.Llamar("RecepcionarRespuestas", Servicio.PeticionPorFecha("oENPeticionRpta", "0", fecha, ruc))
     End Function
 
     Private Shared Function RespuestasResumen(fecha As String, Optional ruc As String = Servicio.RucEmpresa) As XmlElement
-        Return Servicio.Llamar("RecepcionarRespuestaResumen", Peticion("oENPeticionRespuestaResumen", fecha, ruc))
-    End Function
-
-    Private Shared Function Textos(nodo As XmlElement, nombre As String) As String()
-        Return nodo.GetElementsByTagName(nombre, Ns).Cast(Of XmlElement)().Select(Function(e) e.InnerText).ToArray()
+        Return Servicio.Llamar("RecepcionarRespuestaResumen", Servicio.PeticionPorFecha("oENPeticionRespuestaResumen", "0", fecha, ruc))
     End Function
 
     <Fact>
     Public Sub ListaLasRespuestasDeLosDosComprobantesConSusMotivos()
-        Sembrar()
+        Servicio.CargarSql("PruebaRespuestas.sql")
         Dim respuesta = Respuestas("2020-02-14")
         Assert.Equal("", Servicio.Valor(respuesta, "Cadena"))
         Dim lista = respuesta.GetElementsByTagName("ENRespuesta", Ns).Cast(Of XmlElement)().ToList()
@@ -56,7 +32,7 @@ Public Class PruebaRespuestas
 
     <Fact>
     Public Sub ListaLaRespuestaDelResumenConSusMotivos()
-        Sembrar()
+        Servicio.CargarSql("PruebaRespuestas.sql")
         Dim respuesta = RespuestasResumen("2020-02-14")
         Assert.Equal("", Servicio.Valor(respuesta, "MsgError"))
         Dim lista = respuesta.GetElementsByTagName("ENRespuestaResumen", Ns).Cast(Of XmlElement)().ToList()
@@ -70,7 +46,7 @@ Public Class PruebaRespuestas
 
     <Fact>
     Public Sub UnaFechaSinRespuestasDaUnaListaVacia()
-        Sembrar()
+        Servicio.CargarSql("PruebaRespuestas.sql")
         Dim comprobantes = Respuestas("2020-02-15")
         Assert.Equal("Sin Respuestas", Servicio.Valor(comprobantes, "Cadena"))
         Assert.Equal(0, comprobantes.GetElementsByTagName("ENRespuesta", Ns).Count)

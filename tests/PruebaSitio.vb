@@ -8,15 +8,6 @@ Imports Xunit
 ''' </summary>
 Public Class PruebaSitio
 
-    ''' <summary>La raíz del repositorio: la primera carpeta, hacia arriba desde las pruebas, que tiene el sitio.</summary>
-    Private Shared Function Raiz() As String
-        Dim carpeta As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until Directory.Exists(Path.Combine(carpeta.FullName, "006_eReceptorWS"))
-            carpeta = carpeta.Parent
-        Loop
-        Return carpeta.FullName
-    End Function
-
     ' El WSDL publica los 29 métodos web del servicio.
     <Fact>
     Public Sub ElWsdlListaCadaMetodoWeb()
@@ -45,9 +36,7 @@ Public Class PruebaSitio
         Dim segundos = Date.Now.Ticks \ TimeSpan.TicksPerSecond
         Dim tipoCambio = "3." & (segundos Mod 10000).ToString("0000")
         Dim fecha = New Date(2040, 1, 1).AddDays(segundos Mod 3650).ToString("yyyy-MM-dd")
-        Dim respuesta = Llamar("RegistrarTipoCambio", "<oENEnvioTipoCambio>" & Autenticacion() & "<Ruc>" & RucEmpresa & "</Ruc>" &
-            "<CodigoMoneda>USD</CodigoMoneda><TipoCambio>" & tipoCambio & "</TipoCambio><FechaTipoCambio>" & fecha &
-            "T00:00:00</FechaTipoCambio></oENEnvioTipoCambio>")
+        Dim respuesta = Llamar("RegistrarTipoCambio", SolicitudTipoCambio("USD", tipoCambio, fecha))
         Assert.Equal("Se registro el tipo de cambio correctamente", Valor(respuesta, "Cadena"))
         Assert.Equal("true", Valor(respuesta, "RegistrarTipoCambioResult"))
 
