@@ -18,12 +18,10 @@ Public Class LNConfirmarRespuestaComprobante
             DetalleRespuestaError = New DLL_EntidadNegocio.ConfirmarRespuestaComprobante.ENDetalleComprobanteError
             oComprobante = oSolicitud.DetalleComprobante(i)
             If oComprobante Is Nothing Then
-                CantidadFallos = CantidadFallos + 1
                 DetalleRespuestaError.Serie = ""
                 DetalleRespuestaError.Numero = 0
                 DetalleRespuestaError.TipoComprobante = ""
                 DetalleRespuestaError.DescripcionError = "El Comprobante de la posicion " & i & ", no contiene datos"
-                ListaDetaleError.Add(DetalleRespuestaError)
             Else
                 DetalleRespuestaError.Serie = oComprobante.Serie
                 DetalleRespuestaError.Numero = oComprobante.Numero

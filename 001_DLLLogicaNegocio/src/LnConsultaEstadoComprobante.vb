@@ -172,8 +172,8 @@ Public Class LnConsultaEstadoComprobante
     End Function
 
     ''' <summary>
-    ''' Records the given states in a single batch. A null list, or any null item, returns False
-    ''' before anything is written.
+    ''' Records the given states in a single batch. A null or empty list, or any null item, returns
+    ''' False before anything is written.
     ''' </summary>
     Public Function ListarConfirmacionComprobante(ByVal Activos As ENMaestrosActivos, ByVal oConsulta As ENPeticionConfirmacion) As ENRespuestaConfirmacion
 

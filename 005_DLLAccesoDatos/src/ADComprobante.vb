@@ -264,7 +264,7 @@ Public Class ADComprobante
     ''' Nothing as the failure signal. Failures include text that is not Base64 and bytes that do
     ''' not unpad under this key.
     ''' </summary>
-    Public Shared Function fstr_Desencriptar(ByVal CadenaCifrada As String) As String
+    Private Shared Function fstr_Desencriptar(ByVal CadenaCifrada As String) As String
         Dim sClave As String = "<CLAVE_CIFRADO>"
         Dim sCadenaDecifrada As String = Nothing
         Dim des As New TripleDESCryptoServiceProvider

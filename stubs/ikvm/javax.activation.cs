@@ -6,8 +6,6 @@ namespace javax.activation
 	public interface DataSource
 	{
 		java.io.InputStream getInputStream();
-
-		string getContentType();
 	}
 
 	public class DataHandler : java.lang.Object
@@ -40,22 +38,15 @@ namespace com.sun.istack.@internal
 	public sealed class ByteArrayDataSource : java.lang.Object, javax.activation.DataSource
 	{
 		private readonly byte[] buf;
-		private readonly string contentType;
 
 		public ByteArrayDataSource(byte[] buf, string contentType)
 		{
 			this.buf = buf;
-			this.contentType = contentType;
 		}
 
 		public java.io.InputStream getInputStream()
 		{
 			return new java.io.ByteArrayInputStream(buf);
-		}
-
-		public string getContentType()
-		{
-			return contentType;
 		}
 	}
 }

@@ -55,10 +55,6 @@ namespace org.evdaria.comprobanteelectronico.model.xml.ctr
 			ks.load(repositorio, String.instancehelper_toCharArray(contrasenaRepositorio));
 			repositorio.close();
 			KeyStore.PrivateKeyEntry pkEntry = (KeyStore.PrivateKeyEntry)ks.getEntry(usuarioCertificado, new KeyStore.PasswordProtection(String.instancehelper_toCharArray(contrasenaCertificado)));
-			if (pkEntry == null)
-			{
-				throw new RuntimeException(new StringBuilder("No se encontro la clave del certificado en el almacen: ").append(usuarioCertificado).toString());
-			}
 			X509Certificate cert = (X509Certificate)pkEntry.getCertificate();
 			KeyInfoFactory kif = sigFactory.getKeyInfoFactory();
 			List x509Content = new ArrayList();
