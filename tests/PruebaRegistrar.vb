@@ -52,4 +52,40 @@ Public Class PruebaRegistrar
         Assert.Equal("false", Valor(respuesta, "RegistrarResult"))
         Assert.Equal("No se ha enviado la serie del comprobante.", Valor(respuesta, "Cadena"))
     End Sub
+
+    ''' <summary>Las líneas de la factura con un pasajero y una venta al Estado, con la hora de viaje dada.</summary>
+    Private Shared Function ConPasajeroYSectorPublico(parametros As String, hora As String) As String
+        Return parametros.Replace("</Determinante>", "</Determinante><PasajeroItem><RazonSocial>PEREZ LUNA JUAN</RazonSocial><NumeroDocumento>12345678" &
+            "</NumeroDocumento><CodigoTipoDocumento>1</CodigoTipoDocumento><Asiento>12B</Asiento><FechaProgramado>2026-12-20</FechaProgramado>" &
+            "<HoraProgramado>" & hora & "</HoraProgramado></PasajeroItem><VentasSectorPublico><NumeroExpediente>EXP-1</NumeroExpediente>" &
+            "<CodigoUnidadEjecutora>UE-2</CodigoUnidadEjecutora><NumeroContrato>CON-3</NumeroContrato><NumeroProceso>PRO-4</NumeroProceso></VentasSectorPublico>")
+    End Function
+
+    ' Factura y boleta UBL 2.1 llevan al XML el pasajero (4040, 4046) y la venta al Estado (5002 proceso, 5003 contrato) de sus líneas.
+    <Fact>
+    Public Sub RegistraElPasajeroYLaVentaAlEstadoDeCadaLinea()
+        For Each tipo In {"01", "03"}
+            Dim serie = If(tipo = "01", "F803", "B803")
+            Dim numero = NumeroNuevo()
+            Dim parametros = Factura(serie, numero)
+            If tipo = "03" Then parametros = parametros.Replace("<TipoComprobante>01<", "<TipoComprobante>03<").
+                Replace("<Ruc>" & RucCliente & "<", "<Ruc>12345678<").Replace("<TipoDocumentoIdentidad>6<", "<TipoDocumentoIdentidad>1<")
+            Dim respuesta = Llamar("Registrar", ConPasajeroYSectorPublico(parametros, "08:30:00"))
+            Assert.Equal("Registrado Correctamente", Valor(respuesta, "Cadena"))
+            Dim xml = XmlGuardado(Psql("SELECT encode(x.archivoxml, 'hex') FROM facturacion.comprobantexml x JOIN facturacion.comprobante c USING (idcomprobante)" &
+                " WHERE c.tipocomprobante = '" & tipo & "' AND c.serie = '" & serie & "' AND c.numero = '" & numero & "'"))
+            Dim espacios As New XmlNamespaceManager(xml.NameTable)
+            espacios.AddNamespace("cbc", "urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")
+            espacios.AddNamespace("cac", "urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")
+            For Each propiedad In {"4040|PEREZ LUNA JUAN", "4046|12B", "5002|PRO-4", "5003|CON-3"}
+                Dim partes = propiedad.Split("|"c)
+                Dim valores = xml.SelectNodes("//cac:AdditionalItemProperty[normalize-space(cbc:NameCode) = '" & partes(0) & "']/cbc:Value", espacios)
+                Assert.Equal(2, valores.Count)
+                Assert.Equal(partes(1), valores(0).InnerText)
+            Next
+        Next
+        Dim rechazo = Llamar("Registrar", ConPasajeroYSectorPublico(Factura("F803", NumeroNuevo()), "25:99"))
+        Assert.Equal("false", Valor(rechazo, "RegistrarResult"))
+        Assert.Equal("La HoraProgramado de la entidad ENPasajeroItem no tiene el formato correcto (HH:mm:ss o HH:mm:ssZ).", Valor(rechazo, "Cadena"))
+    End Sub
 End Class

@@ -643,12 +643,12 @@ Public Class ENComprobanteDetalle
             _Turismo = value
         End Set
     End Property
-    Private _VentasSectorPublico As ENProveedor
-    Public Property VentasSectorPublico() As ENProveedor
+    Private _VentasSectorPublico As ENVentasSectorPublico
+    Public Property VentasSectorPublico() As ENVentasSectorPublico
         Get
             Return _VentasSectorPublico
         End Get
-        Set(value As ENProveedor)
+        Set(value As ENVentasSectorPublico)
             _VentasSectorPublico = value
         End Set
     End Property
@@ -670,12 +670,12 @@ Public Class ENComprobanteDetalle
             _CartaPorteAereoItem = value
         End Set
     End Property
-    Private _PasajeroItem As ENTransportePasajero
-    Public Property PasajeroItem() As ENTransportePasajero
+    Private _PasajeroItem As ENPasajeroItem
+    Public Property PasajeroItem() As ENPasajeroItem
         Get
             Return _PasajeroItem
         End Get
-        Set(value As ENTransportePasajero)
+        Set(value As ENPasajeroItem)
             _PasajeroItem = value
         End Set
     End Property

@@ -434,7 +434,7 @@ Partial Public Class GeneraBXML_2_1
                     ' Pasajero - 19/11/2017
                     If Not ObjDetalle.PasajeroItem Is Nothing Then
                         With ObjDetalle.PasajeroItem
-                            Dim validaRazonSocial As Boolean = p_ValidaNuloVacio(.Nombre)
+                            Dim validaRazonSocial As Boolean = p_ValidaNuloVacio(.RazonSocial)
                             Dim validaNumeroDocumento As Boolean = p_ValidaNuloVacio(.NumeroDocumento)
                             Dim validaCodigoTipoDocumento As Boolean = p_ValidaNuloVacio(.CodigoTipoDocumento)
                             Dim validaCodigoUbigeoOrigen As Boolean = p_ValidaNuloVacio(.CodigoUbigeoOrigen)
@@ -442,13 +442,13 @@ Partial Public Class GeneraBXML_2_1
                             Dim validaCodigoUbigeoDestino As Boolean = p_ValidaNuloVacio(.CodigoUbigeoDestino)
                             Dim validaDireccionDestino As Boolean = p_ValidaNuloVacio(.DireccionDestino)
 
-                            Dim validaAsiento As Boolean = p_ValidaNuloVacio(.NroAsiento)
+                            Dim validaAsiento As Boolean = p_ValidaNuloVacio(.Asiento)
                             Dim validaFechaProgramado As Boolean = p_ValidaNuloVacio(.FechaProgramado)
                             Dim validaHoraProgramado As Boolean = p_ValidaNuloVacio(.HoraProgramado)
 
 
                             If validaRazonSocial Then p_Genera_AdditionalItemProperty(writer, "BVME transporte ferroviario: Pasajero - Apellidos y Nombres", "4040",
-                                .Nombre, "RazonSocial")
+                                .RazonSocial, "RazonSocial")
 
                             ' Code 4049 is emitted second, before 4041. Output order follows the
                             ' statements, not the numeric code.
@@ -466,7 +466,7 @@ Partial Public Class GeneraBXML_2_1
                             If validaDireccionDestino Then p_Genera_AdditionalItemProperty(writer, "BVME transporte ferroviario: Servicio transporte: Ciudad o lugar de destino - Dirección detallada", "4045",
                                 .DireccionDestino, "DireccionDestino")
                             If validaAsiento Then p_Genera_AdditionalItemProperty(writer, "BVME transporte ferroviario: Servicio transporte:Número de asiento", "4046",
-                                .NroAsiento, "Asiento")
+                                .Asiento, "Asiento")
                             ' The time property (4047) is written before the date property (4048),
                             ' which reverses the order of the flags computed above.
                             If validaHoraProgramado Then p_Genera_AdditionalItemProperty(writer, "BVME transporte ferroviario: Servicio transporte: Hora programada de inicio de viaje", "4047",
@@ -505,7 +505,7 @@ Partial Public Class GeneraBXML_2_1
                             Dim ValidaNumeroExpediente As Boolean = p_ValidaNuloVacio(.NumeroExpediente)
                             Dim ValidaCodigoUnidadEjecutora As Boolean = p_ValidaNuloVacio(.CodigoUnidadEjecutora)
                             Dim ValidaNumeroContrato As Boolean = p_ValidaNuloVacio(.NumeroContrato)
-                            Dim ValidaNumeroProceso As Boolean = p_ValidaNuloVacio(.NumeroProcesoSeleccion)
+                            Dim ValidaNumeroProceso As Boolean = p_ValidaNuloVacio(.NumeroProceso)
 
                             If ValidaNumeroExpediente Then p_Genera_AdditionalItemProperty(writer, "Proveedores Estado: Número de Expediente", "5000",
                                 .NumeroExpediente, "NumeroExpediente")
@@ -514,7 +514,7 @@ Partial Public Class GeneraBXML_2_1
                             ' NumeroProceso (5002) is written before NumeroContrato (5003), even
                             ' though their flags are computed in the opposite order.
                             If ValidaNumeroProceso Then p_Genera_AdditionalItemProperty(writer, "Proveedores Estado: N° de Proceso de Selección", "5002",
-                                .NumeroProcesoSeleccion, "NumeroProceso")
+                                .NumeroProceso, "NumeroProceso")
                             If ValidaNumeroContrato Then p_Genera_AdditionalItemProperty(writer, "Proveedores Estado: N° de Contrato", "5003",
                                 .NumeroContrato, "NumeroContrato")
                         End With

@@ -895,7 +895,7 @@ Partial Public Class GeneraXML_2_1
                         ''Transporte ferroviario pasajero
                         If Not parDetalle.PasajeroItem Is Nothing Then
                             ''' Apellidos y Nombres o Razón Social del Pasajero
-                            If (p_ValidaNuloVacio_Cadena(parDetalle.PasajeroItem.Nombre)) Then
+                            If (p_ValidaNuloVacio_Cadena(parDetalle.PasajeroItem.RazonSocial)) Then
                                 ' The rail passenger codes run from 4040 to 4049, all written only
                                 ' for a line whose PasajeroItem is set.
                                 .WriteStartElement("cac:AdditionalItemProperty")
@@ -906,7 +906,7 @@ Partial Public Class GeneraXML_2_1
                                 p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", "M")
                                 p_WriteValues(writer, "4040", "4040", "M")
                                 .WriteEndElement()
-                                p_WriteElementString(writer, parDetalle.PasajeroItem.Nombre, "cbc:Value", "RazonSocial", "C")
+                                p_WriteElementString(writer, parDetalle.PasajeroItem.RazonSocial, "cbc:Value", "RazonSocial", "C")
                                 .WriteEndElement()
                             End If
 
@@ -1000,7 +1000,7 @@ Partial Public Class GeneraXML_2_1
                                     .WriteEndElement()
                                 End If
                                 ''''Número de asiento
-                                If (p_ValidaNuloVacio_Cadena(parDetalle.PasajeroItem.NroAsiento)) Then
+                                If (p_ValidaNuloVacio_Cadena(parDetalle.PasajeroItem.Asiento)) Then
                                     .WriteStartElement("cac:AdditionalItemProperty")
                                     p_WriteElementString(writer, "BVME transporte ferroviario: Servicio transporte:Número de asiento", "cbc:Name", "Name", "C")
                                     .WriteStartElement("cbc:NameCode")
@@ -1009,7 +1009,7 @@ Partial Public Class GeneraXML_2_1
                                     p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", "M")
                                     p_WriteValues(writer, "4046", "4046", "M")
                                     .WriteEndElement()
-                                    p_WriteElementString(writer, parDetalle.PasajeroItem.NroAsiento, "cbc:Value", "Asiento", "C")
+                                    p_WriteElementString(writer, parDetalle.PasajeroItem.Asiento, "cbc:Value", "Asiento", "C")
                                     .WriteEndElement()
                                 End If
                                 ''' Fecha y hora de inicio de viaje programado (hora)
@@ -1150,7 +1150,7 @@ Partial Public Class GeneraXML_2_1
                             End If
 
                             ''' 5002 Número de N° de Proceso de Selección
-                            If (p_ValidaNuloVacio_Cadena(parDetalle.VentasSectorPublico.NumeroContrato)) Then
+                            If (p_ValidaNuloVacio_Cadena(parDetalle.VentasSectorPublico.NumeroProceso)) Then
                                 .WriteStartElement("cac:AdditionalItemProperty")
                                 p_WriteElementString(writer, "Proveedores Estado: N° de Proceso de Selección", "cbc:Name", "Name", "C")
                                 .WriteStartElement("cbc:NameCode")
@@ -1159,12 +1159,12 @@ Partial Public Class GeneraXML_2_1
                                 p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", "M")
                                 p_WriteValues(writer, "5002", "5002", "M")
                                 .WriteEndElement()
-                                p_WriteElementString(writer, parDetalle.VentasSectorPublico.NumeroContrato, "cbc:Value", "Placa", "C")
+                                p_WriteElementString(writer, parDetalle.VentasSectorPublico.NumeroProceso, "cbc:Value", "Placa", "C")
                                 .WriteEndElement()
                             End If
 
                             ''' 5003 Número de N° de Contrato
-                            If (p_ValidaNuloVacio_Cadena(parDetalle.VentasSectorPublico.NumeroProcesoSeleccion)) Then
+                            If (p_ValidaNuloVacio_Cadena(parDetalle.VentasSectorPublico.NumeroContrato)) Then
                                 .WriteStartElement("cac:AdditionalItemProperty")
                                 p_WriteElementString(writer, "Proveedores Estado: N° de Contrato", "cbc:Name", "Name", "C")
                                 .WriteStartElement("cbc:NameCode")
@@ -1174,7 +1174,7 @@ Partial Public Class GeneraXML_2_1
                                 p_WriteValues(writer, "5003", "5003", "M")
                                 .WriteEndElement()
 
-                                p_WriteElementString(writer, parDetalle.VentasSectorPublico.NumeroProcesoSeleccion, "cbc:Value", "Placa", "C")
+                                p_WriteElementString(writer, parDetalle.VentasSectorPublico.NumeroContrato, "cbc:Value", "Placa", "C")
                                 .WriteEndElement()
                             End If
 
