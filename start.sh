@@ -43,7 +43,7 @@ sitio() { # name, port, FastCGI port, folder
   printf 'server { listen 127.0.0.1:%s; location / { fastcgi_pass 127.0.0.1:%s; include /etc/nginx/fastcgi_params;
     fastcgi_param PATH_INFO ""; fastcgi_param SCRIPT_FILENAME $document_root$fastcgi_script_name; } }\n' $2 $3 >> "$run/nginx.conf"
 }
-printf 'daemon off; pid %s/nginx.run; error_log %s/nginx.log;\nevents {}\nhttp { access_log off; client_body_temp_path %s;\ninclude %s/sitios.conf; }\n' \
+printf 'daemon off; pid %s/nginx.run; error_log %s/nginx.log;\nevents {}\nhttp { access_log off; client_body_temp_path %s; client_max_body_size 16m;\ninclude %s/sitios.conf; }\n' \
   "$run" "$run" "$run" "$run" > "$run/nginx-main.conf"
 : > "$run/nginx.conf"
 sitio validador 8081 9001 stubs/validador

@@ -78,6 +78,17 @@ Public Class PruebaAdjuntos
         Assert.Equal(Txt, Convert.FromBase64String(Servicio.Valor(segundo, "Archivo")))
     End Sub
 
+    ' Un archivo de 3.000.000 bytes se guarda y se devuelve igual; uno de 6.000.000 pasa el límite de la empresa (5 MB).
+    <Fact>
+    Public Sub RegistrarAdjuntoLlegaHastaElLimiteDeLaEmpresa()
+        Dim grande = Enumerable.Range(0, 3000000).Select(Function(i) CByte(i Mod 251)).ToArray()
+        Dim numero = Servicio.RegistrarFactura("F020")
+        Assert.Equal("1", Servicio.Valor(Registrar(numero, Tuple.Create("grande.pdf", grande)), "Codigo"))
+        Assert.Equal(grande, Convert.FromBase64String(Servicio.Valor(Consultar(numero, 1), "Archivo")))
+        Dim excedido = Registrar(numero, Tuple.Create("excedido.pdf", New Byte(5999999) {}))
+        Assert.Equal("excedido.pdf, superó el límite de 5120 Kb", Servicio.Valor(excedido, "string"))
+    End Sub
+
     <Fact>
     Public Sub RegistrarAdjuntoDeniegaUnaExtensionNoPermitida()
         Dim respuesta = Registrar(Servicio.RegistrarFactura("F020"), Tuple.Create("a.exe", Txt))

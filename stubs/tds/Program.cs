@@ -1,8 +1,8 @@
 // Stands in for SQL Server: SQL Server cannot run here, so this small TDS 7.4 server on 127.0.0.1:1433
-// answers Mono's System.Data.SqlClient (what the client sends and accepts: shared/notes/tds-stand-in-spec.md)
+// answers Mono's System.Data.SqlClient (Session.cs: what the client sends and accepts)
 // and hands each stored-procedure call (RPC) on to the PostgreSQL function of the same schema and name.
 //
-// Convention (shared with database/, as in coord COMMON.md):
+// Convention (database/ follows it; its header in database/10_comun.sql says it again in short):
 // - Names: SQL Server `[Schema].[usp_Name]` (any case, with or without brackets; a leading database part is
 //   dropped) is the PostgreSQL function `schema.usp_name` (unquoted identifiers, folded to lower case).
 //   A name without a schema is looked up in any schema (dbo, then public first).
