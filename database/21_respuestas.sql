@@ -48,6 +48,8 @@ $$;
 
 -- ADRespuesta.ListaRespuestasResumen: las respuestas de los resumenes de la empresa recibidas el
 -- dia de @FechaPeticion; cada fila tambien da su IdSeguimiento para ListaMotivosResumen.
+-- Nombre: el del archivo sin ".xml", el que toma ConfirmarRespuestaResumen (fn_consulta_nombreresumen
+-- de 23_consultas.sql).
 CREATE OR REPLACE FUNCTION facturacion.usp_respuestasresumen_lst(
     idempresa integer DEFAULT NULL,
     codigo varchar DEFAULT NULL,
@@ -58,7 +60,7 @@ RETURNS TABLE ("Nombre" varchar, "FechaEmision" timestamp, "FechaRespuesta" time
 LANGUAGE plpgsql STABLE AS $$
 BEGIN
     RETURN QUERY
-    SELECT k.codigogenerado, k.fechaemision, s.fecharespuesta, coalesce(k.idconsolidadocliente, '0'),
+    SELECT facturacion.fn_consulta_nombreresumen(s.nombrearchivoxml), k.fechaemision, s.fecharespuesta, coalesce(k.idconsolidadocliente, '0'),
            s.tipo, s.idseguimiento, s.respuesta, coalesce(s.descripcionrespuesta, '')
     FROM facturacion.seguimiento s
     JOIN facturacion.consolidado k ON k.idconsolidado = s.idconsolidado

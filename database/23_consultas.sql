@@ -76,7 +76,7 @@ LANGUAGE sql STABLE AS $$
     WHERE s.idcomprobante = pidcomprobante AND s.tipo = 'CP';
 $$;
 
--- Comunicacion de baja (RA) registrada que incluye el comprobante
+-- Comunicacion de baja (RA) registrada que incluye el comprobante y que SUNAT no rechazo
 CREATE OR REPLACE FUNCTION facturacion.fn_consulta_baja(pidempresa integer, ptipo varchar, pserie varchar, pnumero varchar)
 RETURNS bigint
 LANGUAGE sql STABLE AS $$
@@ -86,7 +86,10 @@ LANGUAGE sql STABLE AS $$
     WHERE n.idempresa = pidempresa
       AND d.codigotipodocumento = ptipo
       AND upper(d.serie) = upper(pserie)
-      AND ltrim(d.numero, '0') = ltrim(pnumero, '0');
+      AND ltrim(d.numero, '0') = ltrim(pnumero, '0')
+      AND coalesce((SELECT s.respuesta FROM facturacion.seguimiento s
+                    WHERE s.idnumeradosnoemitidos = n.idnumeradosnoemitidos AND s.tipo = 'RA'
+                    ORDER BY s.idseguimiento DESC LIMIT 1), 0) = 0;
 $$;
 
 -----------------------------------------------------------------------------------------------
@@ -443,8 +446,9 @@ $$;
 --   1 comprobante (tipo, serie, numero), 2 resumen diario (fecha de emision e id del cliente),
 --   3 comunicacion de baja (fecha de emision de los comprobantes e id del cliente).
 -- Respuesta: la de SUNAT (0 aceptado, otro valor rechazado, con sus errores), 2 sin respuesta aun,
--- 3 comprobante dado de baja. Fecha: la de la respuesta, de la baja o del registro. IdSeguimiento -1
--- sin seguimiento. Reintento 'C' cuando el envio esta en reintento.
+-- 3 comprobante dado de baja; un resumen o una baja rechazados responden 1, como lo lee LPMetodos.7.
+-- Fecha: la de la respuesta, de la baja o del registro. IdSeguimiento -1 sin seguimiento.
+-- Reintento 'C' cuando el envio esta en reintento.
 CREATE OR REPLACE FUNCTION facturacion.usp_consultacomprobanteindividual(
     idempresa varchar DEFAULT NULL,
     comprobanteflag integer DEFAULT NULL,
@@ -494,7 +498,7 @@ BEGIN
 
     ELSIF usp_consultacomprobanteindividual.comprobanteflag = 2 THEN
         RETURN QUERY
-        SELECT (CASE WHEN s.respuesta IS NULL THEN '2' ELSE s.respuesta::varchar END)::varchar,
+        SELECT (CASE WHEN s.respuesta IS NULL THEN '2' WHEN s.respuesta = 0 THEN '0' ELSE '1' END)::varchar,
                (CASE WHEN s.respuesta IS NULL THEN 'Resumen diario ' || r.codigogenerado || ' pendiente de respuesta de SUNAT'
                      ELSE coalesce(s.descripcionrespuesta, '') END)::varchar,
                coalesce(s.fecharespuesta, s.fechaenvio, r.fecharegistro),
@@ -512,7 +516,7 @@ BEGIN
 
     ELSIF usp_consultacomprobanteindividual.comprobanteflag = 3 THEN
         RETURN QUERY
-        SELECT (CASE WHEN s.respuesta IS NULL THEN '2' ELSE s.respuesta::varchar END)::varchar,
+        SELECT (CASE WHEN s.respuesta IS NULL THEN '2' WHEN s.respuesta = 0 THEN '0' ELSE '1' END)::varchar,
                (CASE WHEN s.respuesta IS NULL THEN 'Comunicacion de baja ' || n.codigocomunicadobaja || ' pendiente de respuesta de SUNAT'
                      ELSE coalesce(s.descripcionrespuesta, '') END)::varchar,
                coalesce(s.fecharespuesta, s.fechaenvio, n.fecharegistro),

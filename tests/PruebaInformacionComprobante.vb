@@ -13,6 +13,15 @@ Public Class PruebaInformacionComprobante
             "<IdComprobanteCliente>221</IdComprobanteCliente></NComprobante></oENconsulta><Cadena></Cadena>")
     End Function
 
+    ''' <summary>ConsultarComprobanteIndividual de un resumen diario (2) o una comunicación de baja (3) por su fecha de emisión y el id del cliente.</summary>
+    Private Shared Function IndividualPorFecha(tipoConsulta As Integer, fecha As String, idCliente As Integer) As XmlElement
+        Dim elemento = If(tipoConsulta = 2, "NResumenDiario", "NComunicacionBaja")
+        Dim id = If(tipoConsulta = 2, "IdConsolidadoCliente", "IdResumenCliente")
+        Return Llamar("ConsultarComprobanteIndividual", "<oENconsulta>" & Autenticacion() & "<RucEmpresa>" & RucEmpresa & "</RucEmpresa><TipoConsulta>" & tipoConsulta &
+            "</TipoConsulta><" & elemento & "><FechaEmision>" & fecha & "T00:00:00</FechaEmision><" & id & ">" & idCliente & "</" & id & "></" & elemento &
+            "></oENconsulta><Cadena></Cadena>")
+    End Function
+
     ' Para dos facturas, el hash y el código de barras son los que devolvió Registrar.
     <Fact>
     Public Sub DevuelveElHashYElCodigoDeBarrasQueDioElRegistro()
@@ -57,6 +66,50 @@ Public Class PruebaInformacionComprobante
         Assert.Equal("3", Valor(respuesta, "Respuesta"))
         Assert.StartsWith("Comprobante dado de baja en la comunicacion RA-" & hoy.ToString("yyyyMMdd") & "-", Valor(respuesta, "DescripcionRespuesta"))
         Assert.Equal(anulada, Valor(respuesta, "Numero"))
+    End Sub
+
+    ' Un resumen diario rechazado por SUNAT responde 1 con sus errores.
+    <Fact>
+    Public Sub UnResumenRechazadoRespondeUnoConSusErrores()
+        Dim correlativo = NumeroNuevo()
+        Assert.Equal("true", Valor(Llamar("RegistrarResumen", ResumenDiario("2034-02-03", "2034-02-04", correlativo, 221,
+            LineaResumen("B221", 1, 3, "300.00", "54.00", "354.00"))), "RegistrarResumenResult"))
+        PruebaRespuestaComprobante.Responder("", "", RucEmpresa & "-RC-20340204-" & correlativo, 2282, "El resumen ha sido rechazado", New Byte() {},
+            "2282 - Existe mas de un tag sac:AdditionalMonetaryTotal con el mismo ID")
+        Dim respuesta = IndividualPorFecha(2, "2034-02-03", 221)
+        Assert.Equal("1", Valor(respuesta, "Respuesta"))
+        Assert.Equal({"2282 - Existe mas de un tag sac:AdditionalMonetaryTotal con el mismo ID"}, Textos(respuesta, "string"))
+    End Sub
+
+    ' Una comunicación de baja rechazada por SUNAT responde 1 con sus errores y su factura sigue en su propio estado
+    ' (ConsultarComprobanteIndividual, ConsultaDetalleEstadosComprobante, Obtener_ResultadosComprobante); aceptada, la factura queda de baja.
+    <Fact>
+    Public Sub UnaBajaRechazadaNoAnulaSuFacturaYUnaAceptadaSi()
+        Dim hoy = Date.Today.ToString("yyyy-MM-dd")
+        Dim registro As XmlElement = Nothing
+        For Each respuestaSunat In {2324, 0}
+            Dim numero = RegistrarFactura("F221", registro)
+            Assert.Equal("true", Valor(Llamar("RegistrarComunicacionBaja", ComunicacionBaja(hoy, hoy, DocumentoBaja(1, "01", "F221", numero)).
+                Replace("<IdCliente>1<", "<IdCliente>221<")), "RegistrarComunicacionBajaResult"))
+            Dim comunicacion = Valor(Individual(1, numero), "DescripcionRespuesta").Split(" "c).Last()
+            PruebaRespuestaComprobante.Responder("", "", RucEmpresa & "-" & comunicacion, respuestaSunat, "La comunicacion " & comunicacion & " ha sido procesada",
+                New Byte() {}, If(respuestaSunat = 0, New String() {}, {"2324 - El comprobante ya fue informado en otra comunicacion de baja"}))
+            Dim baja = IndividualPorFecha(3, hoy, 221)
+            Dim factura = Individual(1, numero)
+            Dim transmision = Valor(Parte(Llamar("ConsultaDetalleEstadosComprobante", "<enConsultaIndividual>" & Autenticacion() & "<Ruc>" & RucEmpresa &
+                "</Ruc><TipoComprobante>01</TipoComprobante><Serie>F221</Serie><Numero>" & numero & "</Numero></enConsultaIndividual>"), "EstadoTransmision"), "EstadoTransmision")
+            Dim anulacion = Valor(Llamar("Obtener_ResultadosComprobante", "<oENComprobante>" & Autenticacion() & "<Ruc>" & RucEmpresa & "</Ruc><TipoComprobante>01" &
+                "</TipoComprobante><Serie>F221</Serie><Numero>" & numero & "</Numero></oENComprobante><Rechazo>false</Rechazo><FechaOtorgamiento>2000-01-01T00:00:00" &
+                "</FechaOtorgamiento><RptCDR></RptCDR><Rpt_Anulacion>false</Rpt_Anulacion><strError></strError>"), "Rpt_Anulacion")
+            If respuestaSunat = 0 Then
+                Assert.Equal("0", Valor(baja, "Respuesta"))
+                Assert.Equal({"3", "B", "true"}, {Valor(factura, "Respuesta"), transmision, anulacion})
+            Else
+                Assert.Equal("1", Valor(baja, "Respuesta"))
+                Assert.Equal({"2324 - El comprobante ya fue informado en otra comunicacion de baja"}, Textos(baja, "string"))
+                Assert.Equal({"2", "P", "false"}, {Valor(factura, "Respuesta"), transmision, anulacion})
+            End If
+        Next
     End Sub
 
     <Fact>

@@ -1,7 +1,7 @@
 -- Respuesta de SUNAT para PruebaRespuestaComprobante. Ningun metodo web la escribe (llega de SUNAT
 -- por el programa que envia los documentos): se deja en el ultimo seguimiento de un comprobante
--- registrado por Registrar (:serie, :numero) o de un resumen registrado por RegistrarResumen
--- (:resumen, su nombre sin ".xml"; serie y numero vacios) de la empresa sembrada.
+-- registrado por Registrar (:serie, :numero) o de un resumen o una baja registrados por RegistrarResumen
+-- o RegistrarComunicacionBaja (:resumen, su nombre sin ".xml"; serie y numero vacios) de la empresa sembrada.
 --   :respuesta    0 aceptado, otro valor rechazado
 --   :descripcion  la descripcion de la respuesta
 --   :archivo      el archivo de la respuesta en hexadecimal (el CDR en zip, o el XML plano)
@@ -12,7 +12,7 @@ SELECT max(s.idseguimiento) AS idseguimiento
 FROM facturacion.seguimiento s
 WHERE s.idempresa = 1
   AND ((s.tipo = 'CP' AND s.serie = :'serie' AND s.numero = :'numero')
-       OR (s.tipo = 'RC' AND s.nombrearchivoxml = :'resumen' || '.xml'))
+       OR (s.tipo IN ('RC', 'RA') AND s.nombrearchivoxml = :'resumen' || '.xml'))
 \gset
 
 UPDATE facturacion.seguimiento

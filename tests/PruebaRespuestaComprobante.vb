@@ -19,8 +19,8 @@ Public Class PruebaRespuestaComprobante
         Return RucEmpresa & "-RC-20330118-" & correlativo
     End Function
 
-    ''' <summary>Deja la respuesta de SUNAT de un comprobante o resumen (PruebaRespuestaComprobante.sql).</summary>
-    Private Shared Sub Responder(serie As String, numero As String, resumen As String, respuesta As Integer, descripcion As String, archivo As Byte(), ParamArray errores As String())
+    ''' <summary>Deja la respuesta de SUNAT de un comprobante, resumen o baja (PruebaRespuestaComprobante.sql).</summary>
+    Friend Shared Sub Responder(serie As String, numero As String, resumen As String, respuesta As Integer, descripcion As String, archivo As Byte(), ParamArray errores As String())
         CargarSql("PruebaRespuestaComprobante.sql", "serie", serie, "numero", numero, "resumen", resumen, "respuesta", respuesta.ToString(),
                   "descripcion", descripcion, "archivo", BitConverter.ToString(archivo).Replace("-", ""), "errores", String.Join("|", errores))
     End Sub
@@ -78,7 +78,7 @@ Public Class PruebaRespuestaComprobante
         Assert.Contains(rechazada, despues)
     End Sub
 
-    ' El resumen respondido se lista con su motivo; confirmado, ya no vuelve.
+    ' El resumen respondido se lista con su motivo; confirmado con el nombre que da RecepcionarRespuestaResumen, ya no vuelve.
     <Fact>
     Public Sub ListaLaRespuestaDelResumenYConfirmadoYaNoVuelve()
         Dim nombre = RegistrarResumen()
@@ -91,8 +91,11 @@ Public Class PruebaRespuestaComprobante
         Assert.StartsWith("2033-01-17T00:00:00", Valor(resumen, "FechaEmisionResumen"))
         Assert.Equal({"2282 - Existe mas de un tag sac:AdditionalMonetaryTotal con el mismo ID"}, Textos(resumen, "string"))
 
+        ' Se confirma con el nombre que da RecepcionarRespuestaResumen de las respuestas de hoy.
+        Dim recibido = Textos(Llamar("RecepcionarRespuestaResumen", PeticionPorFecha("oENPeticionRespuestaResumen", "0", Date.Today.ToString("yyyy-MM-dd"))),
+            "NombreResumen").Single(Function(n) n = nombre)
         Dim confirmacion = Llamar("ConfirmarRespuestaResumen", "<objENConfirmarRespuestaResumen>" & Autenticacion() & "<RucEmisor>" & RucEmpresa &
-            "</RucEmisor><DetalleResumen><ENDetalleResumen><NombreResumen>" & nombre & "</NombreResumen><TipoResumen>RC</TipoResumen>" &
+            "</RucEmisor><DetalleResumen><ENDetalleResumen><NombreResumen>" & recibido & "</NombreResumen><TipoResumen>RC</TipoResumen>" &
             "<IdResumenCliente>171</IdResumenCliente></ENDetalleResumen></DetalleResumen></objENConfirmarRespuestaResumen>")
         Assert.Equal("1", Valor(confirmacion, "CodigoResultado"))
         Assert.Equal("Procesados:(1) - Fallaron:(0)", Valor(confirmacion, "Descripcion"))

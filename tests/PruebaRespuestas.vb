@@ -37,7 +37,7 @@ Public Class PruebaRespuestas
         Assert.Equal("", Servicio.Valor(respuesta, "MsgError"))
         Dim lista = respuesta.GetElementsByTagName("ENRespuestaResumen", Ns).Cast(Of XmlElement)().ToList()
         Assert.Single(lista)
-        Assert.Equal("RC-20200213-916", Servicio.Valor(lista(0), "NombreResumen"))
+        Assert.Equal("20100066603-RC-20200213-916", Servicio.Valor(lista(0), "NombreResumen"))
         Assert.Equal("916", Servicio.Valor(lista(0), "IdResumenCliente"))
         Assert.Equal("2282", Servicio.Valor(lista(0), "CodigoRespuesta"))
         Assert.StartsWith("2020-02-14T11:15:00", Servicio.Valor(lista(0), "FechaRespuesta"))
