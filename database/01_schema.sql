@@ -102,6 +102,8 @@ CREATE TABLE maestrogeneral.tipooperacion (
 -- (TripleDES, Base64), como las descifran los que leen la fila.
 -- clave: la clave que LNModuloGeneral.EstaAutenticado compara con Autenticacion.Clave.
 -- nombrecertificado: FriendlyName del certificado para la firma nativa ('' = firma con el JKS).
+-- formatocorreo: expresion regular de cada direccion de correo de la empresa ('' = sin validar).
+-- generacodigoqr: el codigo de barras de la empresa se dibuja como QR (true) o como PDF417 (false).
 CREATE TABLE maestro.empresa (
     idempresa           serial PRIMARY KEY,
     idestado            integer      NOT NULL DEFAULT 1,
@@ -128,6 +130,8 @@ CREATE TABLE maestro.empresa (
     casilladestino      varchar(200) NOT NULL DEFAULT '',
     clave               varchar(100) NOT NULL DEFAULT '',
     formatofecha        varchar(50)  NOT NULL DEFAULT 'yyyy-MM-dd HH:mm:ss',
+    formatocorreo       varchar(500) NOT NULL DEFAULT '',
+    generacodigoqr      boolean      NOT NULL DEFAULT false,
     activarnuevord      boolean      NOT NULL DEFAULT false,
     cantidadenvioresumen integer     NOT NULL DEFAULT 0,
     habilitarcontingencia boolean    NOT NULL DEFAULT false,

@@ -118,12 +118,13 @@ INSERT INTO maestrogeneral.tipooperacion (codigo, descripcion) VALUES
 -- clave del almacen; SignatureBean las toma asi) cifradas con TripleDES como las descifra ValidationDocument.fstr_Desencriptar
 -- (001); contrasenacasillaorigen es '' cifrado igual.
 -- clave: la de Autenticacion.Clave ('clave123') para EstaAutenticado.
+-- formatocorreo: una direccion simple (usuario@dominio.xx).
 -----------------------------------------------------------------------------------------------
 INSERT INTO maestro.empresa (
     idempresa, idestado, idusuario, ruc, nombrecomercial, razonsocial, codigotipodocumento,
     coddepartamento, codprovincia, coddistrito, departamento, provincia, distrito, urbanizacion, calle,
     idpais, usuariocertificado, contrasenacertificado, contrasenarepositorio, nombrecertificado,
-    casillaorigen, contrasenacasillaorigen, casilladestino, clave, formatofecha,
+    casillaorigen, contrasenacasillaorigen, casilladestino, clave, formatofecha, formatocorreo,
     activarnuevord, cantidadenvioresumen, habilitarcontingencia, generarresumendiario,
     m_registrarresumen, m_registrarcomunicacionbaja)
 VALUES (
@@ -131,7 +132,7 @@ VALUES (
     '15', '1501', '150101', 'LIMA', 'LIMA', 'LIMA', 'CERCADO DE LIMA', 'AV. JIRON DE LA UNION 100',
     (SELECT idpais FROM maestrogeneral.pais WHERE codigo = 'PE'),
     'efact', 'MlWp7oVOYIE/afMEjFabj0JcWEHRgHml', 'MlWp7oVOYIED677MrXrZVkgPTG6Lidk3', '',
-    '', 'NU0ZCq0+wzE=', '', 'clave123', 'yyyy-MM-dd HH:mm:ss',
+    '', 'NU0ZCq0+wzE=', '', 'clave123', 'yyyy-MM-dd HH:mm:ss', '^[A-Za-z0-9._%+-]+@[A-Za-z0-9.-]+\.[A-Za-z]{2,}$',
     true, 500, false, '1',
     true, true);
 

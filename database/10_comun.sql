@@ -143,7 +143,8 @@ BEGIN
                e.m_registrarresumen     AS "M_RegistrarResumen",
                e.m_registrarcomunicacionbaja AS "M_RegistrarComunicacionBaja",
                e.clave                  AS "Clave",
-               e.formatofecha           AS "FormatoFecha"
+               e.formatofecha           AS "FormatoFecha",
+               e.generacodigoqr         AS "GeneraCodigoQR"
         FROM maestro.empresa e
         JOIN maestrogeneral.pais p ON p.idpais = e.idpais
         WHERE e.ruc = rtrim(usp_empresa_lst_xruc.ruc);

@@ -51,6 +51,28 @@ LANGUAGE sql STABLE AS $$
     SELECT e.nombrecertificado FROM maestro.empresa e WHERE e.ruc = rtrim(obtenernombrecertificado.ruc);
 $$;
 
+-- Plantillas de los correos a terceros (ENCorreoTerceros.Template; LPMetodos.ListadoTercero pone EST
+-- a la que llega vacia)
+CREATE TABLE correo.tipoplantilla (
+    codigo          varchar(3) PRIMARY KEY
+);
+INSERT INTO correo.tipoplantilla (codigo) VALUES ('EST'), ('TRI');
+
+-- LNComprobante.ValidarExistenciaTipoPlantilla: el catalogo de plantillas
+CREATE OR REPLACE FUNCTION correo.usplistatipoplantilla()
+RETURNS TABLE ("codigo" varchar)
+LANGUAGE sql STABLE AS $$
+    SELECT p.codigo FROM correo.tipoplantilla p ORDER BY p.codigo;
+$$;
+
+-- LPMetodos.ValidarCorreo (ADEmpresa.ValidarCorreo): el formato de correo de la empresa
+CREATE OR REPLACE FUNCTION facturacion.uspvalidacioncorreo(
+    idempresa integer DEFAULT NULL)
+RETURNS TABLE ("FormatoCorreo" varchar)
+LANGUAGE sql STABLE AS $$
+    SELECT e.formatocorreo FROM maestro.empresa e WHERE e.idempresa = uspvalidacioncorreo.idempresa;
+$$;
+
 -----------------------------------------------------------------------------------------------
 -- Registro (LNComprobante.Registro_Total, una transaccion del cliente)
 -----------------------------------------------------------------------------------------------

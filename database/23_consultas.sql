@@ -18,9 +18,6 @@
 -- Datos que ningun registro de estos trabajos trae y que las consultas leen
 -----------------------------------------------------------------------------------------------
 
--- El codigo de barras de la empresa se dibuja como QR (true) o como PDF417 (false)
-ALTER TABLE maestro.empresa ADD COLUMN IF NOT EXISTS generacodigoqr boolean NOT NULL DEFAULT false;
-
 -- Ultima entrega del XML al cliente (usp_ObtencionXML_upd)
 ALTER TABLE facturacion.seguimiento ADD COLUMN IF NOT EXISTS fechaobtencionxml timestamp;
 

@@ -22,14 +22,17 @@ Public Class PruebaInformacionComprobante
             "></oENconsulta><Cadena></Cadena>")
     End Function
 
-    ' Para dos facturas, el hash y el código de barras son los que devolvió Registrar.
+    ' Para una factura de la empresa sembrada (PDF417) y otra de una que dibuja QR (PruebaInformacionComprobante.sql), el hash y
+    ' el código de barras son los que devolvió Registrar.
     <Fact>
     Public Sub DevuelveElHashYElCodigoDeBarrasQueDioElRegistro()
-        For i = 1 To 2
-            Dim registro As XmlElement = Nothing
-            Dim numero = RegistrarFactura("F221", registro)
-            Dim respuesta = Llamar("ConsultarInformacionComprobante", "<oENPeticion>" & Autenticacion() & "<CodigoBarra>true</CodigoBarra><CodigoHash>true</CodigoHash>" &
-                "<numero>" & numero & "</numero><serie>F221</serie><TipoComprobante>01</TipoComprobante><RucEmisor>" & RucEmpresa & "</RucEmisor></oENPeticion>")
+        CargarSql("PruebaInformacionComprobante.sql")
+        For Each ruc In {RucEmpresa, "20100066620"}
+            Dim numero = NumeroNuevo()
+            Dim registro = Llamar("Registrar", Factura("F221", numero).Replace(RucEmpresa, ruc))
+            Assert.Equal("true", Valor(registro, "RegistrarResult"))
+            Dim respuesta = Llamar("ConsultarInformacionComprobante", "<oENPeticion>" & Autenticacion(ruc) & "<CodigoBarra>true</CodigoBarra><CodigoHash>true</CodigoHash>" &
+                "<numero>" & numero & "</numero><serie>F221</serie><TipoComprobante>01</TipoComprobante><RucEmisor>" & ruc & "</RucEmisor></oENPeticion>")
             Assert.Equal("0", Valor(respuesta, "codigorespuesta"))
             Assert.Equal("Proceso correctamente", Valor(respuesta, "descripcionrespuesta"))
             Assert.NotEqual("", Valor(registro, "CodigoHash"))

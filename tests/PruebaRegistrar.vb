@@ -88,4 +88,41 @@ Public Class PruebaRegistrar
         Assert.Equal("false", Valor(rechazo, "RegistrarResult"))
         Assert.Equal("La HoraProgramado de la entidad ENPasajeroItem no tiene el formato correcto (HH:mm:ss o HH:mm:ssZ).", Valor(rechazo, "Cadena"))
     End Sub
+
+    ''' <summary>Una factura F804 con los campos de correo dados (elementos de oENComprobante).</summary>
+    Private Shared Function ConCorreos(numero As String, correos As String) As String
+        Return Factura("F804", numero).Replace("</oENComprobante>", correos & "</oENComprobante>")
+    End Function
+
+    ' Las copias a terceros quedan, normalizadas y con EST donde no hay plantilla, en el JSON de la fila y en el XML.
+    <Fact>
+    Public Sub GuardaLasCopiasATercerosEnJsonYEnElXml()
+        Dim numero = NumeroNuevo()
+        Dim respuesta = Llamar("Registrar", ConCorreos(numero, "<CorreoTerceros><ENCorreoTerceros><ToReceive>ana@cliente.pe, luis@cliente.pe</ToReceive>" &
+            "<Subject>Su factura</Subject><Template>TRI</Template></ENCorreoTerceros><ENCorreoTerceros><ToReceive>conta@cliente.pe</ToReceive></ENCorreoTerceros>" &
+            "</CorreoTerceros><CorreoElectronico>compras@cliente.pe</CorreoElectronico><CorreoEmisorMascara>ventas@efact.pe</CorreoEmisorMascara>"))
+        Assert.Equal("Registrado Correctamente", Valor(respuesta, "Cadena"))
+        Dim json = "[{""ToReceive"":""ana@cliente.pe,luis@cliente.pe"",""Subject"":""Su factura"",""Template"":""TRI""}," &
+            "{""ToReceive"":""conta@cliente.pe"",""Subject"":"""",""Template"":""EST""}]"
+        Dim donde = " FROM facturacion.comprobante c WHERE c.tipocomprobante = '01' AND c.serie = 'F804' AND c.numero = '" & numero & "'"
+        Assert.Equal(json, Psql("SELECT c.correojson" & donde))
+        Dim xml = XmlGuardado(Psql("SELECT encode(x.archivoxml, 'hex') FROM facturacion.comprobantexml x WHERE x.idcomprobante = (SELECT c.idcomprobante" & donde & ")"))
+        Assert.Equal(json, xml.GetElementsByTagName("evdaria:CopyRecipient")(0).InnerText)
+    End Sub
+
+    ' Un ToReceive con punto y coma, una plantilla que no está en el catálogo y un correo fuera del formato de la empresa no se registran.
+    <Fact>
+    Public Sub RechazaCorreosQueNoPasanSusValidaciones()
+        For Each caso In {
+            Tuple.Create("<CorreoTerceros><ENCorreoTerceros><ToReceive>a@b.pe;c@d.pe</ToReceive></ENCorreoTerceros></CorreoTerceros>",
+                         "ToReceive Se ha encontrado un punto y coma, el delimitador es la coma"),
+            Tuple.Create("<CorreoTerceros><ENCorreoTerceros><ToReceive>a@b.pe</ToReceive><Template>XYZ</Template></ENCorreoTerceros></CorreoTerceros>",
+                         "; Error: La plantilla (Template) de CorreoTerceros no se encuentra registrada."),
+            Tuple.Create("<CorreoElectronico>compras@cliente.pe,compras.cliente.pe</CorreoElectronico>", "compras.cliente.pe"),
+            Tuple.Create("<CorreoEmisorMascara>ventas@efact.pe,otro@efact.pe</CorreoEmisorMascara>", "El correo de origen debe ser solo 1 ")}
+            Dim respuesta = Llamar("Registrar", ConCorreos(NumeroNuevo(), caso.Item1))
+            Assert.Equal("false", Valor(respuesta, "RegistrarResult"))
+            Assert.EndsWith(caso.Item2, Valor(respuesta, "Cadena"))
+        Next
+    End Sub
 End Class
