@@ -13,9 +13,9 @@ Public Class PruebaEstadosComprobante
             "<Serie>" & serie & "</Serie><Numero>" & numero & "</Numero></enConsultarResumen>")
     End Function
 
-    Private Shared Function Estados(numero As String) As XmlElement
+    Friend Shared Function Estados(numero As String, Optional serie As String = "F231") As XmlElement
         Return Llamar("ConsultaDetalleEstadosComprobante", "<enConsultaIndividual>" & Autenticacion() & "<Ruc>" & RucEmpresa & "</Ruc><TipoComprobante>01</TipoComprobante>" &
-            "<Serie>F231</Serie><Numero>" & numero & "</Numero></enConsultaIndividual>")
+            "<Serie>" & serie & "</Serie><Numero>" & numero & "</Numero></enConsultaIndividual>")
     End Function
 
     ' La boleta B231-3 está en el resumen de B231 1-5 que se acaba de registrar: se devuelven su código y sus fechas.

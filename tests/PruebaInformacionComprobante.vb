@@ -99,11 +99,8 @@ Public Class PruebaInformacionComprobante
                 New Byte() {}, If(respuestaSunat = 0, New String() {}, {"2324 - El comprobante ya fue informado en otra comunicacion de baja"}))
             Dim baja = IndividualPorFecha(3, hoy, 221)
             Dim factura = Individual(1, numero)
-            Dim transmision = Valor(Parte(Llamar("ConsultaDetalleEstadosComprobante", "<enConsultaIndividual>" & Autenticacion() & "<Ruc>" & RucEmpresa &
-                "</Ruc><TipoComprobante>01</TipoComprobante><Serie>F221</Serie><Numero>" & numero & "</Numero></enConsultaIndividual>"), "EstadoTransmision"), "EstadoTransmision")
-            Dim anulacion = Valor(Llamar("Obtener_ResultadosComprobante", "<oENComprobante>" & Autenticacion() & "<Ruc>" & RucEmpresa & "</Ruc><TipoComprobante>01" &
-                "</TipoComprobante><Serie>F221</Serie><Numero>" & numero & "</Numero></oENComprobante><Rechazo>false</Rechazo><FechaOtorgamiento>2000-01-01T00:00:00" &
-                "</FechaOtorgamiento><RptCDR></RptCDR><Rpt_Anulacion>false</Rpt_Anulacion><strError></strError>"), "Rpt_Anulacion")
+            Dim transmision = Valor(Parte(PruebaEstadosComprobante.Estados(numero, "F221"), "EstadoTransmision"), "EstadoTransmision")
+            Dim anulacion = Valor(PruebaObtener.Resultados(numero, "F221"), "Rpt_Anulacion")
             If respuestaSunat = 0 Then
                 Assert.Equal("0", Valor(baja, "Respuesta"))
                 Assert.Equal({"3", "B", "true"}, {Valor(factura, "Respuesta"), transmision, anulacion})

@@ -13,9 +13,9 @@ Public Class PruebaObtener
             "</Numero><IndicadorComprobante>1</IndicadorComprobante></oENPeticion><Cadena></Cadena>"
     End Function
 
-    Private Shared Function Resultados(numero As String) As XmlElement
+    Friend Shared Function Resultados(numero As String, Optional serie As String = "F181") As XmlElement
         Return Llamar("Obtener_ResultadosComprobante", "<oENComprobante>" & Autenticacion() & "<Ruc>" & RucEmpresa & "</Ruc><TipoComprobante>01</TipoComprobante>" &
-            "<Serie>F181</Serie><Numero>" & numero & "</Numero></oENComprobante><Rechazo>false</Rechazo><FechaOtorgamiento>2000-01-01T00:00:00</FechaOtorgamiento>" &
+            "<Serie>" & serie & "</Serie><Numero>" & numero & "</Numero></oENComprobante><Rechazo>false</Rechazo><FechaOtorgamiento>2000-01-01T00:00:00</FechaOtorgamiento>" &
             "<RptCDR></RptCDR><Rpt_Anulacion>false</Rpt_Anulacion><strError></strError>")
     End Function
 
