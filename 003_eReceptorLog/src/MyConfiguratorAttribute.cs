@@ -97,7 +97,7 @@ namespace eReceptor_Log
                     Usuario = fstr_Desencriptar(NodeValue(Nodo.SelectSingleNode("Usuario"), string.Empty));
                     Contrasenia = fstr_Desencriptar(NodeValue(Nodo.SelectSingleNode("Contrasenia"), string.Empty));
                 }
-                string FormatReceptor = string.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=500000;", NombreServidor, NombreBaseDato, Usuario, Contrasenia);
+                string FormatReceptor = string.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=15;", NombreServidor, NombreBaseDato, Usuario, Contrasenia);
                 SqlConnection Cn = new SqlConnection(FormatReceptor);
                 SqlCommand Cmd = new SqlCommand("Seguridad.usp_Configuracion_lst", Cn);
                 Cmd.CommandType = CommandType.StoredProcedure;
