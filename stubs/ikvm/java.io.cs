@@ -87,6 +87,34 @@ namespace java.io
 			return System.IO.Path.GetFileName(path);
 		}
 
+		// Null when the path names no parent folder, as in Java.
+		public virtual File getParentFile()
+		{
+			string parent = System.IO.Path.GetDirectoryName(path);
+			return string.IsNullOrEmpty(parent) ? null : new File(parent);
+		}
+
+		// False when the folder already exists or can't be made, as in Java.
+		public virtual bool mkdirs()
+		{
+			if (exists())
+			{
+				return false;
+			}
+			try
+			{
+				System.IO.Directory.CreateDirectory(path);
+				return true;
+			}
+			catch (System.IO.IOException)
+			{
+			}
+			catch (System.UnauthorizedAccessException)
+			{
+			}
+			return false;
+		}
+
 		public virtual string getPath()
 		{
 			return path;

@@ -208,7 +208,7 @@ namespace java.lang
 		{
 		}
 
-		internal RuntimeException(global::System.Exception cause) : base(cause)
+		public RuntimeException(global::System.Exception cause) : base(cause)
 		{
 		}
 	}

@@ -107,6 +107,11 @@ namespace java.util.zip
 			return entry.Name;
 		}
 
+		public virtual bool isDirectory()
+		{
+			return entry.IsDirectory;
+		}
+
 		public virtual void setSize(long size)
 		{
 			entry.Size = size;

@@ -182,10 +182,8 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 					throw;
 				}
 				Throwable.instancehelper_printStackTrace(mapped);
+				throw new RuntimeException(mapped);
 			}
-			// On failure the bytes of the word "error" come back instead of an exception, so
-			// callers cannot tell them apart from a file holding that text.
-			return java.lang.String.instancehelper_getBytes("error");
 		}
 
 		[MethodImpl(MethodImplOptions.NoInlining)]
@@ -288,8 +286,18 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 						{
 							throw new IOException(new StringBuilder().append("Entrada fuera del directorio destino: ").append(nextEntry.getName()).toString());
 						}
-						// Each entry is opened as a plain file; a directory entry or a missing
-						// parent folder makes this throw, and the catch then returns null.
+						// A directory entry is created as a folder; for a file entry its parent
+						// folders are created before it is opened.
+						if (nextEntry.isDirectory())
+						{
+							archivoDestino.mkdirs();
+							continue;
+						}
+						File carpetaPadre = archivoDestino.getParentFile();
+						if (carpetaPadre != null)
+						{
+							carpetaPadre.mkdirs();
+						}
 						FileOutputStream fileOutputStream = new FileOutputStream(archivoDestino);
 						BufferedOutputStream bufferedOutputStream = new BufferedOutputStream(fileOutputStream, 2048);
 						int num;
