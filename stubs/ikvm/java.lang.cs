@@ -84,12 +84,6 @@ namespace java.lang
 			return s.EndsWith(suffix, global::System.StringComparison.Ordinal);
 		}
 
-		// The platform's default charset, as Java's getBytes() uses.
-		public static byte[] instancehelper_getBytes(string s)
-		{
-			return global::System.Text.Encoding.Default.GetBytes(s);
-		}
-
 		public static char[] instancehelper_toCharArray(string s)
 		{
 			return s.ToCharArray();

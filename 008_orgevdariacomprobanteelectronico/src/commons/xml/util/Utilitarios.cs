@@ -392,8 +392,8 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 					throw;
 				}
 				java.lang.System.@out.println(new StringBuilder().append("error : ").append(Throwable.instancehelper_getMessage(mapped)).toString());
+				throw new RuntimeException(mapped);
 			}
-			return java.lang.String.instancehelper_getBytes("error");
 		}
 
 		[MethodImpl(MethodImplOptions.NoInlining)]
