@@ -7,7 +7,7 @@ Imports System.Data.SqlClient
 Public Class ADConexionBD
     Public Function fstrConexion() As String
         Dim strConexion As String
-        strConexion = "Data Source=" & ADVariables.oENXML.Servidor & ";Initial Catalog=" & ADVariables.oENXML.BaseDatos & ";User ID=" & ADVariables.oENXML.Usuario & ";Password=" & ADVariables.oENXML.Contrasenia & ";Connect TimeOut=500000;"
+        strConexion = "Data Source=" & ADVariables.oENXML.Servidor & ";Initial Catalog=" & ADVariables.oENXML.BaseDatos & ";User ID=" & ADVariables.oENXML.Usuario & ";Password=" & ADVariables.oENXML.Contrasenia & ";Connect TimeOut=15;"
         ' Side effect: every call overwrites the shared ADVariables.ConexionBD with the string it
         ' returns.
         ADVariables.ConexionBD = strConexion

@@ -15,7 +15,7 @@ Public Class ConfigLog
 
         Dim cadenaConn As String = String.Empty
 
-        cadenaConn = String.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=500000;",
+        cadenaConn = String.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=15;",
                                    configuracionXml.Servidor, configuracionXml.BaseDatos, configuracionXml.Usuario, configuracionXml.Contrasenia)
 
         Return cadenaConn
@@ -49,7 +49,7 @@ Public Class ConfigLog
             Next
 
             'Connection
-            connection = String.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=500000;", configXML.Servidor, configXML.BaseDatos, configXML.Usuario, configXML.Contrasenia)
+            connection = String.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=15;", configXML.Servidor, configXML.BaseDatos, configXML.Usuario, configXML.Contrasenia)
 
             Dim tabla As DataTable = ListarConfiguracion(connection)
 
@@ -126,7 +126,7 @@ Public Class ConfigLog
         Next
 
         Dim connection As String
-        connection = String.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=500000;", servidor, baseDatos, usuario, contrasenia)
+        connection = String.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=15;", servidor, baseDatos, usuario, contrasenia)
 
         Dim conn As New SqlConnection(connection)
 
