@@ -150,6 +150,9 @@ Module ModUtil
             While Not (entryIn Is Nothing)
                 rutaSalida = Path.GetFullPath(strRutaZip & "\" & entryIn.Name)
                 If rutaSalida.StartsWith(rutaBase, StringComparison.OrdinalIgnoreCase) Then
+                    Directory.CreateDirectory(Path.GetDirectoryName(rutaSalida))
+                End If
+                If entryIn.IsFile AndAlso rutaSalida.StartsWith(rutaBase, StringComparison.OrdinalIgnoreCase) Then
                     fsOut = File.Create(rutaSalida)
                     size = CType(entryIn.Size, Integer)
                     ReDim buffer(size)
@@ -191,6 +194,7 @@ Module ModUtil
                 entrada = isoZIP.GetNextEntry()
 
                 If entrada IsNot Nothing Then
+                    If entrada.IsDirectory Then Continue While
                     nombre = System.IO.Path.GetFileName(entrada.Name)
                     directorioSalida = directorio + "\" + nombre
                     archivoDescomprimido = directorioSalida
