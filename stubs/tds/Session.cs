@@ -146,13 +146,13 @@ sealed class Session(TcpClient client)
             Send(o.ToArray());
             return false;
         }
-        o.EnvChange(1, TdsOut.BV(db), TdsOut.BV("master"));
+        o.EnvChange(1, TdsOut.BVarcharBytes(db), TdsOut.BVarcharBytes("master"));
         o.EnvChange(7, [5, .. Tds.Collation], [0]);   // without it the first VarChar parameter fails on the client
-        o.EnvChange(2, TdsOut.BV("us_english"), [0]);
+        o.EnvChange(2, TdsOut.BVarcharBytes("us_english"), [0]);
         var ack = new TdsOut();
         ack.U8(1); ack.Raw([0x74, 0x00, 0x00, 0x04]); ack.BVarchar("Microsoft SQL Server"); ack.Raw([13, 0, 0x0f, 0xa1]);
         o.U8(0xad); o.U16(ack.Length); o.Raw(ack.ToArray());
-        o.EnvChange(4, TdsOut.BV(packetSize.ToString()), TdsOut.BV("4096"));
+        o.EnvChange(4, TdsOut.BVarcharBytes(packetSize.ToString()), TdsOut.BVarcharBytes("4096"));
         o.Done(0xfd, 0, 0, 0);
         Send(o.ToArray());
         return true;
@@ -211,9 +211,9 @@ sealed class Session(TcpClient client)
             if (fn.Modes[i] is "o" or "t") continue;
             object v = ps[k].Value is List<object[]> rows ? Tds.Json(rows, ps[k].Type.TvpCols, TvpNames(keys[k])) : ps[k].Value;
             cmd.Parameters.Add(new NpgsqlParameter { NpgsqlDbType = NpgsqlDbType.Text, Value = (object)Tds.Text(v) ?? DBNull.Value });
-            args.Add($"{Q(keys[k])} => CAST(${cmd.Parameters.Count} AS {fn.Types[i]})");
+            args.Add($"{QuoteIdent(keys[k])} => CAST(${cmd.Parameters.Count} AS {fn.Types[i]})");
         }
-        cmd.CommandText = $"SELECT * FROM {Q(fn.Schema)}.{Q(fn.Name)}({string.Join(", ", args)})";
+        cmd.CommandText = $"SELECT * FROM {QuoteIdent(fn.Schema)}.{QuoteIdent(fn.Name)}({string.Join(", ", args)})";
         if (Trace) Console.Error.WriteLine($"tds stand-in: {cmd.CommandText}  [{string.Join(", ", cmd.Parameters.Select(p => p.Value is DBNull ? "NULL" : $"'{p.Value}'"))}]");
 
         var sets = new List<ResultSet>();
@@ -306,7 +306,7 @@ sealed class Session(TcpClient client)
         finally { running = null; }
     }
 
-    ResultSet Fetch(string cursor) => Exec(new NpgsqlCommand($"FETCH ALL FROM {Q(cursor)}; CLOSE {Q(cursor)}", pg) { CommandTimeout = 0 }, true);
+    ResultSet Fetch(string cursor) => Exec(new NpgsqlCommand($"FETCH ALL FROM {QuoteIdent(cursor)}; CLOSE {QuoteIdent(cursor)}", pg) { CommandTimeout = 0 }, true);
 
     /// <summary>The TDS column type for a PostgreSQL result column; text and anything unlisted become nvarchar.</summary>
     static TypeInfo ColumnType(ResultSet s, int i)
@@ -438,5 +438,5 @@ sealed class Session(TcpClient client)
         return parts;
     }
 
-    static string Q(string id) => "\"" + id.Replace("\"", "\"\"") + "\"";
+    static string QuoteIdent(string id) => "\"" + id.Replace("\"", "\"\"") + "\"";
 }

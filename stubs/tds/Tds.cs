@@ -36,7 +36,7 @@ static class Tds
 {
     public static readonly Encoding Cp1252 = Encoding.GetEncoding(1252);
     public static readonly byte[] Collation = [0x09, 0x04, 0xd0, 0x00, 0x34];   // en-US, sort 52: cp1252
-    static readonly DateTime Base1900 = new(1900, 1, 1);
+    internal static readonly DateTime Base1900 = new(1900, 1, 1);
     static readonly CultureInfo Inv = CultureInfo.InvariantCulture;
 
     public static string Text(object v) => v switch
@@ -262,9 +262,9 @@ sealed class TdsIn(byte[] b, int pos = 0)
             case 0x6f:
             {
                 if ((n = U8()) == 0) return null;
-                if (n == 4) { int d = U16(); return new DateTime(1900, 1, 1).AddDays(d).AddMinutes(U16()); }
+                if (n == 4) { int d = U16(); return Tds.Base1900.AddDays(d).AddMinutes(U16()); }
                 int days = (int)U32(); uint ticks = U32();
-                return new DateTime(1900, 1, 1).AddDays(days).AddTicks((long)Math.Round(ticks * (double)TimeSpan.TicksPerSecond / 300));
+                return Tds.Base1900.AddDays(days).AddTicks((long)Math.Round(ticks * (double)TimeSpan.TicksPerSecond / 300));
             }
             case 0x28: return U8() == 0 ? null : DateTime.MinValue.AddDays(UN(3));
             case 0x29: case 0x2a: case 0x2b:
@@ -338,7 +338,7 @@ sealed class TdsOut
         U8(0xe3); U16(1 + newValue.Length + oldValue.Length); U8(type); Raw(newValue); Raw(oldValue);
     }
 
-    public static byte[] BV(string s) => [(byte)s.Length, .. Encoding.Unicode.GetBytes(s)];
+    public static byte[] BVarcharBytes(string s) => [(byte)s.Length, .. Encoding.Unicode.GetBytes(s)];
 
     /// <summary>ERROR (0xaa) or INFO (0xab) token.</summary>
     public void Message(int token, int number, int state, int cls, string text, string proc)
