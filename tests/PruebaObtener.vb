@@ -75,13 +75,13 @@ Public Class PruebaObtener
     Public Sub ElXmlDeUnNumeroNoRegistradoNoSeEncuentra()
         Dim respuesta = Llamar("Obtener_XML", Peticion("99999999"))
         Assert.Equal("No se encuentra registrado el comprobante solicitado.", Valor(respuesta, "Cadena"))
-        Assert.Equal(0, respuesta.GetElementsByTagName("Obtener_XMLResult", "http://tempuri.org/").Count)
+        Assert.Equal(0, respuesta.GetElementsByTagName("Obtener_XMLResult", Ns).Count)
     End Sub
 
     <Fact>
     Public Sub ElPdfDeUnNumeroNoRegistradoNoSePuedeObtener()
         Dim respuesta = Llamar("Obtener_PDF", Peticion("99999999"))
         Assert.Equal("No se puede obtener la representación impresa Empresa: " & RucEmpresa, Valor(respuesta, "Cadena"))
-        Assert.Equal(0, respuesta.GetElementsByTagName("Obtener_PDFResult", "http://tempuri.org/").Count)
+        Assert.Equal(0, respuesta.GetElementsByTagName("Obtener_PDFResult", Ns).Count)
     End Sub
 End Class
