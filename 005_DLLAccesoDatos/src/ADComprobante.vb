@@ -313,7 +313,7 @@ Public Class ADComprobante
         ' Define la clave empleada para cifrar la cadena
         Dim sClave As String = "<CLAVE_CIFRADO>"
         Dim baCadenaDecifrada As Byte()
-        Dim sCadenaDecifrada As String = Nothing
+        Dim sCadenaCifrada As String = Nothing
         Dim des As New TripleDESCryptoServiceProvider
 
         Try
@@ -339,9 +339,9 @@ Public Class ADComprobante
             ' the stream.
             Flujo.FlushFinalBlock()
             ' Para volcar el contenido del stream a una cadena
-            sCadenaDecifrada = Convert.ToBase64String(Stream.ToArray())
+            sCadenaCifrada = Convert.ToBase64String(Stream.ToArray())
 
-            Return sCadenaDecifrada
+            Return sCadenaCifrada
 
         Catch
             Return Nothing
@@ -804,17 +804,17 @@ Public Class ADComprobante
             dtprepago.Columns.Add("Numero", GetType(String))
             If Not oENComprobante.Prepago Is Nothing Then
                 If oENComprobante.Prepago.Count > 0 Then
-                    For Each dr As ENPrepago In oENComprobante.Prepago
-                        If Not dr Is Nothing Then
-                            If Not dr.CodigoInstruccion Is Nothing Then
-                                If dr.CodigoInstruccion.ToString.Trim.Length > 0 Then
+                    For Each oENPrepago As ENPrepago In oENComprobante.Prepago
+                        If Not oENPrepago Is Nothing Then
+                            If Not oENPrepago.CodigoInstruccion Is Nothing Then
+                                If oENPrepago.CodigoInstruccion.ToString.Trim.Length > 0 Then
                                     ' CodigoInstruccion is read as serie-numero. Example:
-                                    ' "F001-123" adds the row (dr.Codigo, "F001", "123"), and
+                                    ' "F001-123" adds the row (oENPrepago.Codigo, "F001", "123"), and
                                     ' "F001-12-3" keeps only "F001" and "12". A value without "-",
                                     ' a blank value or a Nothing entry adds no row.
-                                    Dim arrInstruccion As String() = dr.CodigoInstruccion.Split("-"c)
+                                    Dim arrInstruccion As String() = oENPrepago.CodigoInstruccion.Split("-"c)
                                     If arrInstruccion.GetUpperBound(0) >= 1 Then
-                                        dtprepago.Rows.Add(dr.Codigo, arrInstruccion(0).Trim(), arrInstruccion(1).Trim())
+                                        dtprepago.Rows.Add(oENPrepago.Codigo, arrInstruccion(0).Trim(), arrInstruccion(1).Trim())
 
                                     End If
                                 End If

@@ -81,7 +81,7 @@ Public NotInheritable Class ADMetodosADO
         cmd.CommandTimeout = 120
         Try
             cnx.Open()
-            Dim i As Integer = cmd.ExecuteNonQuery
+            cmd.ExecuteNonQuery
             ' code is ByRef, so the caller receives the @Codigo output through it.
             code = CType(cmd.Parameters("@Codigo").Value, String)
             Dim Id As Integer = CType(cmd.Parameters("@Id").Value, Integer)
@@ -107,7 +107,7 @@ Public NotInheritable Class ADMetodosADO
         cmd.Transaction = oTr
         cmd.CommandTimeout = 120
         Try
-            Dim i As Integer = cmd.ExecuteNonQuery
+            cmd.ExecuteNonQuery
             code = CType(cmd.Parameters("@Codigo").Value, String)
             Dim Id As Integer = CType(cmd.Parameters("@Id").Value, Integer)
             Return Id
@@ -128,7 +128,7 @@ Public NotInheritable Class ADMetodosADO
         cmd.CommandTimeout = 120
         Try
             cnx.Open()
-            Dim i As Integer = cmd.ExecuteNonQuery
+            cmd.ExecuteNonQuery
             Dim Id As Integer = CType(cmd.Parameters("@Id").Value, Integer)
             Return Id
         Catch ex As System.Exception
@@ -152,7 +152,7 @@ Public NotInheritable Class ADMetodosADO
         cmd.Transaction = oTr
         cmd.CommandTimeout = 120
         Try
-            Dim i As Integer = cmd.ExecuteNonQuery
+            cmd.ExecuteNonQuery
             ' This transactional overload looks the output up as @ID.
             Dim Id As Integer = CType(cmd.Parameters("@ID").Value, Integer)
             Return Id
@@ -173,7 +173,7 @@ Public NotInheritable Class ADMetodosADO
         cmd.CommandTimeout = 120
         Try
             cnx.Open()
-            Dim i As Integer = cmd.ExecuteNonQuery
+            cmd.ExecuteNonQuery
             Dim Valor As Integer = CType(cmd.Parameters(strParametro).Value, Integer)
             Return Valor
         Catch ex As System.Exception
@@ -197,7 +197,7 @@ Public NotInheritable Class ADMetodosADO
         cmd.Transaction = oTr
         cmd.CommandTimeout = 120
         Try
-            Dim i As Integer = cmd.ExecuteNonQuery
+            cmd.ExecuteNonQuery
             Dim Valor As Integer = CType(cmd.Parameters(strParametro).Value, Integer)
             Return Valor
         Catch ex As System.Exception

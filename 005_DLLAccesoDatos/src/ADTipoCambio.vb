@@ -27,7 +27,7 @@ Public Class ADTipoCambio
             oConexion.Open()
             ' The output parameter holds its value once ExecuteNonQuery returns, so closing the
             ' connection before reading it is fine.
-            Dim p As Integer = oComando.ExecuteNonQuery()
+            oComando.ExecuteNonQuery()
             oConexion.Close()
             ' If the procedure leaves @Respuesta NULL, Convert.ToInt32 throws and the catch
             ' rethrows it.

@@ -58,13 +58,13 @@ Public Class AdConsultaEstadoComprobante
     ''' authority status, then transmission state. This order must match the procedure's output.
     ''' </summary>
     Public Function ConsultaDetalleEstadosComprobante(ByVal enConsultaIndividualEstado As DLL_EntidadNegocio.ENConsultaComprobante) As DLL_EntidadNegocio.ENRespuestaDetalleEstadoComprobante
-        Dim strConexion As SqlConnection = Nothing
+        Dim oConexion As SqlConnection = Nothing
         Dim cmd As SqlCommand = Nothing
         Dim oENRespuestaConsultaComprobante As New DLL_EntidadNegocio.ENRespuestaDetalleEstadoComprobante
 
         Try
-            strConexion = ADMetodosADO.fcn_ObtenerConexion()
-            cmd = New SqlCommand("Facturacion.usp_ConsultarEstadoComprobanteIndividual", strConexion)
+            oConexion = ADMetodosADO.fcn_ObtenerConexion()
+            cmd = New SqlCommand("Facturacion.usp_ConsultarEstadoComprobanteIndividual", oConexion)
 
             cmd.CommandType = CommandType.StoredProcedure
 
@@ -75,7 +75,7 @@ Public Class AdConsultaEstadoComprobante
                 .Parameters.Add("@numero", SqlDbType.VarChar, 20).Value = enConsultaIndividualEstado.Numero
             End With
 
-            strConexion.Open()
+            oConexion.Open()
 
             Dim rsta As SqlDataReader = cmd.ExecuteReader()
 
@@ -174,9 +174,9 @@ Public Class AdConsultaEstadoComprobante
             If (Not cmd Is Nothing) Then
                 cmd.Dispose()
             End If
-            If (strConexion.State = ConnectionState.Open) Then
-                strConexion.Close()
-                strConexion.Dispose()
+            If (oConexion.State = ConnectionState.Open) Then
+                oConexion.Close()
+                oConexion.Dispose()
             End If
         End Try
         Return oENRespuestaConsultaComprobante
