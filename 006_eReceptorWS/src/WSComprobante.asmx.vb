@@ -183,12 +183,12 @@ Public Class WSComprobante
                 ' With no resolver, Load does not fetch external DTDs or entities that the posted
                 ' XML references.
                 documento.XmlResolver = Nothing
-                Dim strRequest As System.IO.Stream
-                strRequest = HttpContext.Current.Request.InputStream()
+                Dim requestStream As System.IO.Stream
+                requestStream = HttpContext.Current.Request.InputStream()
                 ' ASMX has already read the request body to deserialize the parameters, so the
                 ' stream is rewound to capture the raw SOAP envelope from its start.
-                strRequest.Position = 0
-                Using sr As New System.IO.StreamReader(strRequest, System.Text.Encoding.UTF8)
+                requestStream.Position = 0
+                Using sr As New System.IO.StreamReader(requestStream, System.Text.Encoding.UTF8)
                     documento.Load(sr)
                 End Using
                 oxmlSoap = documento.InnerXml
@@ -344,10 +344,10 @@ Public Class WSComprobante
             Try
                 Dim documento As New XmlDocument()
                 documento.XmlResolver = Nothing
-                Dim strRequest As System.IO.Stream
-                strRequest = HttpContext.Current.Request.InputStream()
-                strRequest.Position = 0
-                Using sr As New System.IO.StreamReader(strRequest, System.Text.Encoding.UTF8)
+                Dim requestStream As System.IO.Stream
+                requestStream = HttpContext.Current.Request.InputStream()
+                requestStream.Position = 0
+                Using sr As New System.IO.StreamReader(requestStream, System.Text.Encoding.UTF8)
                     documento.Load(sr)
                 End Using
                 oxmlSoap = documento.InnerXml
@@ -458,10 +458,10 @@ Public Class WSComprobante
             Try
                 Dim documento As New XmlDocument()
                 documento.XmlResolver = Nothing
-                Dim strRequest As System.IO.Stream
-                strRequest = HttpContext.Current.Request.InputStream()
-                strRequest.Position = 0
-                Using sr As New System.IO.StreamReader(strRequest, System.Text.Encoding.UTF8)
+                Dim requestStream As System.IO.Stream
+                requestStream = HttpContext.Current.Request.InputStream()
+                requestStream.Position = 0
+                Using sr As New System.IO.StreamReader(requestStream, System.Text.Encoding.UTF8)
                     documento.Load(sr)
                 End Using
                 oxmlSoap = documento.InnerXml
