@@ -97,21 +97,21 @@ namespace eReceptor_Log
                     Usuario = fstr_Desencriptar(NodeValue(Nodo.SelectSingleNode("Usuario"), string.Empty));
                     Contrasenia = fstr_Desencriptar(NodeValue(Nodo.SelectSingleNode("Contrasenia"), string.Empty));
                 }
-                string FormatReceptor = string.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=15;", NombreServidor, NombreBaseDato, Usuario, Contrasenia);
-                SqlConnection Cn = new SqlConnection(FormatReceptor);
+                string cadenaConexion = string.Format("Data Source={0};Initial Catalog={1};User ID={2};Password={3};Connect TimeOut=15;", NombreServidor, NombreBaseDato, Usuario, Contrasenia);
+                SqlConnection Cn = new SqlConnection(cadenaConexion);
                 SqlCommand Cmd = new SqlCommand("Seguridad.usp_Configuracion_lst", Cn);
                 Cmd.CommandType = CommandType.StoredProcedure;
                 Cmd.Parameters.Add("@Servicio", SqlDbType.VarChar, 10).Value = "ALL";
                 Cmd.Parameters.Add("@IdEmpresa", SqlDbType.Int).Value = 0;
                 SqlDataAdapter Da = new SqlDataAdapter(Cmd);
-                DataTable Dv = new DataTable();
-                Da.Fill(Dv);
+                DataTable dtConfiguracion = new DataTable();
+                Da.Fill(dtConfiguracion);
                 
-                if (Dv.Rows.Count > 0)
+                if (dtConfiguracion.Rows.Count > 0)
                 {
                     // When no row has CodigoConfiguracion "RutaLog", this returns an empty string
                     // and replaces the default folder.
-                    Ruta = VerificarDatos("RutaLog", Dv);
+                    Ruta = VerificarDatos("RutaLog", dtConfiguracion);
                 }
                 return Ruta;
             }
