@@ -64,7 +64,7 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 
 		public virtual string getMainNodeValue()
 		{
-			return "/sunat:SummaryDocuments";
+			return CONSOLIDATE_INVOICE;
 		}
 
 		protected internal virtual Node addExtensionContent(Document doc, XPath xpath)
@@ -72,26 +72,26 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 			// For example, this builds "/sunat:SummaryDocuments/ext:UBLExtensions". The root must
 			// already contain that block as a direct child.
 			string path = new StringBuilder(String.valueOf(getMainNodeValue())).append("/ext:UBLExtensions").toString();
-			Element element = null;
+			Element extensionContent = null;
 			try
 			{
-				// If the block is absent, node is null and the appendChild below throws. The catch
+				// If the block is absent, extensionsNode is null and the appendChild below throws. The catch
 				// then logs it and the method returns null.
-				Node node = (Node)(object)xpath.evaluate(path, (object)doc, XPathConstants.NODE);
+				Node extensionsNode = (Node)xpath.evaluate(path, doc, XPathConstants.NODE);
 				// The text nodes only indent the output. Changing them alters the serialized
 				// layout but not the structure.
-				node.appendChild((Node)doc.createTextNode("\n\t\t"));
+				extensionsNode.appendChild(doc.createTextNode("\n\t\t"));
 				// createElement adds no namespace, so "ext:" is part of a plain name. It relies on
 				// the ext prefix being declared on an ancestor when the document is serialized.
-				Element element2 = doc.createElement("ext:UBLExtension");
-				element2.appendChild((Node)doc.createTextNode("\n\t\t\t"));
-				element = doc.createElement("ext:ExtensionContent");
+				Element extensionElement = doc.createElement("ext:UBLExtension");
+				extensionElement.appendChild(doc.createTextNode("\n\t\t\t"));
+				extensionContent = doc.createElement("ext:ExtensionContent");
 				// The empty ExtensionContent is the node handed back as the place to put the
 				// signature.
-				element2.appendChild((Node)element);
-				element2.appendChild((Node)doc.createTextNode("\n\t\t"));
-				node.appendChild((Node)element2);
-				node.appendChild((Node)doc.createTextNode("\n\t"));
+				extensionElement.appendChild(extensionContent);
+				extensionElement.appendChild(doc.createTextNode("\n\t\t"));
+				extensionsNode.appendChild(extensionElement);
+				extensionsNode.appendChild(doc.createTextNode("\n\t"));
 			}
 			catch (System.Exception e)
 			{
@@ -102,12 +102,11 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 				{
 					throw;
 				}
-				Exception ex2 = ex;
-				ex2.printStackTrace();
+				ex.printStackTrace();
 			}
 			// This is null whenever the lookup or the insertion failed, so callers must check it
 			// before signing.
-			return element;
+			return extensionContent;
 		}
 
 		public ConsolidateInvoiceContext()

@@ -62,7 +62,7 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 
 		public virtual string getMainNodeValue()
 		{
-			return "/sunat:Invoice";
+			return INVOICE;
 		}
 
 		protected internal virtual Node addExtensionContent(Document doc, XPath xpath)
@@ -70,22 +70,22 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 			// This yields "/sunat:Invoice/ext:UBLExtensions", which must already exist directly
 			// under the root.
 			string path = new StringBuilder(String.valueOf(getMainNodeValue())).append("/ext:UBLExtensions").toString();
-			Element element = null;
+			Element extensionContent = null;
 			try
 			{
-				// A missing block makes node null. The next line then throws, the catch logs it,
+				// A missing block makes extensionsNode null. The next line then throws, the catch logs it,
 				// and the method returns null.
-				Node node = (Node)(object)xpath.evaluate(path, (object)doc, XPathConstants.NODE);
-				node.appendChild((Node)doc.createTextNode("\n\t\t"));
+				Node extensionsNode = (Node)xpath.evaluate(path, doc, XPathConstants.NODE);
+				extensionsNode.appendChild(doc.createTextNode("\n\t\t"));
 				// The name is created without a namespace URI, so "ext" must be declared higher up
 				// for the output to be valid.
-				Element element2 = doc.createElement("ext:UBLExtension");
-				element2.appendChild((Node)doc.createTextNode("\n\t\t\t"));
-				element = doc.createElement("ext:ExtensionContent");
-				element2.appendChild((Node)element);
-				element2.appendChild((Node)doc.createTextNode("\n\t\t"));
-				node.appendChild((Node)element2);
-				node.appendChild((Node)doc.createTextNode("\n\t"));
+				Element extensionElement = doc.createElement("ext:UBLExtension");
+				extensionElement.appendChild(doc.createTextNode("\n\t\t\t"));
+				extensionContent = doc.createElement("ext:ExtensionContent");
+				extensionElement.appendChild(extensionContent);
+				extensionElement.appendChild(doc.createTextNode("\n\t\t"));
+				extensionsNode.appendChild(extensionElement);
+				extensionsNode.appendChild(doc.createTextNode("\n\t"));
 			}
 			catch (System.Exception e)
 			{
@@ -96,11 +96,10 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 				{
 					throw;
 				}
-				Exception ex2 = ex;
-				ex2.printStackTrace();
+				ex.printStackTrace();
 			}
 			// Null after any failure, otherwise the new empty ExtensionContent element.
-			return element;
+			return extensionContent;
 		}
 
 		public InvoiceContext()

@@ -43,72 +43,62 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 			})]
 			public virtual string getNamespaceURI(string prefix)
 			{
-				bool flag = java.lang.String.instancehelper_equals(prefix, (object) "qdt");
 				string result;
-				if (flag)
+				if (java.lang.String.instancehelper_equals(prefix, "qdt"))
 				{
 					result = "urn:oasis:names:specification:ubl:schema:xsd:QualifiedDatatypes-2";
 				}
 				else
 				{
-					bool flag2 = java.lang.String.instancehelper_equals(prefix, (object) "ccts");
-					if (flag2)
+					if (java.lang.String.instancehelper_equals(prefix, "ccts"))
 					{
 						result = "urn:un:unece:uncefact:documentation:2";
 					}
 					else
 					{
-						bool flag3 = java.lang.String.instancehelper_equals(prefix, (object) "ccp");
-						if (flag3)
+						if (java.lang.String.instancehelper_equals(prefix, "ccp"))
 						{
 							result = "urn:oasis:names:specification:ubl:schema:xsd:CoreComponentParameters-2";
 						}
 						else
 						{
-							bool flag4 = java.lang.String.instancehelper_equals(prefix, (object) "stat");
-							if (flag4)
+							if (java.lang.String.instancehelper_equals(prefix, "stat"))
 							{
 								result = "urn:oasis:names:specification:ubl:schema:xsd:DocumentStatusCode-1.0";
 							}
 							else
 							{
-								bool flag5 = java.lang.String.instancehelper_equals(prefix, (object) "cbc");
-								if (flag5)
+								if (java.lang.String.instancehelper_equals(prefix, "cbc"))
 								{
 									result = "urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2";
 								}
 								else
 								{
-									bool flag6 = java.lang.String.instancehelper_equals(prefix, (object) "cac");
-									if (flag6)
+									if (java.lang.String.instancehelper_equals(prefix, "cac"))
 									{
 										result = "urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2";
 									}
 									else
 									{
-										bool flag7 = java.lang.String.instancehelper_equals(prefix, (object) "udt");
-										if (flag7)
+										if (java.lang.String.instancehelper_equals(prefix, "udt"))
 										{
 											result = "urn:un:unece:uncefact:data:specification:UnqualifiedDataTypesSchemaModule:2";
 										}
 										else
 										{
-											bool flag8 = java.lang.String.instancehelper_equals(prefix, (object) "ext");
-											if (flag8)
+											if (java.lang.String.instancehelper_equals(prefix, "ext"))
 											{
 												result = "urn:oasis:names:specification:ubl:schema:xsd:CommonExtensionComponents-2";
 											}
 											else
 											{
-												bool flag9 = java.lang.String.instancehelper_equals(prefix, (object) "ds");
-												if (flag9)
+												if (java.lang.String.instancehelper_equals(prefix, "ds"))
 												{
 													result = "http://www.w3.org/2000/09/xmldsig#";
 												}
 												else
 												{
-													bool flag10 = java.lang.String.instancehelper_equals(prefix, (object) "sac");
-													if (flag10)
+													if (java.lang.String.instancehelper_equals(prefix, "sac"))
 													{
 														result = "urn:sunat:names:specification:ubl:peru:schema:xsd:SunatAggregateComponents-1";
 													}
@@ -162,38 +152,37 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 		})]
 		protected internal virtual Node addExtensionContent(Document doc, XPath xpath)
 		{
-			string text = new java.lang.StringBuilder().append(getMainNodeValue()).append("/ext:UBLExtensions").toString();
-			org.w3c.dom.Element result = null;
+			string path = new java.lang.StringBuilder().append(getMainNodeValue()).append("/ext:UBLExtensions").toString();
+			org.w3c.dom.Element extensionContent = null;
 			try
 			{
 				// If UBLExtensions is absent, evaluate returns null and the appendChild below
 				// throws; that exception is printed and null is returned.
-				org.w3c.dom.Node node = (org.w3c.dom.Node)(object)xpath.evaluate(text, (object)doc, javax.xml.xpath.XPathConstants.NODE);
+				org.w3c.dom.Node extensionsNode = (org.w3c.dom.Node)xpath.evaluate(path, doc, javax.xml.xpath.XPathConstants.NODE);
 				// Whitespace text nodes keep the indentation of the serialized XML; they become
 				// part of the signed content, so changing them changes the signed bytes.
-				node.appendChild((org.w3c.dom.Node)doc.createTextNode("\n\t\t"));
+				extensionsNode.appendChild(doc.createTextNode("\n\t\t"));
 				// createElement rather than createElementNS, so the element has no namespace URI
 				// of its own and relies on the ext prefix being declared in the serialized
 				// document.
-				org.w3c.dom.Element element = doc.createElement("ext:UBLExtension");
-				((org.w3c.dom.Node)element).appendChild((org.w3c.dom.Node)doc.createTextNode("\n\t\t\t"));
-				result = doc.createElement("ext:ExtensionContent");
-				((org.w3c.dom.Node)element).appendChild((org.w3c.dom.Node)result);
-				((org.w3c.dom.Node)element).appendChild((org.w3c.dom.Node)doc.createTextNode("\n\t\t"));
-				node.appendChild((org.w3c.dom.Node)element);
-				node.appendChild((org.w3c.dom.Node)doc.createTextNode("\n\t"));
+				org.w3c.dom.Element extensionElement = doc.createElement("ext:UBLExtension");
+				extensionElement.appendChild(doc.createTextNode("\n\t\t\t"));
+				extensionContent = doc.createElement("ext:ExtensionContent");
+				extensionElement.appendChild(extensionContent);
+				extensionElement.appendChild(doc.createTextNode("\n\t\t"));
+				extensionsNode.appendChild(extensionElement);
+				extensionsNode.appendChild(doc.createTextNode("\n\t"));
 			}
-			catch (System.Exception val)
+			catch (System.Exception e)
 			{
-				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(val, ByteCodeHelper.MapFlags.None);
+				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(e, ByteCodeHelper.MapFlags.None);
 				if (ex == null)
 				{
 					throw;
 				}
-				java.lang.Exception obj = ex;
-				java.lang.Throwable.instancehelper_printStackTrace(obj);
+				java.lang.Throwable.instancehelper_printStackTrace(ex);
             }
-			return result;
+			return extensionContent;
 		}
 
 		[LineNumberTable((ushort)46)]

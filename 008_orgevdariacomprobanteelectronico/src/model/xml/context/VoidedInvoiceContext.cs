@@ -63,7 +63,7 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 
 		public virtual string getMainNodeValue()
 		{
-			return "/sunat:VoidedDocuments";
+			return VOIDED_INVOICE;
 		}
 
 		protected internal virtual Node addExtensionContent(Document doc, XPath xpath)
@@ -71,22 +71,22 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 			// For example, this gives "/sunat:VoidedDocuments/ext:UBLExtensions". The block must
 			// be a direct child of the root.
 			string path = new StringBuilder(String.valueOf(getMainNodeValue())).append("/ext:UBLExtensions").toString();
-			Element element = null;
+			Element extensionContent = null;
 			try
 			{
 				// Without the block this is null. The following append throws and the method ends
 				// up returning null.
-				Node node = (Node)(object)xpath.evaluate(path, (object)doc, XPathConstants.NODE);
-				node.appendChild((Node)doc.createTextNode("\n\t\t"));
+				Node extensionsNode = (Node)xpath.evaluate(path, doc, XPathConstants.NODE);
+				extensionsNode.appendChild(doc.createTextNode("\n\t\t"));
 				// The element is created by plain name, so the "ext" prefix depends on a
 				// declaration already present in the document.
-				Element element2 = doc.createElement("ext:UBLExtension");
-				element2.appendChild((Node)doc.createTextNode("\n\t\t\t"));
-				element = doc.createElement("ext:ExtensionContent");
-				element2.appendChild((Node)element);
-				element2.appendChild((Node)doc.createTextNode("\n\t\t"));
-				node.appendChild((Node)element2);
-				node.appendChild((Node)doc.createTextNode("\n\t"));
+				Element extensionElement = doc.createElement("ext:UBLExtension");
+				extensionElement.appendChild(doc.createTextNode("\n\t\t\t"));
+				extensionContent = doc.createElement("ext:ExtensionContent");
+				extensionElement.appendChild(extensionContent);
+				extensionElement.appendChild(doc.createTextNode("\n\t\t"));
+				extensionsNode.appendChild(extensionElement);
+				extensionsNode.appendChild(doc.createTextNode("\n\t"));
 			}
 			catch (System.Exception e)
 			{
@@ -97,11 +97,10 @@ namespace org.evdaria.comprobanteelectronico.model.xml.context
 				{
 					throw;
 				}
-				Exception ex2 = ex;
-				ex2.printStackTrace();
+				ex.printStackTrace();
 			}
 			// Callers get null on failure and must check before signing.
-			return element;
+			return extensionContent;
 		}
 
 		public VoidedInvoiceContext()

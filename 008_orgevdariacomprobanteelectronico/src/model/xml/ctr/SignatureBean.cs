@@ -72,7 +72,7 @@ namespace org.evdaria.comprobanteelectronico.model.xml.ctr
 			FileInputStream origen = new FileInputStream(rutaOrigen);
 			Document doc = docBuilderFactory.newDocumentBuilder().parse(origen);
 			origen.close();
-			string rootElementName = ((Node)doc.getDocumentElement()).getNodeName();
+			string rootElementName = doc.getDocumentElement().getNodeName();
 			if (rootElementName == null)
 			{
 				throw new RuntimeException("No se encontro el elemento raiz del documento xml.");
@@ -132,10 +132,10 @@ namespace org.evdaria.comprobanteelectronico.model.xml.ctr
 			string uri = (string)xpath.evaluate(new StringBuilder(mainNode).append("/cac:Signature/cac:DigitalSignatureAttachment/cac:ExternalReference/cbc:URI").toString(), doc, XPathConstants.STRING);
 			if (uri == null || String.instancehelper_equals(String.instancehelper_trim(uri), ""))
 			{
-				throw new RuntimeException(new StringBuilder("No se pudo encontrar el elemento: ").append(((Node)doc.getDocumentElement()).getNodeName()).append("/cac:Signature/cac:DigitalSignatureAttachment/cac:ExternalReference/cbc:URI").toString());
+				throw new RuntimeException(new StringBuilder("No se pudo encontrar el elemento: ").append(doc.getDocumentElement().getNodeName()).append("/cac:Signature/cac:DigitalSignatureAttachment/cac:ExternalReference/cbc:URI").toString());
 			}
 
-			DOMSignContext dsc = new DOMSignContext((Key)pkEntry.getPrivateKey(), doc.getDocumentElement());
+			DOMSignContext dsc = new DOMSignContext(pkEntry.getPrivateKey(), doc.getDocumentElement());
 			if (extensions != null)
 			{
 				dsc.setParent(extensions);
