@@ -39,9 +39,9 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 			{
 				nZipCompresser.compress();
 			}
-			catch (System.Exception val)
+			catch (System.Exception e)
 			{
-				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(val, ByteCodeHelper.MapFlags.None);
+				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(e, ByteCodeHelper.MapFlags.None);
 				if (ex == null)
 				{
 					throw;
@@ -64,36 +64,27 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 		})]
 		private void CompressDir(java.io.File file, java.util.zip.ZipOutputStream outStream)
 		{
-			java.lang.System.@out.println((object) file);
-			bool flag = file.isDirectory();
-			if (flag)
+			java.lang.System.@out.println(file);
+			if (file.isDirectory())
 			{
 				java.io.File[] listFiles = file.listFiles();
 				// Each child is tested for both directory and file, so an entry that is neither is
 				// skipped silently.
 				for (int i = 0; i < listFiles.Length; i++)
 				{
-					bool flag2 = listFiles[i].isDirectory();
-					if (flag2)
+					if (listFiles[i].isDirectory())
 					{
-						java.io.PrintStream @out = java.lang.System.@out;
-						string str = "calling CompressOneDir with : ";
-						string path = listFiles[i].getPath();
-						@out.println(str + path);
+						java.lang.System.@out.println("calling CompressOneDir with : " + listFiles[i].getPath());
 						CompressDir(listFiles[i], outStream);
 					}
-					bool flag3 = listFiles[i].isFile();
-					if (flag3)
+					if (listFiles[i].isFile())
 					{
-						java.io.PrintStream out2 = java.lang.System.@out;
-						string str = "adding file : ";
-						string path = listFiles[i].getPath();
-						out2.println(str + path);
+						java.lang.System.@out.println("adding file : " + listFiles[i].getPath());
 						addOneFile(listFiles[i], outStream);
 					}
 				}
 			}
-			java.lang.System.@out.println("exiting:" + java.lang.String.valueOf((object) file));
+			java.lang.System.@out.println("exiting:" + java.lang.String.valueOf(file));
 		}
 
 		/// <summary>
@@ -108,34 +99,25 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 		})]
 		private void CompressDir(java.io.File file, java.util.zip.ZipOutputStream outStream, bool tope)
 		{
-			java.lang.System.@out.println((object) file);
-			bool flag = file.isDirectory();
-			if (flag)
+			java.lang.System.@out.println(file);
+			if (file.isDirectory())
 			{
 				java.io.File[] listFiles = file.listFiles();
 				for (int i = 0; i < listFiles.Length; i++)
 				{
-					bool flag2 = listFiles[i].isDirectory();
-					if (flag2)
+					if (listFiles[i].isDirectory())
 					{
-						java.io.PrintStream @out = java.lang.System.@out;
-						string str = "calling CompressOneDir with : ";
-						string path = listFiles[i].getPath();
-						@out.println(str + path);
+						java.lang.System.@out.println("calling CompressOneDir with : " + listFiles[i].getPath());
 						CompressDir(listFiles[i], outStream);
 					}
-					bool flag3 = listFiles[i].isFile();
-					if (flag3)
+					if (listFiles[i].isFile())
 					{
-						java.io.PrintStream out2 = java.lang.System.@out;
-						string str = "adding file : ";
-						string path = listFiles[i].getPath();
-						out2.println(str + path);
+						java.lang.System.@out.println("adding file : " + listFiles[i].getPath());
 						addOneFile(listFiles[i], outStream);
 					}
 				}
 			}
-			java.lang.System.@out.println("exiting:" + java.lang.String.valueOf((object) file));
+			java.lang.System.@out.println("exiting:" + java.lang.String.valueOf(file));
 		}
 
 		[Throws(new string[]
@@ -152,7 +134,7 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 			try
 			{
 				java.io.FileOutputStream fileOutputStream = new java.io.FileOutputStream(m_OutputFileName);
-				java.util.zip.ZipOutputStream outStream = new java.util.zip.ZipOutputStream((java.io.OutputStream)fileOutputStream);
+				java.util.zip.ZipOutputStream outStream = new java.util.zip.ZipOutputStream(fileOutputStream);
 				// Must be set before the walk, because addOneFile strips this prefix from every
 				// file path to form entry names.
 				m_basePath = m_dir.getPath();
@@ -162,13 +144,12 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 				outStream.setMethod(8);
 				outStream.close();
 			}
-			catch (System.Exception val)
+			catch (System.Exception e)
 			{
-				java.lang.Exception val2 = ByteCodeHelper.MapException<java.lang.Exception>(val, ByteCodeHelper.MapFlags.None);
-				if (val2 != null)
+				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(e, ByteCodeHelper.MapFlags.None);
+				if (ex != null)
 				{
-					java.lang.Exception ex = val2;
-					throw new java.lang.Exception("Something wrong in compresser: " + java.lang.String.valueOf((object) ex));
+					throw new java.lang.Exception("Something wrong in compresser: " + java.lang.String.valueOf(ex));
 				}
 
                 throw;
@@ -192,67 +173,65 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 			// Entry name is the path after the base path plus one separator, e.g. base "D:\css"
 			// and file "D:\css\a\b.txt" give "a\b.txt". The separator is kept as the platform
 			// writes it.
-			java.util.zip.ZipEntry value = new java.util.zip.ZipEntry(java.lang.String.instancehelper_substring(file.getPath(), java.lang.String.instancehelper_length(m_basePath) + 1));
+			java.util.zip.ZipEntry entrada = new java.util.zip.ZipEntry(java.lang.String.instancehelper_substring(file.getPath(), java.lang.String.instancehelper_length(m_basePath) + 1));
 			java.util.zip.CRC32 crc = new java.util.zip.CRC32();
-			byte[] b = new byte[1024];
+			byte[] buffer = new byte[1024];
 			try
 			{
 				java.io.FileInputStream fileInputStream = new java.io.FileInputStream(file);
-				int num;
+				int bytesLeidos;
 				while (true)
 				{
-					num = fileInputStream.read(b);
-					if (num <= -1)
+					bytesLeidos = fileInputStream.read(buffer);
+					if (bytesLeidos <= -1)
 					{
 						break;
 					}
-					crc.update(b, 0, num);
+					crc.update(buffer, 0, bytesLeidos);
 				}
 				fileInputStream.close();
 			}
-			catch (System.Exception val)
+			catch (System.Exception e)
 			{
-				java.lang.Exception val2 = ByteCodeHelper.MapException<java.lang.Exception>(val, ByteCodeHelper.MapFlags.None);
-				if (val2 == null)
+				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(e, ByteCodeHelper.MapFlags.None);
+				if (ex == null)
 				{
 					throw;
 				}
-				java.lang.Exception ex = val2;
 				java.lang.System.@out.println("Error in computing CRC:");
 				java.lang.Throwable.instancehelper_printStackTrace(ex);
 			}
 			// If the CRC pass failed part way, the stored CRC no longer matches the data written
 			// later, and readers reject the entry.
-			value.setSize(file.length());
-			value.setTime(file.lastModified());
-			value.setCrc(crc.getValue());
+			entrada.setSize(file.length());
+			entrada.setTime(file.lastModified());
+			entrada.setCrc(crc.getValue());
 			try
 			{
-				outStream.putNextEntry(value);
+				outStream.putNextEntry(entrada);
 				java.io.FileInputStream fileInputStream = new java.io.FileInputStream(file);
-				int num;
+				int bytesLeidos;
 				while (true)
 				{
-					num = fileInputStream.read(b);
-					if (num <= -1)
+					bytesLeidos = fileInputStream.read(buffer);
+					if (bytesLeidos <= -1)
 					{
 						break;
 					}
-					outStream.write(b, 0, num);
+					outStream.write(buffer, 0, bytesLeidos);
 				}
 				fileInputStream.close();
 				outStream.closeEntry();
 			}
-			catch (System.Exception val3)
+			catch (System.Exception e)
 			{
-				java.lang.Exception val4 = ByteCodeHelper.MapException<java.lang.Exception>(val3, ByteCodeHelper.MapFlags.None);
-				if (val4 == null)
+				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(e, ByteCodeHelper.MapFlags.None);
+				if (ex == null)
 				{
 					throw;
 				}
-				java.lang.Exception ex2 = val4;
 				java.lang.System.@out.println("Error in writing data:");
-				java.lang.Throwable.instancehelper_printStackTrace(ex2);
+				java.lang.Throwable.instancehelper_printStackTrace(ex);
             }
 		}
 
@@ -272,44 +251,40 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 			try
 			{
 				java.io.FileInputStream fileInputStream = new java.io.FileInputStream(rutaOrigen);
-				java.util.zip.ZipInputStream zipInputStream = new java.util.zip.ZipInputStream((java.io.InputStream)new java.io.BufferedInputStream((java.io.InputStream)fileInputStream));
+				java.util.zip.ZipInputStream zipInputStream = new java.util.zip.ZipInputStream(new java.io.BufferedInputStream(fileInputStream));
 				java.util.zip.ZipEntry nextEntry;
 				while ((nextEntry = zipInputStream.getNextEntry()) != null)
 				{
-					java.io.PrintStream @out = java.lang.System.@out;
-					string str = "Extracting: ";
-					string str2 = java.lang.String.valueOf((object) nextEntry);
-					@out.println(str + str2);
-					byte[] array = new byte[BUFFER];
+					java.lang.System.@out.println("Extracting: " + java.lang.String.valueOf(nextEntry));
+					byte[] buffer = new byte[BUFFER];
 					string entryName = nextEntry.getName();
 					// Takes whichever separator comes last, '/' or '\\', so both styles are
 					// flattened; with neither, -1 + 1 keeps the whole name.
-					int num = java.lang.Math.max(java.lang.String.instancehelper_lastIndexOf(entryName, "/"), java.lang.String.instancehelper_lastIndexOf(entryName, "\\"));
-					string text = java.lang.String.instancehelper_substring(entryName, num + 1);
+					int ultimoSeparador = java.lang.Math.max(java.lang.String.instancehelper_lastIndexOf(entryName, "/"), java.lang.String.instancehelper_lastIndexOf(entryName, "\\"));
+					string nombreArchivo = java.lang.String.instancehelper_substring(entryName, ultimoSeparador + 1);
 					// rutaDestino is joined by plain concatenation, so it must end with a
 					// separator. A directory entry ends in a separator, yields an empty name here,
 					// and opening it fails.
-					java.io.FileOutputStream fileOutputStream = new java.io.FileOutputStream(java.lang.String.valueOf((object) rutaDestino) + text);
-					java.io.BufferedOutputStream bufferedOutputStream = new java.io.BufferedOutputStream((java.io.OutputStream)fileOutputStream, BUFFER);
-					int b;
-					while ((b = zipInputStream.read(array, 0, BUFFER)) != -1)
+					java.io.FileOutputStream fileOutputStream = new java.io.FileOutputStream(java.lang.String.valueOf(rutaDestino) + nombreArchivo);
+					java.io.BufferedOutputStream bufferedOutputStream = new java.io.BufferedOutputStream(fileOutputStream, BUFFER);
+					int bytesLeidos;
+					while ((bytesLeidos = zipInputStream.read(buffer, 0, BUFFER)) != -1)
 					{
-						bufferedOutputStream.write(array, 0, b);
+						bufferedOutputStream.write(buffer, 0, bytesLeidos);
 					}
 					bufferedOutputStream.flush();
-					((java.io.FilterOutputStream)bufferedOutputStream).close();
+					bufferedOutputStream.close();
 				}
 				zipInputStream.close();
 			}
-			catch (System.Exception val)
+			catch (System.Exception e)
 			{
-				java.lang.Exception val2 = ByteCodeHelper.MapException<java.lang.Exception>(val, ByteCodeHelper.MapFlags.None);
-				if (val2 == null)
+				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(e, ByteCodeHelper.MapFlags.None);
+				if (ex == null)
 				{
 					throw;
 				}
-				java.lang.Exception obj = val2;
-				java.lang.Throwable.instancehelper_printStackTrace(obj);
+				java.lang.Throwable.instancehelper_printStackTrace(ex);
             }
 		}
 
@@ -350,25 +325,25 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 			java.io.FileInputStream fileInputStream = null;
 			java.io.FileOutputStream fileOutputStream = null;
 			java.util.zip.ZipOutputStream zipOutputStream = null;
-			byte[] array = new byte[BUFFER];
+			byte[] buffer = new byte[BUFFER];
 			try
 			{
-				fileInputStream = new java.io.FileInputStream(java.lang.String.valueOf((object) pPathFile) + java.io.File.separator + pFile);
+				fileInputStream = new java.io.FileInputStream(java.lang.String.valueOf(pPathFile) + java.io.File.separator + pFile);
 				fileOutputStream = new java.io.FileOutputStream(pZipFile);
-				zipOutputStream = new java.util.zip.ZipOutputStream((java.io.OutputStream)fileOutputStream);
-				java.util.zip.ZipEntry value = new java.util.zip.ZipEntry(pFile);
-				zipOutputStream.putNextEntry(value);
-				int num;
-				while ((num = fileInputStream.read(array, 0, BUFFER)) != -1)
+				zipOutputStream = new java.util.zip.ZipOutputStream(fileOutputStream);
+				java.util.zip.ZipEntry entrada = new java.util.zip.ZipEntry(pFile);
+				zipOutputStream.putNextEntry(entrada);
+				int bytesLeidos;
+				while ((bytesLeidos = fileInputStream.read(buffer, 0, BUFFER)) != -1)
 				{
-					zipOutputStream.write(array, 0, num);
+					zipOutputStream.write(buffer, 0, bytesLeidos);
 				}
-				((java.io.FilterOutputStream)zipOutputStream).flush();
+				zipOutputStream.flush();
 				return true;
 			}
-			catch (System.Exception val)
+			catch (System.Exception e)
 			{
-				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(val, ByteCodeHelper.MapFlags.None);
+				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(e, ByteCodeHelper.MapFlags.None);
 				if (ex == null)
 				{
 					throw;
@@ -418,25 +393,25 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 			try
 			{
 				fileInputStream = new java.io.FileInputStream(pZipFile);
-				zipInputStream = new java.util.zip.ZipInputStream((java.io.InputStream)new java.io.BufferedInputStream((java.io.InputStream)fileInputStream));
+				zipInputStream = new java.util.zip.ZipInputStream(new java.io.BufferedInputStream(fileInputStream));
 				if (zipInputStream.getNextEntry() == null)
 				{
 					return false;
 				}
-				byte[] array = new byte[BUFFER];
+				byte[] buffer = new byte[BUFFER];
 				fileOutputStream = new java.io.FileOutputStream(pFile);
-				bufferedOutputStream = new java.io.BufferedOutputStream((java.io.OutputStream)fileOutputStream, BUFFER);
-				int num;
-				while ((num = zipInputStream.read(array, 0, BUFFER)) != -1)
+				bufferedOutputStream = new java.io.BufferedOutputStream(fileOutputStream, BUFFER);
+				int bytesLeidos;
+				while ((bytesLeidos = zipInputStream.read(buffer, 0, BUFFER)) != -1)
 				{
-					bufferedOutputStream.write(array, 0, num);
+					bufferedOutputStream.write(buffer, 0, bytesLeidos);
 				}
 				bufferedOutputStream.flush();
 				return true;
 			}
-			catch (System.Exception val)
+			catch (System.Exception e)
 			{
-				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(val, ByteCodeHelper.MapFlags.Unused);
+				java.lang.Exception ex = ByteCodeHelper.MapException<java.lang.Exception>(e, ByteCodeHelper.MapFlags.Unused);
 				if (ex == null)
 				{
 					throw;
@@ -449,7 +424,7 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 				// bytes are written out first.
 				if (bufferedOutputStream != null)
 				{
-					((java.io.FilterOutputStream)bufferedOutputStream).close();
+					bufferedOutputStream.close();
 				}
 				if (zipInputStream != null)
 				{

@@ -169,10 +169,10 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 				FileInputStream fileInputStream = new FileInputStream(archivo.getAbsolutePath());
 				// available() is used as the file size and a single read fills the buffer; no loop
 				// checks that every byte arrived.
-				byte[] array = new byte[fileInputStream.available()];
-				fileInputStream.read(array);
+				byte[] contenido = new byte[fileInputStream.available()];
+				fileInputStream.read(contenido);
 				fileInputStream.close();
-				return array;
+				return contenido;
 			}
 			catch (System.Exception ex)
 			{
@@ -248,17 +248,17 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 		public virtual string DescomprimirZIP(string strRutaArchivoOrigen, string strRutaDestino)
 		{
 			java.lang.System.@out.println("[Utilitarios.java:DescomprimirZIP] : Inicio de descomprimir archivo ZIP");
-			string text = null;
+			string ultimoArchivo = null;
 			// Takes the text after the last dot as the extension; with no dot, lastIndexOf gives
 			// -1 and the whole path becomes the extension.
-			string text2 = java.lang.String.instancehelper_substring(strRutaArchivoOrigen, java.lang.String.instancehelper_lastIndexOf(strRutaArchivoOrigen, ".") + 1, java.lang.String.instancehelper_length(strRutaArchivoOrigen));
+			string extension = java.lang.String.instancehelper_substring(strRutaArchivoOrigen, java.lang.String.instancehelper_lastIndexOf(strRutaArchivoOrigen, ".") + 1, java.lang.String.instancehelper_length(strRutaArchivoOrigen));
 			// Assumes a non-empty destination; an empty string makes substring start at -1 and
 			// throw before the try block.
 			if (!java.lang.String.instancehelper_equals(java.lang.String.instancehelper_substring(strRutaDestino, java.lang.String.instancehelper_length(strRutaDestino) - 1, java.lang.String.instancehelper_length(strRutaDestino)), "\\"))
 			{
 				strRutaDestino = new StringBuilder().append(strRutaDestino).append("\\").toString();
 			}
-			if (java.lang.String.instancehelper_equals(java.lang.String.instancehelper_toLowerCase(text2), "zip"))
+			if (java.lang.String.instancehelper_equals(java.lang.String.instancehelper_toLowerCase(extension), "zip"))
 			{
 				try
 				{
@@ -276,9 +276,9 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 					{
 						// Only the path of the last entry survives, so the return value names the
 						// last file written, or null for an archive with no entries.
-						text = new StringBuilder().append(strRutaDestino).append(nextEntry.toString()).toString();
-						java.lang.System.@out.println(new StringBuilder().append("[Utilitarios.java:DescomprimirZIP] : Archivo Descomprimido : ").append(text).toString());
-						byte[] array = new byte[2048];
+						ultimoArchivo = new StringBuilder().append(strRutaDestino).append(nextEntry.toString()).toString();
+						java.lang.System.@out.println(new StringBuilder().append("[Utilitarios.java:DescomprimirZIP] : Archivo Descomprimido : ").append(ultimoArchivo).toString());
+						byte[] buffer = new byte[2048];
 						File archivoDestino = new File(new StringBuilder().append(strRutaDestino).append(nextEntry.getName()).toString());
 						// Compares canonical paths so an entry name with ".." or an absolute path
 						// that resolves outside the destination stops the whole unpack.
@@ -300,12 +300,12 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 						}
 						FileOutputStream fileOutputStream = new FileOutputStream(archivoDestino);
 						BufferedOutputStream bufferedOutputStream = new BufferedOutputStream(fileOutputStream, 2048);
-						int num;
+						int bytesLeidos;
 						// Copies in 2048-byte chunks; read returns -1 at the end of the current
 						// entry, not at the end of the archive.
-						while ((num = zipInputStream.read(array, 0, 2048)) != -1)
+						while ((bytesLeidos = zipInputStream.read(buffer, 0, 2048)) != -1)
 						{
-							bufferedOutputStream.write(array, 0, num);
+							bufferedOutputStream.write(buffer, 0, bytesLeidos);
 						}
 						bufferedOutputStream.flush();
 						bufferedOutputStream.close();
@@ -326,7 +326,7 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 					return null;
 				}
 				java.lang.System.@out.println("[Utilitarios.java:DescomprimirZIP] : Fin de descomprimir archivo ZIP");
-				return text;
+				return ultimoArchivo;
 			}
 			java.lang.System.@out.println("[Utilitarios.java:DescomprimirZIP] : Fin de descomprimir archivo ZIP");
 			return null;
@@ -379,10 +379,10 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.util
 			try
 			{
 				FileInputStream fileInputStream = new FileInputStream(strPath);
-				byte[] array = new byte[fileInputStream.available()];
-				fileInputStream.read(array);
+				byte[] contenido = new byte[fileInputStream.available()];
+				fileInputStream.read(contenido);
 				fileInputStream.close();
-				return array;
+				return contenido;
 			}
 			catch (System.Exception ex)
 			{
