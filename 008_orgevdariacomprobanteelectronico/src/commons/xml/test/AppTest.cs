@@ -18,11 +18,11 @@ namespace org.evdaria.comprobanteelectronico.commons.xml.test {
         public static void main(string[] args) {
             // Absolute Windows path; the file must already exist on this machine.
             string filenameOrigen = @"C:\archivosFirmados\20000000001-03-B002-3863.xml";
-            SignatureBean dlli = new SignatureBean();
+            SignatureBean firmador = new SignatureBean();
             string destino = @"C:\archivosFirmados\finales\20000000001-03-B002-3863-evdaria3.xml";
             // Argument order matters: source path, destination path, keystore path, certificate
             // alias, keystore password, key password.
-            dlli.executeDllLog(filenameOrigen, destino, @"C:\archivosFirmados\firmas\firma_EVDARIA\almacen.jks", "YOUR_CERTIFICATE_ID", "YOUR_KEYSTORE_PASSWORD", "YOUR_KEY_PASSWORD");
+            firmador.executeDllLog(filenameOrigen, destino, @"C:\archivosFirmados\firmas\firma_EVDARIA\almacen.jks", "YOUR_CERTIFICATE_ID", "YOUR_KEYSTORE_PASSWORD", "YOUR_KEY_PASSWORD");
         }
     }
 }
