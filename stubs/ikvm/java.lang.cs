@@ -110,12 +110,6 @@ namespace java.lang
 			return this;
 		}
 
-		public StringBuilder append(object obj)
-		{
-			sb.Append(String.valueOf(obj));
-			return this;
-		}
-
 		public override string toString()
 		{
 			return sb.ToString();

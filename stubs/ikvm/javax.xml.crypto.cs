@@ -153,7 +153,7 @@ namespace javax.xml.crypto.dsig
 
 	public class XMLSignature : java.lang.Object
 	{
-		private const string XMLNS = "http://www.w3.org/2000/09/xmldsig#";
+		private const string DsigNamespace = "http://www.w3.org/2000/09/xmldsig#";
 
 		private readonly SignedInfo signedInfo;
 		private readonly javax.xml.crypto.dsig.keyinfo.KeyInfo keyInfo;
@@ -210,33 +210,33 @@ namespace javax.xml.crypto.dsig
 			signedXml.ComputeSignature();
 
 			System.Xml.XmlElement signature = (System.Xml.XmlElement)document.ImportNode(signedXml.GetXml(), true);
-			string prefix = context.getNamespacePrefix(XMLNS, null) ?? "";
+			string prefix = context.getNamespacePrefix(DsigNamespace, null) ?? "";
 			foreach (System.Xml.XmlNode node in signature.SelectNodes("descendant-or-self::*"))
 			{
-				if (node.NamespaceURI == XMLNS)
+				if (node.NamespaceURI == DsigNamespace)
 				{
 					node.Prefix = prefix;
 				}
 			}
 			string declaration = prefix.Length == 0 ? "xmlns" : "xmlns:" + prefix;
-			if (parent.GetNamespaceOfPrefix(prefix) != XMLNS)
+			if (parent.GetNamespaceOfPrefix(prefix) != DsigNamespace)
 			{
-				signature.SetAttribute(declaration, XMLNS);
+				signature.SetAttribute(declaration, DsigNamespace);
 			}
 			parent.AppendChild(signature);
 
-			System.Xml.XmlElement signedInfoElement = (System.Xml.XmlElement)signature.GetElementsByTagName("SignedInfo", XMLNS)[0];
+			System.Xml.XmlElement signedInfoElement = (System.Xml.XmlElement)signature.GetElementsByTagName("SignedInfo", DsigNamespace)[0];
 			System.Xml.XmlDocument canonical = new System.Xml.XmlDocument();
 			canonical.PreserveWhitespace = true;
-			System.Xml.XmlElement apex = (System.Xml.XmlElement)canonical.AppendChild(canonical.ImportNode(signedInfoElement, true));
+			System.Xml.XmlElement signedInfoCopy = (System.Xml.XmlElement)canonical.AppendChild(canonical.ImportNode(signedInfoElement, true));
 			for (System.Xml.XmlNode ancestor = signedInfoElement.ParentNode; ancestor is System.Xml.XmlElement; ancestor = ancestor.ParentNode)
 			{
 				foreach (System.Xml.XmlAttribute attribute in ancestor.Attributes)
 				{
 					bool inherited = attribute.Name == "xmlns" || attribute.Prefix == "xmlns" || attribute.Prefix == "xml";
-					if (inherited && !apex.HasAttribute(attribute.Name))
+					if (inherited && !signedInfoCopy.HasAttribute(attribute.Name))
 					{
-						apex.SetAttributeNode((System.Xml.XmlAttribute)canonical.ImportNode(attribute, true));
+						signedInfoCopy.SetAttributeNode((System.Xml.XmlAttribute)canonical.ImportNode(attribute, true));
 					}
 				}
 			}
@@ -246,7 +246,7 @@ namespace javax.xml.crypto.dsig
 			System.Security.Cryptography.HashAlgorithm hash = description.CreateDigest();
 			hash.ComputeHash((System.IO.Stream)c14n.GetOutput(typeof(System.IO.Stream)));
 			byte[] value = description.CreateFormatter(key).CreateSignature(hash);
-			signature.GetElementsByTagName("SignatureValue", XMLNS)[0].InnerText = System.Convert.ToBase64String(value);
+			signature.GetElementsByTagName("SignatureValue", DsigNamespace)[0].InnerText = System.Convert.ToBase64String(value);
 		}
 	}
 }
