@@ -297,7 +297,7 @@ Public Class LNComprobante
             ' Expects at least one row. A first column greater than 0 marks the invoice as not
             ' valid, and the second column holds the reason.
             If CInt(oDataTable.Rows(0)(0).ToString) > 0 Then
-                CadenaError = CStr(oDataTable.Rows(0)(1).ToString)
+                CadenaError = oDataTable.Rows(0)(1).ToString
                 Return False
             End If
         Else

@@ -74,13 +74,13 @@ Public Class LNCorreoReenvio
             End If
 
             'Validar Autenticidad
-            Dim rucEmisor As String = ""
+            Dim mensajeCliente As String = ""
             ' On failure the returned description is whatever EstaAutenticado put in
-            ' rucEmisor. The message in mensaje goes only to the log.
-            If Not LNModuloGeneral.EstaAutenticado(enEntradaReenvio.RucEmisor, enEntradaReenvio, mensaje, rucEmisor) Then
+            ' mensajeCliente. The message in mensaje goes only to the log.
+            If Not LNModuloGeneral.EstaAutenticado(enEntradaReenvio.RucEmisor, enEntradaReenvio, mensaje, mensajeCliente) Then
                 log.Error(mensaje)
                 log.Info("Proceso terminado.")
-                Return New ENSalidaReenvio(99, rucEmisor)
+                Return New ENSalidaReenvio(99, mensajeCliente)
             End If
 
             'Validar existencias

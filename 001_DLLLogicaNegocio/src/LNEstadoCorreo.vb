@@ -70,14 +70,14 @@ Public Class LNEstadoCorreo
                 Return New ENRespuestaEstadoCorreo(99, msgErrorTemp)
             End If
 
-            Dim vNombreSistema As String = ""
+            Dim mensajeCliente As String = ""
 
-            ' On failure the response message is vNombreSistema as set by EstaAutenticado;
+            ' On failure the response message is mensajeCliente as set by EstaAutenticado;
             ' msgErrorTemp goes only to the log.
-            If Not LNModuloGeneral.EstaAutenticado(enConsultaEstadoCorreo.Ruc, enConsultaEstadoCorreo, msgErrorTemp, vNombreSistema) Then
+            If Not LNModuloGeneral.EstaAutenticado(enConsultaEstadoCorreo.Ruc, enConsultaEstadoCorreo, msgErrorTemp, mensajeCliente) Then
                 log.Error(msgErrorTemp)
                 log.Info("Proceso terminado.")
-                Return New ENRespuestaEstadoCorreo(99, vNombreSistema)
+                Return New ENRespuestaEstadoCorreo(99, mensajeCliente)
             End If
 
             ' Each validator returns Nothing when all its rules pass. Presence runs before format
@@ -149,12 +149,12 @@ Public Class LNEstadoCorreo
                 Return New ENRespuestaEstadoCorreoComprobante(99, msgErrorTemp)
             End If
 
-            Dim vNombreSistema As String = ""
+            Dim mensajeCliente As String = ""
 
-            If Not LNModuloGeneral.EstaAutenticado(enConsultaEstadoCorreo.Ruc, enConsultaEstadoCorreo, msgErrorTemp, vNombreSistema) Then
+            If Not LNModuloGeneral.EstaAutenticado(enConsultaEstadoCorreo.Ruc, enConsultaEstadoCorreo, msgErrorTemp, mensajeCliente) Then
                 log.Error(msgErrorTemp)
                 log.Info("Proceso terminado.")
-                Return New ENRespuestaEstadoCorreoComprobante(99, vNombreSistema)
+                Return New ENRespuestaEstadoCorreoComprobante(99, mensajeCliente)
             End If
 
             oENRespuestaEstadoCorreo = Me.ValidarExistencias(enConsultaEstadoCorreo)
@@ -218,11 +218,11 @@ Public Class LNEstadoCorreo
                 Return New ENRespuestaConfirmaEstadoCorreo(99, msgErrorTemp)
             End If
 
-            Dim vNombreSistema As String = ""
+            Dim mensajeCliente As String = ""
 
-            If Not LNModuloGeneral.EstaAutenticado(enConfirmaEstadoCorreo.Ruc, enConfirmaEstadoCorreo, msgErrorTemp, vNombreSistema) Then
+            If Not LNModuloGeneral.EstaAutenticado(enConfirmaEstadoCorreo.Ruc, enConfirmaEstadoCorreo, msgErrorTemp, mensajeCliente) Then
                 log.Error(msgErrorTemp)
-                Return New ENRespuestaConfirmaEstadoCorreo(99, vNombreSistema)
+                Return New ENRespuestaConfirmaEstadoCorreo(99, mensajeCliente)
             End If
 
             oENRespuestaConfirmaEstadoCorreo = Me.ValidarExistencias(enConfirmaEstadoCorreo)

@@ -4,10 +4,10 @@ Imports Libreria.XML.Facturacion
 Imports DLL_AccesoDatos.ENxmlFact
 Public Class LNNumeradosNoEmitidosCab
 
-    Dim ADMetodosADO As New ADNumeradosNoEmitidosCab
+    Dim oADNumeradosNoEmitidosCab As New ADNumeradosNoEmitidosCab
 
     Private Function ValidarPuntoVentaBD(parametrosPuntoVenta As ENPuntoVentaConfiguracion, rucEmisor As String) As String
-        Return ADMetodosADO.ValidarPuntoVenta(parametrosPuntoVenta, rucEmisor)
+        Return oADNumeradosNoEmitidosCab.ValidarPuntoVenta(parametrosPuntoVenta, rucEmisor)
     End Function
 
     ''' <summary>
@@ -62,7 +62,7 @@ Public Class LNNumeradosNoEmitidosCab
         Return listErrores
     End Function
     Public Function RegistrarControlAnulacion(nne As ENNumeradosNoEmitidosCab, tipoIntegracion As String, idCliente As Integer) As DataSet
-        Return ADMetodosADO.RegistrarControlAnulacion(nne, tipoIntegracion, idCliente)
+        Return oADNumeradosNoEmitidosCab.RegistrarControlAnulacion(nne, tipoIntegracion, idCliente)
     End Function
 
 End Class

@@ -334,19 +334,19 @@ Public Class LnConsultaEstadoComprobante
 
             'Verifica que el OSE esté activado
             Dim lnMaestroActivo As New LNMaestroActivo
-            Dim enMaestrosA26 As New ENMaestrosActivos
-            If Not lnMaestroActivo.MaestrosActivados(enConsultaIndividualEstado.Ruc, enMaestrosA26, MensajeError) Then
+            Dim oENMaestrosActivos As New ENMaestrosActivos
+            If Not lnMaestroActivo.MaestrosActivados(enConsultaIndividualEstado.Ruc, oENMaestrosActivos, MensajeError) Then
                 log.Error(MensajeError)
                 Return (New ENRespuestaDetalleEstadoComprobante(99, MensajeError))
             End If
             'Termina: Verifica que el OSE esté activado
 
             'Verifica que el usuario esté autenticado'
-            Dim usuario As String = ""
-            If Not LNModuloGeneral.EstaAutenticado(enConsultaIndividualEstado.Ruc, enConsultaIndividualEstado, MensajeError, usuario) Then
+            Dim mensajeCliente As String = ""
+            If Not LNModuloGeneral.EstaAutenticado(enConsultaIndividualEstado.Ruc, enConsultaIndividualEstado, MensajeError, mensajeCliente) Then
                 log.Error(MensajeError)
                 log.Info("Proceso terminado.")
-                Return (New ENRespuestaDetalleEstadoComprobante(99, usuario))
+                Return (New ENRespuestaDetalleEstadoComprobante(99, mensajeCliente))
             End If
             'Termina: Verifica que el usuario esté autenticado'
 

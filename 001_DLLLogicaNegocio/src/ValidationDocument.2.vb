@@ -1,6 +1,5 @@
 Imports DLL_EntidadNegocio
 Imports System.Xml.Serialization
-Imports DLL_AccesoDatos.ClassDB
 Imports System.Data.SqlClient
 Imports System.Linq
 Imports Libreria.XML.Facturacion
