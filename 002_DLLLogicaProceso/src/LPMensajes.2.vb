@@ -106,7 +106,7 @@ Partial Public Class LPMensajes
             ' A False from PrepararCorreo or PrepareCorreosAdicionales returns before
             ' EnvioCorreo, so no mail is sent. An exception thrown by either call goes to the
             ' catch instead, and the mail is still sent.
-            If PrepararCorreo(KGlobal, 1) = False Then Return False
+            If PrepararCorreo(KGlobal, enuCorreosMaestro.MailRegistroOtorgados) = False Then Return False
 
             ' In VB, comparing a String with = Nothing is also True for "", so an empty tax ID
             ' takes this branch as well and Valor stays "".
@@ -163,7 +163,7 @@ Partial Public Class LPMensajes
             'Metodo
             Dim Method As String = "MailConsultarAdjunto"
 
-            If PrepararCorreo(KGlobal, 1) = False Then Return False
+            If PrepararCorreo(KGlobal, enuCorreosMaestro.MailRegistroOtorgados) = False Then Return False
 
             If PeticionAdjunto.RucEmisor = Nothing Then
                 Valor = ""
@@ -234,7 +234,7 @@ Partial Public Class LPMensajes
             'Metodo
             Dim Method As String = "MailConsultarComprobanteAdjunto"
 
-            If PrepararCorreo(KGlobal, 1) = False Then Return False
+            If PrepararCorreo(KGlobal, enuCorreosMaestro.MailRegistroOtorgados) = False Then Return False
 
             If PeticionComprobanteAdjunto.Ruc = Nothing Then
                 Valor = ""
@@ -303,7 +303,7 @@ Partial Public Class LPMensajes
             'Metodo
             Dim Method As String = "MailConsultarComprobantesExternos"
 
-            If PrepararCorreo(KGlobal, 1) = False Then Return False
+            If PrepararCorreo(KGlobal, enuCorreosMaestro.MailRegistroOtorgados) = False Then Return False
 
             If ENPeticionRpta.RucEmpresa = Nothing Then
                 Valor = ""
@@ -362,7 +362,7 @@ Partial Public Class LPMensajes
             'Metodo
             Dim Method As String = "MailConsultarEstadoComprobante"
 
-            If PrepararCorreo(KGlobal, 1) = False Then Return False
+            If PrepararCorreo(KGlobal, enuCorreosMaestro.MailRegistroOtorgados) = False Then Return False
 
             If ENPeticionEstadoComprobante.RucEmpresa = Nothing Then
                 Valor = ""
@@ -417,7 +417,7 @@ Partial Public Class LPMensajes
             'Metodo
             Dim Method As String = "MailConsultarEstadoComprobante"
 
-            If PrepararCorreo(KGlobal, 1) = False Then Return False
+            If PrepararCorreo(KGlobal, enuCorreosMaestro.MailRegistroOtorgados) = False Then Return False
 
             If oENPeticionConfirmacion.RucEmpresa = Nothing Then
                 Valor = ""
@@ -520,7 +520,7 @@ Partial Public Class LPMensajes
             'Metodo
             Dim Method As String = "MailRecepcionarRespuestas"
 
-            If PrepararCorreo(KGlobal, 1) = False Then Return False
+            If PrepararCorreo(KGlobal, enuCorreosMaestro.MailRegistroOtorgados) = False Then Return False
 
             If ENPeticionRpta.RucEmpresa = Nothing Then
                 Valor = ""

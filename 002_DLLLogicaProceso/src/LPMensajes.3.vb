@@ -279,17 +279,17 @@ Partial Public Class LPMensajes
     ''' </summary>
     Public Function FnMapeoSoap(ByVal oGeneral As Libreria.XML.Facturacion.General, ByVal mensajeSoap As String, ByRef errorMensaje As String, Optional ByVal oENResumen As ENResumen = Nothing, Optional ByVal TipoIntegracion As String = "WS") As Boolean
         Try
-            Dim EnvioOK As Integer = 0
+            Dim tipoArchivo As Integer = 0
             Dim NameArchivo As String = ""
-            Dim NameArchivoComunicacion As String = ""
             Dim NameArchivoResumen As String = ""
+            Dim NameArchivoComunicacion As String = ""
 
             If Not oGeneral Is Nothing Then
                 If Not oGeneral.oENEmpresa Is Nothing Then
                     If oGeneral.oENEmpresa.Ruc IsNot Nothing Then
                         If oGeneral.oENEmpresa.Ruc.ToString.Trim.Length > 0 Then
                             NameArchivo = oGeneral.oENEmpresa.Ruc
-                            EnvioOK = 1
+                            tipoArchivo = 1
                         End If
                     End If
 
@@ -298,19 +298,19 @@ Partial Public Class LPMensajes
                     If Not oGeneral.oENComprobante.TipoComprobante Is Nothing Then
                         If oGeneral.oENComprobante.TipoComprobante.ToString.Trim.Length > 0 Then
                             NameArchivo += "-" + oGeneral.oENComprobante.TipoComprobante.ToString
-                            EnvioOK = 1
+                            tipoArchivo = 1
                         End If
                     End If
                     If Not oGeneral.oENComprobante.Serie Is Nothing Then
                         If oGeneral.oENComprobante.Serie.ToString.Trim.Length > 0 Then
                             NameArchivo += "-" + oGeneral.oENComprobante.Serie.ToString
-                            EnvioOK = 1
+                            tipoArchivo = 1
                         End If
                     End If
                     If Not oGeneral.oENComprobante.Numero Is Nothing Then
                         If oGeneral.oENComprobante.Numero.ToString.Trim.Length > 0 Then
                             NameArchivo += "-" + oGeneral.oENComprobante.Numero.ToString
-                            EnvioOK = 1
+                            tipoArchivo = 1
                         End If
                     End If
                 End If
@@ -319,31 +319,31 @@ Partial Public Class LPMensajes
             If Not oENResumen Is Nothing Then
 
                 If Not oENResumen.RucEmpresa Is Nothing Then
-                    NameArchivoComunicacion = oENResumen.RucEmpresa.ToString
-                    EnvioOK = 2
+                    NameArchivoResumen = oENResumen.RucEmpresa.ToString
+                    tipoArchivo = 2
                 End If
                 ' FechaGeneracion and Correlativo are always appended, so a summary without
                 ' RucEmpresa yields a name starting with "-".
-                NameArchivoComunicacion += "-" + oENResumen.FechaGeneracion.ToString("yyyyMMdd")
-                EnvioOK = 2
-                NameArchivoComunicacion += "-" + oENResumen.Correlativo.ToString
-                EnvioOK = 2
+                NameArchivoResumen += "-" + oENResumen.FechaGeneracion.ToString("yyyyMMdd")
+                tipoArchivo = 2
+                NameArchivoResumen += "-" + oENResumen.Correlativo.ToString
+                tipoArchivo = 2
             End If
 
 
-            NameArchivoResumen = ""
+            NameArchivoComunicacion = ""
             If Not oGeneral Is Nothing Then
                 If Not oGeneral.oENEmpresa Is Nothing Then
                     If Not oGeneral.oENEmpresa.Ruc Is Nothing Then
                         If oGeneral.oENEmpresa.Ruc.ToString.Trim.Length > 0 Then
-                            NameArchivoResumen += oGeneral.oENEmpresa.Ruc
+                            NameArchivoComunicacion += oGeneral.oENEmpresa.Ruc
                         End If
                     End If
                 End If
                 If Not oGeneral.oENNumeradosNoEmitidosCab Is Nothing Then
                     If Not oGeneral.oENNumeradosNoEmitidosCab.FechaEmision Is Nothing Then
-                        NameArchivoResumen += "-" + oGeneral.oENNumeradosNoEmitidosCab.FechaEmision.ToString
-                        EnvioOK = 3
+                        NameArchivoComunicacion += "-" + oGeneral.oENNumeradosNoEmitidosCab.FechaEmision.ToString
+                        tipoArchivo = 3
                     End If
                 End If
             End If
@@ -355,19 +355,19 @@ Partial Public Class LPMensajes
             Dim anio As String = Right(Year(Now), 2)
             Dim NombreArchivoSoap As String = ""
 
-            ' EnvioOK keeps the last value set above, so a FechaEmision under
+            ' tipoArchivo keeps the last value set above, so a FechaEmision under
             ' oENNumeradosNoEmitidosCab (3) beats a passed oENResumen (2), which beats the
             ' comprobante fields (1). If none were set, NombreArchivoSoap stays empty.
             ' RutaEnCarpeta then rejects the bare folder, and the method returns False.
-            If EnvioOK = 1 Then
+            If tipoArchivo = 1 Then
                 ' Now.Millisecond is 0-999 and not padded. Two messages with the same name parts
                 ' on the same day and the same millisecond value get one name. File.WriteAllText
                 ' then overwrites the first.
                 NombreArchivoSoap = String.Format("{0}_RG_{1}_{2}_{3}_{4}_{5}.log", TipoIntegracion, NameArchivo, anio, mes, dia, Now.Millisecond.ToString)
-            ElseIf EnvioOK = 2 Then
-                NombreArchivoSoap = String.Format("{0}_RC_{1}_{2}_{3}_{4}_{5}.log", TipoIntegracion, NameArchivoComunicacion, anio, mes, dia, Now.Millisecond.ToString)
-            ElseIf EnvioOK = 3 Then
-                NombreArchivoSoap = String.Format("{0}_RA_{1}_{2}_{3}_{4}_{5}.log", TipoIntegracion, NameArchivoResumen, anio, mes, dia, Now.Millisecond.ToString)
+            ElseIf tipoArchivo = 2 Then
+                NombreArchivoSoap = String.Format("{0}_RC_{1}_{2}_{3}_{4}_{5}.log", TipoIntegracion, NameArchivoResumen, anio, mes, dia, Now.Millisecond.ToString)
+            ElseIf tipoArchivo = 3 Then
+                NombreArchivoSoap = String.Format("{0}_RA_{1}_{2}_{3}_{4}_{5}.log", TipoIntegracion, NameArchivoComunicacion, anio, mes, dia, Now.Millisecond.ToString)
             End If
 
             Dim oCFacturacion As New DLL_LogicaNegocio.LNComprobante
@@ -439,7 +439,6 @@ Partial Public Class LPMensajes
     ''' pattern check.
     ''' </summary>
     Public Function fnPermitirComprobanteContigencia(ByVal Ruc As String, ByVal Serie As String, ByVal Permitir As Boolean, ByRef MensajeError As String) As Boolean
-        Dim lrsultado As Boolean = False
         Dim Serieinicio As String = ""
 
         ' A Nothing or empty serie is rejected before any prefix rule is applied.
