@@ -16,7 +16,7 @@ Public Class ConfirmarRespuestaComprobante
     Public Function ConfirmarRespuestaComprobante(ByVal oSolicitud As ENSConfirmarRespuestaComprobante) As ENRConfirmarRespuestaComprobante
         Dim MetodoCallName As String = "ConfirmarRespuestaComprobante"
         Dim oMensaje As New LPMensajes
-        Dim ADEmpresa As New DLL_AccesoDatos.ADEmpresa
+        Dim oADEmpresa As New DLL_AccesoDatos.ADEmpresa
 
         Dim oLNConfirmarRespuestaComprobante As DLL_LogicaNegocio.LNConfirmarRespuestaComprobante
         Dim oRespuesta As New ENRConfirmarRespuestaComprobante
@@ -104,7 +104,7 @@ Public Class ConfirmarRespuestaComprobante
             '************************************************************************************************************
             Dim oTB_Empresa As New DataTable
             mensajeError = "(E004) "
-            oTB_Empresa = ADEmpresa.Listar_xRuc(oSolicitud.RucEmisor)
+            oTB_Empresa = oADEmpresa.Listar_xRuc(oSolicitud.RucEmisor)
 
             If oTB_Empresa.Rows.Count <= 0 Then
                 oRespuesta.CodigoResultado = -1

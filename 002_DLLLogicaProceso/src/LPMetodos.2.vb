@@ -5,7 +5,7 @@ Imports log4net
 Imports System.Security.Cryptography.X509Certificates
 Partial Public Class LPMetodos
 
-#Region "Part 3"
+#Region "Auxiliares de Registrar: validador XML de caso de negocio e impuestos"
 
 
     ''' <summary>

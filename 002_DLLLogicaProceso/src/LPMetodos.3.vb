@@ -17,7 +17,6 @@ Imports System.Runtime.Serialization
 Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 Imports Newtonsoft.Json
-Imports DLL_AccesoDatos.ADAplicativosSoporte
 Partial Public Class LPMetodos
 
     ''' <summary>

@@ -6,7 +6,6 @@ Imports DLL_EntidadNegocio
 Imports DLL_LogicaNegocio
 
 Imports log4net
-Imports DLL_LogicaProceso.ModGeneral
 
 Imports Libreria.XML.Facturacion.Utilitarios
 Imports Libreria.XML.Facturacion
@@ -115,15 +114,15 @@ Partial Public Class LPMetodos
             IdEmpresa = oENMaestrosActivos.IdEmpresa
 
             Dim resultado As Boolean
-            Dim strUsuarioRegistraResumen = ""
+            Dim mensajeCliente = ""
 
             ' On failure, the logged message is the one from EstaAutenticado. The caller instead
-            ' receives strUsuarioRegistraResumen in Cadena.
-            resultado = LNModuloGeneral.EstaAutenticado(oResumen.RucEmpresa, oResumen, Cadena, strUsuarioRegistraResumen)
+            ' receives mensajeCliente in Cadena.
+            resultado = LNModuloGeneral.EstaAutenticado(oResumen.RucEmpresa, oResumen, Cadena, mensajeCliente)
             If Not resultado Then
                 log.Error(Cadena)
                 log.Info("Proceso terminado.")
-                Cadena = strUsuarioRegistraResumen
+                Cadena = mensajeCliente
                 Return False
             End If
 
@@ -356,12 +355,12 @@ Partial Public Class LPMetodos
 
                         Dim oResumenImpuesto = oResumen1.ResumenDetalleImpuesto(y)
 
-                        Dim drDescuento As DataRow = dtImpt.NewRow()
+                        Dim drImpuesto As DataRow = dtImpt.NewRow()
                         ' Tax rows carry the same 1-based ItemDetalle as their line in dtSust.
                         ' That value is the only link between the two tables.
-                        drDescuento("ItemDetalle") = x + 1
-                        drDescuento("ImporteTotal") = oResumenImpuesto.ImporteTotal
-                        drDescuento("ImporteExplicito") = oResumenImpuesto.ImporteExplicito
+                        drImpuesto("ItemDetalle") = x + 1
+                        drImpuesto("ImporteTotal") = oResumenImpuesto.ImporteTotal
+                        drImpuesto("ImporteExplicito") = oResumenImpuesto.ImporteExplicito
                         ' strCodMoneda is reused here to hold the tax code. The line's currency
                         ' was already written to drSust, so overwriting it does not affect that
                         ' row.
@@ -385,8 +384,8 @@ Partial Public Class LPMetodos
                                 Return False
                             End Try
                         End If
-                        drDescuento("Codigo") = strCodMoneda
-                        dtImpt.Rows.Add(drDescuento)
+                        drImpuesto("Codigo") = strCodMoneda
+                        dtImpt.Rows.Add(drImpuesto)
                         dtImpt.AcceptChanges()
                         oResumenImpuesto = Nothing
                     Next

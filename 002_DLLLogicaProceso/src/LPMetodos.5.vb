@@ -158,7 +158,7 @@ Partial Public Class LPMetodos
         End If
 
         'Obtener los parámetros de la configuración
-        Dim mensajeError As String = ""
+        Dim strFirma As String = ""
         Dim archivoXML As String = ""
         Dim ListaXMLS As New DataTable
         Dim NombreDocumento As String = ""
@@ -261,8 +261,8 @@ Partial Public Class LPMetodos
 
         Try
             Cadena = "Error: Error en los datos mandatorios"
-            Dim ValidationBla As New ValidationDocument
-            If ValidationBla.Validation(oGeneral, Cadena, TipoDocumento, oENMaestrosActivos) = False Then
+            Dim oValidationDocument As New ValidationDocument
+            If oValidationDocument.Validation(oGeneral, Cadena, TipoDocumento, oENMaestrosActivos) = False Then
                 log.Error(Cadena)
                 log.Info("Proceso terminado.")
                 ListaError = oLNNumeradosNoEmitidos.ValidarRegistroComunicadoBaja(Cadena)
@@ -395,7 +395,7 @@ Partial Public Class LPMetodos
 
                             ' A series starting with a digit skips the F and B letter rules below
                             ' and uses the stricter repeat rule for notes.
-                            Dim BanderaNue As Boolean = Char.IsNumber(.SerieDocumento.Substring(0, 1))
+                            Dim esSerieNumerica As Boolean = Char.IsNumber(.SerieDocumento.Substring(0, 1))
                             Dim docs As List(Of ENNumeradosNoEmitidos)
                             ' For credit or debit notes (07, 08) whose series starts with a digit,
                             ' any second item with the same type and series counts as a repeat,
@@ -403,10 +403,10 @@ Partial Public Class LPMetodos
                             ' rejected together. Every other item repeats only on an exact match
                             ' of type, series and number. The item itself is in the list, so a
                             ' count above 1 means a repeat.
-                            If BanderaNue AndAlso (.CodigoTipoDocumento = "07" OrElse .CodigoTipoDocumento = "08") Then
-                                docs = oGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Where(Function(n) n.SerieDocumento = .SerieDocumento AndAlso n.CodigoTipoDocumento = .CodigoTipoDocumento).Select(Function(n) n).ToList()
+                            If esSerieNumerica AndAlso (.CodigoTipoDocumento = "07" OrElse .CodigoTipoDocumento = "08") Then
+                                docs = oGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Where(Function(n) n.SerieDocumento = .SerieDocumento AndAlso n.CodigoTipoDocumento = .CodigoTipoDocumento).ToList()
                             Else
-                                docs = oGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Where(Function(n) n.SerieDocumento = .SerieDocumento AndAlso n.CodigoTipoDocumento = .CodigoTipoDocumento AndAlso n.NumeroDocumento = .NumeroDocumento).Select(Function(n) n).ToList()
+                                docs = oGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Where(Function(n) n.SerieDocumento = .SerieDocumento AndAlso n.CodigoTipoDocumento = .CodigoTipoDocumento AndAlso n.NumeroDocumento = .NumeroDocumento).ToList()
                             End If
                             If docs.Count > 1 Then
                                 Cadena = NombreArchivo & $"; el comprobante {.CodigoTipoDocumento}-{.SerieDocumento}-{.NumeroDocumento} se encuentra mencionado más de una vez."
@@ -419,7 +419,7 @@ Partial Public Class LPMetodos
                             ' Only contingency companies check the reference of digit-series
                             ' notes. The Case lists are what is enforced.
                             If blnContingencia Then
-                                If BanderaNue AndAlso (.CodigoTipoDocumento = "07" OrElse .CodigoTipoDocumento = "08") Then
+                                If esSerieNumerica AndAlso (.CodigoTipoDocumento = "07" OrElse .CodigoTipoDocumento = "08") Then
                                     If String.IsNullOrEmpty(.CodigoTipoComprobanteRef) OrElse String.IsNullOrWhiteSpace(.CodigoTipoComprobanteRef) Then
                                         Cadena = NombreArchivo & "; cuando el comprobante es una nota de crédito o débito de contingencia debe enviarse el campo CodigoTipoComprobanteRef, el error se produce en el Item " & .Item.ToString
                                         ListaError = oLNNumeradosNoEmitidos.ValidarRegistroComunicadoBaja(Cadena)
@@ -460,8 +460,8 @@ Partial Public Class LPMetodos
                                 End If
                             End If
 
-                            ' Si es un documento electrónico (serie nueva) no es necesario realizar las validaciones de serie
-                            If Not BanderaNue Then
+                            ' Si la serie empieza con un dígito (contingencia, no electrónica) no es necesario realizar las validaciones de serie
+                            If Not esSerieNumerica Then
                                 ' Types other than 01 and 03 may start with either F or B.
                                 Dim serie_x As String = .SerieDocumento.Trim.Substring(0, 1).ToUpper
                                 If .CodigoTipoDocumento = "01" And serie_x = "B" Then
@@ -503,7 +503,7 @@ Partial Public Class LPMetodos
                     Dim tdoc_id = ""
                     ' The first item decides the side for the whole batch, and every other item
                     ' must match it.
-                    Dim serie = oGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Select(Function(nne) nne).FirstOrDefault()
+                    Dim serie = oGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.FirstOrDefault()
 
                     Dim serieName = serie.SerieDocumento.Substring(0, 1)
                     With serie
@@ -529,8 +529,8 @@ Partial Public Class LPMetodos
 
                     For ind = 0 To oGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Count - 1
                         Dim nne = oGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(ind)
-                        Dim BanderaNue As Boolean = Char.IsNumber(nne.SerieDocumento.Substring(0, 1))
-                        If BanderaNue Then
+                        Dim esSerieNumerica As Boolean = Char.IsNumber(nne.SerieDocumento.Substring(0, 1))
+                        If esSerieNumerica Then
                             If nne.CodigoTipoDocumento = "01" OrElse nne.CodigoTipoDocumento = "03" Then
                                 nne.CodigoTipoComprobanteRef = ""
                             End If
@@ -579,12 +579,12 @@ Partial Public Class LPMetodos
                         Return False
                     End If
 
-                    Dim oENRegistraVoidedDocume As LPMensajes
+                    Dim oLPMensajes As LPMensajes
                     ' The result of this mapping is only logged; a False does not stop the
                     ' request.
                     If oListadoEmpresa.Rows(0).Item("M_RegistrarComunicacionBaja") = True Then
-                        oENRegistraVoidedDocume = New LPMensajes
-                        If oENRegistraVoidedDocume.Mapeo_RegistrarComunicacionBaja(oGeneral,
+                        oLPMensajes = New LPMensajes
+                        If oLPMensajes.Mapeo_RegistrarComunicacionBaja(oGeneral,
                                                                   oENxmlFACT.RutaProcesaOk,
                                                                   IdCliente,
                                                                   NombreArchivo) Then
@@ -664,7 +664,7 @@ Partial Public Class LPMetodos
                                 If respuestaS = "0" Then
 
                                     retornaIdRA = CInt(dtRespuesta.Rows(0).Item("IdNumeradosNoEmitidos").ToString)
-                                    Dim PlanCodigo = dtRespuesta.Rows(0).Item("CodigoComunicadoBaja").ToString
+                                    Dim codigoComunicadoBaja = dtRespuesta.Rows(0).Item("CodigoComunicadoBaja").ToString
                                     Dim nombre_xml = dtRespuesta.Rows(0).Item("NombreXML").ToString
 
                                     Dim arrByte() As Byte = Nothing
@@ -674,14 +674,15 @@ Partial Public Class LPMetodos
                                     ' The code returned by the database replaces the generated
                                     ' file name, so the XML is built with it. NombreDocumento
                                     ' still holds the random name.
-                                    oGeneral.oENNumeradosNoEmitidosCab.Codigo = PlanCodigo
+                                    oGeneral.oENNumeradosNoEmitidosCab.Codigo = codigoComunicadoBaja
 
                                     Try
 
-                                        ' mensajeError works the opposite way to its name: the
-                                        ' check below counts a non-empty value as success and an
-                                        ' empty one as a failure to generate and sign.
-                                        mensajeError = ProcesaFactura.Proceso_GeneraValida(oGeneral, NombreDocumento, archivoXML, TipoDocumento, "", CadenaError)
+                                        ' strFirma holds the signature returned by
+                                        ' Proceso_GeneraValida. The check below counts a non-empty
+                                        ' value as success and an empty one as a failure to
+                                        ' generate and sign.
+                                        strFirma = ProcesaFactura.Proceso_GeneraValida(oGeneral, NombreDocumento, archivoXML, TipoDocumento, "", CadenaError)
 
                                     Catch ex As Exception
                                         ' A generation failure deletes the XML stored for this id;
@@ -692,12 +693,12 @@ Partial Public Class LPMetodos
                                         log.Info("Proceso terminado.")
                                         If oGeneral.oENNumeradosNoEmitidosCab IsNot Nothing Then
                                             If oGeneral.oENNumeradosNoEmitidosCab.IdNumeradoNoEmitido >= 0 Then
-                                                Dim result As Integer = oADNumeradosNoEmitidos.EliminarComunicadoBajaXML(oGeneral.oENNumeradosNoEmitidosCab)
+                                                oADNumeradosNoEmitidos.EliminarComunicadoBajaXML(oGeneral.oENNumeradosNoEmitidosCab)
                                             End If
                                         End If
                                     End Try
 
-                                    If Not (Len(mensajeError) > 0) Then
+                                    If Not (Len(strFirma) > 0) Then
                                         Cadena = vbCr & "Comunicacion de Baja: Id " & retornaIdRA.ToString & " - " & oGeneral.oENNumeradosNoEmitidosCab.Codigo & "; Error al generar y firmar el archivo XML"
                                         ListaError = oLNNumeradosNoEmitidos.ValidarRegistroComunicadoBaja(Cadena)
                                         log.Error(Cadena)
@@ -734,7 +735,7 @@ Partial Public Class LPMetodos
                                         End If
                                     End If
                                 Else
-                                    Cadena = String.Format("{0}", dtRespuesta.Rows(0).Item("Mensaje").ToString)
+                                    Cadena = dtRespuesta.Rows(0).Item("Mensaje").ToString
                                     ListaError = oLNNumeradosNoEmitidos.ValidarRegistroComunicadoBaja(Cadena)
                                     log.Error(Cadena)
                                     log.Info("Proceso terminado.")
@@ -748,7 +749,7 @@ Partial Public Class LPMetodos
                                     If (Not oGeneral.oENNumeradosNoEmitidosCab.IdNumeradoNoEmitido Is Nothing) Then
                                         If oGeneral.oENNumeradosNoEmitidosCab.IdNumeradoNoEmitido >= 0 Then
                                             Try
-                                                Dim result As Integer = oADNumeradosNoEmitidos.EliminarComunicadoBajaXML(oGeneral.oENNumeradosNoEmitidosCab)
+                                                oADNumeradosNoEmitidos.EliminarComunicadoBajaXML(oGeneral.oENNumeradosNoEmitidosCab)
                                                 Cadena = "Comunicacion de Baja: ID " & retornaIdRA.ToString & " - " & oGeneral.oENNumeradosNoEmitidosCab.Codigo & "; Eliminar XML RA"
                                             Catch ex As Exception
                                                 Cadena = "Comunicacion de Baja: ID " & retornaIdRA.ToString & " - " & oGeneral.oENNumeradosNoEmitidosCab.Codigo & "; Error Eliminar XML RA" & ex.Message
@@ -782,7 +783,7 @@ Partial Public Class LPMetodos
             log.Error(Cadena, ex)
             If Not oGeneral.oENNumeradosNoEmitidosCab Is Nothing Then
                 If oGeneral.oENNumeradosNoEmitidosCab.IdNumeradoNoEmitido >= 0 Then
-                    Dim result As Integer = oADNumeradosNoEmitidos.EliminarComunicadoBajaXML(oGeneral.oENNumeradosNoEmitidosCab)
+                    oADNumeradosNoEmitidos.EliminarComunicadoBajaXML(oGeneral.oENNumeradosNoEmitidosCab)
                 End If
             End If
 

@@ -358,30 +358,28 @@ Partial Public Class LPMetodos
             Dim oENRespuestaPDF2 As New DLL_EntidadNegocio.ENRespuestaPDF
             ' Rows(0) is read without a count check. An empty result throws here, and the outer
             ' handler then returns Nothing with Cadena "Error en el archivo XML".
-            Dim rutaPDF As String = dtPDF_XML_Respuesta2.Rows(0).Item("NombreArchivo").ToString()
-            Dim parPDF As Byte() = CType(dtPDF_XML_Respuesta2.Rows(0).Item("Archivo"), Byte())
-            Dim strxml As String
-            Dim strm2 As Stream = New MemoryStream(parPDF)
+            Dim nombreArchivoXml As String = dtPDF_XML_Respuesta2.Rows(0).Item("NombreArchivo").ToString()
+            Dim bytesXml As Byte() = CType(dtPDF_XML_Respuesta2.Rows(0).Item("Archivo"), Byte())
+            Dim strm2 As Stream = New MemoryStream(bytesXml)
             Dim loStreamReader2 As New StreamReader(strm2)
-            Dim lcXMLCniv2 As String = loStreamReader2.ReadToEnd.Trim()
-            Dim xml2 As String = lcXMLCniv2.Replace(Chr(0), "").Trim
-            strxml = xml2
+            Dim contenidoXml As String = loStreamReader2.ReadToEnd.Trim()
+            Dim xml2 As String = contenidoXml.Replace(Chr(0), "").Trim
             ' The summary XML is always written with Encoding.UTF8, so it always gets a byte order
             ' mark, whatever CodigoCliente says.
-            System.IO.File.WriteAllText(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & rutaPDF, xml2, System.Text.Encoding.UTF8)
+            System.IO.File.WriteAllText(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & nombreArchivoXml, xml2, System.Text.Encoding.UTF8)
 
 
 
             Dim oENRespuestaXML2 As New ENRespuestaXML
             Try
-                oENRespuestaXML2.NombreXML = rutaPDF
-                oENRespuestaXML2.ArchivoXML = System.IO.File.ReadAllBytes(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & rutaPDF)
-                If System.IO.File.Exists(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & rutaPDF) = True Then
-                    System.IO.File.Delete(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & rutaPDF)
+                oENRespuestaXML2.NombreXML = nombreArchivoXml
+                oENRespuestaXML2.ArchivoXML = System.IO.File.ReadAllBytes(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & nombreArchivoXml)
+                If System.IO.File.Exists(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & nombreArchivoXml) = True Then
+                    System.IO.File.Delete(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & nombreArchivoXml)
                 End If
                 Cadena = ""
             Catch ex As Exception
-                log.Info(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & rutaPDF & ":  " & ex.Message)
+                log.Info(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & nombreArchivoXml & ":  " & ex.Message)
             End Try
 
             log.Info("Proceso terminado.")

@@ -20,7 +20,7 @@ Partial Public Class LPMetodos
         Dim oENConsultaParametros As New ENconsultaparametros
         Dim oENRespuesta As New ENRespuesta
         Dim Resultado As String = ""
-        Dim Respuesta As Integer = 0
+        Dim idPuntoVenta As Integer = 0
         Dim Response As Boolean = False
         Dim oLNNumeradosNoEmitidosCab As New LNNumeradosNoEmitidosCab
 
@@ -79,14 +79,14 @@ Partial Public Class LPMetodos
         End If
 
 
-        Dim Autenticado As String = ""
+        Dim mensajeCliente As String = ""
 
         ' The original message is logged first. Cadena is then replaced by the text in
-        ' Autenticado, and that is what the caller sees.
-        If Not LNModuloGeneral.EstaAutenticado(Ruc, oENconsulta, Cadena, Autenticado) Then
+        ' mensajeCliente, and that is what the caller sees.
+        If Not LNModuloGeneral.EstaAutenticado(Ruc, oENconsulta, Cadena, mensajeCliente) Then
             log.Error(Cadena)
             log.Info("Proceso terminado.")
-            Cadena = Autenticado
+            Cadena = mensajeCliente
             Return Nothing
         End If
 
@@ -97,7 +97,7 @@ Partial Public Class LPMetodos
             If Not oENconsulta.RucEmpresa Is Nothing Then
                 RucEmpresa = oENconsulta.RucEmpresa
             End If
-            Response = oLNNumeradosNoEmitidosCab.ValidarPuntoVenta(oENconsulta.PuntoVentaConfiguracion, RucEmpresa, Resultado, Respuesta)
+            Response = oLNNumeradosNoEmitidosCab.ValidarPuntoVenta(oENconsulta.PuntoVentaConfiguracion, RucEmpresa, Resultado, idPuntoVenta)
             If Response = False Then
                 Dim userError() As String = Resultado.Split("|"c)
                 oENRespuesta.Respuesta = CInt(userError(0))
@@ -304,7 +304,7 @@ Partial Public Class LPMetodos
                         End If
                     End If
 
-                    dtMensaje = oLNConsultaComprobanteIndividual.ListarComprobantesindividual(oENConsultaParametros, Respuesta)
+                    dtMensaje = oLNConsultaComprobanteIndividual.ListarComprobantesindividual(oENConsultaParametros, idPuntoVenta)
                     log.Info(NumeroComp)
                     ' Only the first row is read. The code expects the columns Respuesta,
                     ' DescripcionRespuesta, Fecha, IdSeguimiento and Reintento.
@@ -482,9 +482,9 @@ Partial Public Class LPMetodos
         ' The default of 2 makes every early return below report a failure.
         oENConsultaComprobanteAdjunto.Respuesta = 2
         oENConsultaComprobanteAdjunto.ListaAdjuntos = Nothing
-        Dim Respuesta As Integer
+        Dim idEmpresa As Integer
         Dim DTEmpresa As New DataTable
-        Dim Resultado As String = ""
+        Dim razonSocial As String = ""
         Dim oLNEMpresa As New LNEmpresa
         Dim sruc As String = ""
 
@@ -514,16 +514,16 @@ Partial Public Class LPMetodos
             End If
 
             If Not PeticionComprobanteAdjunto.Ruc Is Nothing Then sruc = PeticionComprobanteAdjunto.Ruc.ToString()
-            ' False means the lookup itself failed. True with Respuesta 0 means no company has
+            ' False means the lookup itself failed. True with idEmpresa 0 means no company has
             ' this RUC.
-            If Not oLNEMpresa.ExistenciaEmpresa(sruc, Respuesta, Resultado) Then
-                Mensajes = "Error: " & Resultado
+            If Not oLNEMpresa.ExistenciaEmpresa(sruc, idEmpresa, razonSocial) Then
+                Mensajes = "Error: " & razonSocial
                 log.Error(Mensajes)
                 oENConsultaComprobanteAdjunto.Descripcion = Mensajes
                 log.Info("Proceso terminado.")
                 Return oENConsultaComprobanteAdjunto
             Else
-                If Respuesta = 0 Then
+                If idEmpresa = 0 Then
                     Mensajes = "Error: Razon social no existe"
                     log.Error(Mensajes)
                     oENConsultaComprobanteAdjunto.Descripcion = Mensajes
@@ -531,11 +531,11 @@ Partial Public Class LPMetodos
                     Return oENConsultaComprobanteAdjunto
                 End If
             End If
-            Dim Autenticado As String = ""
-            ' The caller receives the Autenticado text, while Mensajes is only logged.
-            If Not LNModuloGeneral.EstaAutenticado(sruc, PeticionComprobanteAdjunto, Mensajes, Autenticado) Then
+            Dim mensajeCliente As String = ""
+            ' The caller receives the mensajeCliente text, while Mensajes is only logged.
+            If Not LNModuloGeneral.EstaAutenticado(sruc, PeticionComprobanteAdjunto, Mensajes, mensajeCliente) Then
                 log.Error(Mensajes)
-                oENConsultaComprobanteAdjunto.Descripcion = Autenticado
+                oENConsultaComprobanteAdjunto.Descripcion = mensajeCliente
                 log.Info("Proceso terminado.")
                 Return oENConsultaComprobanteAdjunto
             End If
@@ -573,15 +573,15 @@ Partial Public Class LPMetodos
             Dim oLnMensajes As New LPMensajes
 
             ' The mail result is only logged. Listing continues either way.
-            Dim respesta As Boolean = oLnMensajes.MailConsultarComprobanteAdjunto(PeticionComprobanteAdjunto)
-            If respesta = True Then
+            Dim correoEnviado As Boolean = oLnMensajes.MailConsultarComprobanteAdjunto(PeticionComprobanteAdjunto)
+            If correoEnviado = True Then
                 log.Info("Correo enviado")
             Else
                 log.Info("Correo no enviado")
             End If
 
             Dim oLNcomprobante As New LNComprobante
-            Dim dtIddocEX As DataTable = oLNcomprobante.ListaDocumentoAdjunto(Respuesta, oENPeticionComprobanteAdjunto.Codigo, oENPeticionComprobanteAdjunto.TipoPeticion, oENPeticionComprobanteAdjunto.FechaConsulta)
+            Dim dtIddocEX As DataTable = oLNcomprobante.ListaDocumentoAdjunto(idEmpresa, oENPeticionComprobanteAdjunto.Codigo, oENPeticionComprobanteAdjunto.TipoPeticion, oENPeticionComprobanteAdjunto.FechaConsulta)
 
             If Not dtIddocEX Is Nothing Then
                 If dtIddocEX.Rows.Count = 0 Then

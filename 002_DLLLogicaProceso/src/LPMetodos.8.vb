@@ -45,7 +45,6 @@ Partial Public Class LPMetodos
         RespuestaAdj.Respuesta = 2
 
         Dim MetodoCallName As String = "ConsultarAdjunto"
-        Dim RucEmisorMaestro As String = ""
 
         Dim oMensaje As New LPMensajes
 
@@ -100,11 +99,6 @@ Partial Public Class LPMetodos
 
             If PeticionAdjunto.Numero > 0 Then
                 comprobanteClave = comprobanteClave & "-" & PeticionAdjunto.Numero.ToString()
-            End If
-            If PeticionAdjunto.RucEmisor IsNot Nothing Then
-                RucEmisorMaestro = PeticionAdjunto.RucEmisor.ToString.ToString()
-            Else
-                RucEmisorMaestro = ""
             End If
 
             '************************************************************************************************************
@@ -163,7 +157,7 @@ Partial Public Class LPMetodos
             End If
 
             Dim oTB_Empresa As New DataTable
-            Dim RucSIIE As String = ""
+            Dim razonSocial As String = ""
             Dim RucEmisor As String = ""
             Dim idEmpresa As Integer
 
@@ -176,17 +170,17 @@ Partial Public Class LPMetodos
                 RucEmisor = ENPeticion.RucReceptor
             End If
 
-            ' A false result and a zero id are both rejected, and in either case RucSIIE carries
-            ' the text shown to the caller.
-            If oLN.ExistenciaEmpresa(RucEmisor, idEmpresa, RucSIIE) = False Then
-                descripcion = "Error: " & RucSIIE
+            ' A false result and a zero id are both rejected, and in either case razonSocial
+            ' carries the text shown to the caller.
+            If oLN.ExistenciaEmpresa(RucEmisor, idEmpresa, razonSocial) = False Then
+                descripcion = "Error: " & razonSocial
                 log.Error(descripcion)
                 RespuestaAdj.Descripcion = descripcion
                 log.Info("Proceso terminado.")
                 Return RespuestaAdj
             Else
                 If idEmpresa = 0 Then
-                    descripcion = "Error: " & RucSIIE
+                    descripcion = "Error: " & razonSocial
                     log.Error(descripcion)
                     RespuestaAdj.Descripcion = descripcion
                     log.Info("Proceso terminado.")
@@ -361,7 +355,7 @@ Partial Public Class LPMetodos
 
     ''' <summary>
     ''' Returns the barcode image bytes and/or the stored hash of one voucher. Every exit goes
-    ''' through RespuestaErro, so the response always carries one entry in respuesta, with Nothing
+    ''' through ArmarRespuesta, so the response always carries one entry in respuesta, with Nothing
     ''' for whatever was not produced.
     ''' </summary>
     Public Function ConsultarInformacionComprobante(ByVal peticion As DLL_EntidadNegocio.ENPeticionInformacionComprobante) As DLL_EntidadNegocio.ENRespuestaInformacionComprobante
@@ -372,10 +366,10 @@ Partial Public Class LPMetodos
         Dim codigorespuesta As String = ""
         Dim hash As String = ""
 
-        Dim cadenacodigobarra As Byte()
+        Dim imagenCodigoBarra As Byte()
 
         hash = Nothing
-        cadenacodigobarra = Nothing
+        imagenCodigoBarra = Nothing
         codigorespuesta = ""
 
         System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("es-PE")
@@ -397,7 +391,7 @@ Partial Public Class LPMetodos
         If peticion.CodigoBarra = False And peticion.CodigoHash = False Then
             descripcionrespuesta = "No ha realizado ninguna peticion de codigo de barra o codigo Hash"
             codigorespuesta = "-5"
-            GoTo RespuestaErro
+            GoTo ArmarRespuesta
         End If
 
         '--------------------------------------------
@@ -411,19 +405,19 @@ Partial Public Class LPMetodos
             If Not System.IO.File.Exists(oENxmlFACT.RutaXml) Then
                 descripcionrespuesta = "No se encuentra el archivo de configuración: " & oENxmlFACT.RutaXml
                 codigorespuesta = "-1"
-                GoTo RespuestaErro
+                GoTo ArmarRespuesta
             End If
         Catch ex As Exception
             descripcionrespuesta = "No se encuentra el archivo de configuración: " & oENxmlFACT.RutaXml
             codigorespuesta = "-1"
-            GoTo RespuestaErro
+            GoTo ArmarRespuesta
         End Try
 
         'Leemos datos del XML del CLIENTE.
         If DLL_AccesoDatos.ADComprobante.CargarClase(oENxmlFACT, descripcionrespuesta) = False Then
             descripcionrespuesta = "No se encuentra el archivo de configuración: " & oENxmlFACT.RutaXml
             codigorespuesta = "-1"
-            GoTo RespuestaErro
+            GoTo ArmarRespuesta
         End If
 
         log.Info(CapturarParametros(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, peticion, Nothing))
@@ -456,7 +450,7 @@ Partial Public Class LPMetodos
             descripcionrespuesta = "Error:" & descripcionrespuesta
             codigorespuesta = "-1"
             log.Error(descripcionrespuesta)
-            GoTo RespuestaErro
+            GoTo ArmarRespuesta
 
         End If
 
@@ -467,7 +461,7 @@ Partial Public Class LPMetodos
         If Not DLL_LogicaNegocio.LNModuloGeneral.EstaAutenticado(peticion.RucEmisor, peticion, descripcionrespuesta, strComentarios) Then
             log.Error(descripcionrespuesta)
             descripcionrespuesta = strComentarios
-            GoTo RespuestaErro
+            GoTo ArmarRespuesta
 
         Else
             ' The company id comes from the masters loaded above, and 0 means none was found.
@@ -477,7 +471,7 @@ Partial Public Class LPMetodos
                 codigorespuesta = "-2"
                 descripcionrespuesta = "Codigo de Empresa no encontrado"
                 log.Error(descripcionrespuesta)
-                GoTo RespuestaErro
+                GoTo ArmarRespuesta
 
             End If
         End If
@@ -506,13 +500,13 @@ RutinaContinua:
                     descripcionrespuesta = "Comprobante: " & peticion.serie.ToString & "-" & peticion.numero.ToString & "; Error: El valor en el Tipo de Comprobante " & value.ToString & " no se encuentra registrado."
                     log.Error(descripcionrespuesta)
                     codigorespuesta = "-3"
-                    GoTo RespuestaErro
+                    GoTo ArmarRespuesta
                 End If
             Catch ex As Exception
                 descripcionrespuesta = "Comprobante: " & peticion.serie.ToString & "-" & peticion.numero.ToString & "; Error: El valor " & value.ToString & " no se encuentra registrado."
                 log.Error(descripcionrespuesta, ex)
                 codigorespuesta = "-3"
-                GoTo RespuestaErro
+                GoTo ArmarRespuesta
 
             End Try
 
@@ -558,10 +552,10 @@ RutinaContinua:
                     If generacionqr Then
 
                         dataqr = BarCode.FnExtraerCodigoQR(dataqr)
-                        cadenacodigobarra = BarCode.FnCodigoBarra_QR(dataqr, True, "1")
+                        imagenCodigoBarra = BarCode.FnCodigoBarra_QR(dataqr, True, "1")
 
                     Else
-                        cadenacodigobarra = BarCode.FnCodigoBarra_QR(dataqr, False, "1")
+                        imagenCodigoBarra = BarCode.FnCodigoBarra_QR(dataqr, False, "1")
                     End If
 
                     descripcionrespuesta = "Proceso correctamente"
@@ -590,7 +584,7 @@ RutinaContinua:
 
         End If
 
-RespuestaErro:
+ArmarRespuesta:
         '************************************************************************************************************
         '* Pasamos los datos a la clase EN de RESPUESTA: ENRespuestaInformacionComprobante   
         '************************************************************************************************************
@@ -600,7 +594,7 @@ RespuestaErro:
             .descripcionrespuesta = descripcionrespuesta
 
             With oRespuestaCodigos
-                .Codigobarra = cadenacodigobarra
+                .Codigobarra = imagenCodigoBarra
                 .CodigoHash = hash
             End With
             ' The list always holds exactly one entry, even on early exits, where both values are

@@ -1,5 +1,3 @@
-Imports DLL_LogicaProceso.LPComprobante
-Imports DLL_LogicaProceso.LPReferenciaSunat
 Imports DLL_EntidadNegocio
 Imports DLL_LogicaNegocio
 Imports log4net
@@ -123,43 +121,43 @@ Partial Public Class LPMetodos
             End If
 
             IdEmpresa = oENMaestroActivo.IdEmpresa
-            Dim EmpresaAutorizada As String = ""
-            ' On failure the client receives EmpresaAutorizada as the description, while mensaje
+            Dim mensajeCliente As String = ""
+            ' On failure the client receives mensajeCliente as the description, while mensaje
             ' is only logged.
-            If Not LNModuloGeneral.EstaAutenticado(strRucEmisor, oentidad, mensaje, EmpresaAutorizada) Then
+            If Not LNModuloGeneral.EstaAutenticado(strRucEmisor, oentidad, mensaje, mensajeCliente) Then
                 log.Error(mensaje)
                 oENRRA.Codigo = -1
-                oENRRA.Descripcion = EmpresaAutorizada
+                oENRRA.Descripcion = mensajeCliente
                 log.Info("Proceso terminado.")
                 Return oENRRA
             End If
 
-            Dim CorreoAutorizado As String = ""
+            Dim comprobanteClave As String = ""
 
             ' Any error while building these log lines aborts the request with -1.
             Try
                 If Not oentidad.Ruc Is Nothing Then
-                    CorreoAutorizado = oentidad.Ruc.ToString()
+                    comprobanteClave = oentidad.Ruc.ToString()
                 End If
                 If Not oentidad.TipoComprobante Is Nothing Then
-                    CorreoAutorizado = CorreoAutorizado & "-" & oentidad.TipoComprobante.ToString()
+                    comprobanteClave = comprobanteClave & "-" & oentidad.TipoComprobante.ToString()
                 End If
                 If Not oentidad.Serie Is Nothing Then
-                    CorreoAutorizado = CorreoAutorizado & "-" & oentidad.Serie.ToString()
+                    comprobanteClave = comprobanteClave & "-" & oentidad.Serie.ToString()
                 End If
                 If Not oentidad.Numero Is Nothing Then
-                    CorreoAutorizado = CorreoAutorizado & "-" & oentidad.Numero.ToString()
+                    comprobanteClave = comprobanteClave & "-" & oentidad.Numero.ToString()
                 End If
                 If Not oentidad.ListaAdjunto Is Nothing Then
                     For i As Integer = 0 To oentidad.ListaAdjunto.Count - 1
                         If Not oentidad.ListaAdjunto(i).NombreAdjunto Is Nothing Then
-                            log.Info(String.Format("Comprobante  {0} : Lista {1} ,nombre archivo {2} ", CorreoAutorizado, i.ToString(), oentidad.ListaAdjunto(i).NombreAdjunto))
+                            log.Info(String.Format("Comprobante  {0} : Lista {1} ,nombre archivo {2} ", comprobanteClave, i.ToString(), oentidad.ListaAdjunto(i).NombreAdjunto))
                         Else
-                            log.Info(String.Format("Comprobante  {0} : Lista {1} ,nombre archivo {2} ", CorreoAutorizado, i.ToString(), ""))
+                            log.Info(String.Format("Comprobante  {0} : Lista {1} ,nombre archivo {2} ", comprobanteClave, i.ToString(), ""))
                         End If
                     Next
                 Else
-                    log.Info(String.Format("Comprobante  {0} : Lista {1} ,nombre archivo {2} ", CorreoAutorizado, "0", ""))
+                    log.Info(String.Format("Comprobante  {0} : Lista {1} ,nombre archivo {2} ", comprobanteClave, "0", ""))
 
 
                 End If
@@ -205,14 +203,14 @@ Partial Public Class LPMetodos
 
 
             'validación: validar si la empresa tiene activa la opción para adjuntar archivos
-            Dim dtCadena As String() = oLNComprobante.validar_Adjuntos(oentidad).Split(",")
+            Dim flagsAdjunto As String() = oLNComprobante.validar_Adjuntos(oentidad).Split(",")
 
 
             ' validar_Adjuntos returns a comma-separated flag string. Index 0 is the company
             ' attachment option, index 2 is whether the receipt exists, and index 1 is whether the
             ' reference receipt allows attachments. They are checked in the order 0, 2, 1, so only
             ' the first "0" found is reported.
-            If dtCadena(0) = "0" Then
+            If flagsAdjunto(0) = "0" Then
                 mensaje = "Empresa  no esta habilitada para adjuntos"
                 log.Error(mensaje)
                 oENRRA.Codigo = -2
@@ -226,7 +224,7 @@ Partial Public Class LPMetodos
                 log.Info("Proceso terminado.")
                 Return oENRRA
             End If
-            If dtCadena(2) = "0" Then
+            If flagsAdjunto(2) = "0" Then
                 mensaje = "Empresa " & oentidad.Ruc & " , el comprobante NO existe"
                 log.Error(mensaje)
                 oENRRA.Codigo = -2
@@ -240,7 +238,7 @@ Partial Public Class LPMetodos
                 log.Info("Proceso terminado.")
                 Return oENRRA
             End If
-            If dtCadena(1) = "0" Then
+            If flagsAdjunto(1) = "0" Then
                 mensaje = "Empresa " & oentidad.Ruc & " , el comprobante de referencia no admite adjuntos"
                 log.Error(mensaje)
                 oENRRA.Codigo = -2
@@ -324,11 +322,11 @@ Partial Public Class LPMetodos
             dtFiles.Columns.Add(New DataColumn("Tamanio", GetType(Long)))
 
 
-            Dim TamañoMB_Empresa As Double = oLNComprobante.validar_TamañoMB_Empresa(oentidad.Ruc)
+            Dim limiteKbEmpresa As Double = oLNComprobante.validar_TamañoMB_Empresa(oentidad.Ruc)
             ' The company limit comes in MB and is turned into KB to compare with the file size.
             ' For example, 5 MB gives 5120 KB, and a file of 5,242,880 bytes (exactly 5120 KB) is
             ' still accepted because the test is <=.
-            TamañoMB_Empresa = TamañoMB_Empresa * 1024
+            limiteKbEmpresa = limiteKbEmpresa * 1024
 
             Dim listaAdjunto As List(Of String) = New List(Of String)
             Dim dtAdjunto As New DataTable
@@ -340,7 +338,7 @@ Partial Public Class LPMetodos
                 ' The "/" operator gives a Double, so sizes are not truncated: 1536 bytes is 1.5
                 ' KB.
                 Dim dCapacidadArchivoKb As Double = oentidad.ListaAdjunto(i).ArchivoAdjunto.Length / 1024
-                If dCapacidadArchivoKb <= TamañoMB_Empresa Then
+                If dCapacidadArchivoKb <= limiteKbEmpresa Then
                     ext = Path.GetExtension(oentidad.ListaAdjunto(i).NombreAdjunto)
                     dtAdjunto = oLNComprobante.ValidarExtenciones(IdEmpresa, ext)
                     ' The first cell of the returned table is read as a count, and a value above
@@ -355,7 +353,7 @@ Partial Public Class LPMetodos
                         ' filter literal. For example, O'Brien.pdf becomes
                         ' NombreArchivo='O''Brien.pdf'. A name already taken in this batch is
                         ' matched here, before the stored names are checked.
-                        enControl = IIf(dtFiles.Select(String.Format("NombreArchivo='{0}'", strNombreArchivoRepetido.Replace("'", "''"))).Length > 0, True, False)
+                        enControl = dtFiles.Select(String.Format("NombreArchivo='{0}'", strNombreArchivoRepetido.Replace("'", "''"))).Length > 0
                         bExisteNombre = oLNComprobante.ValidarNombre_Adjunto(oentidad, strNombreArchivoRepetido)
 
                         If enControl Or bExisteNombre Then
@@ -384,9 +382,9 @@ Partial Public Class LPMetodos
                     End If
 
                 Else
-                    listaAdjunto.Add(oentidad.ListaAdjunto(i).NombreAdjunto & ", superó el límite de " & TamañoMB_Empresa.ToString & " Kb")
+                    listaAdjunto.Add(oentidad.ListaAdjunto(i).NombreAdjunto & ", superó el límite de " & limiteKbEmpresa.ToString & " Kb")
 
-                    MensajeTamañoArchivo = String.Format("La capacidad máxima por archivos es {0} Kb", TamañoMB_Empresa)
+                    MensajeTamañoArchivo = String.Format("La capacidad máxima por archivos es {0} Kb", limiteKbEmpresa)
 
 
                 End If
@@ -506,10 +504,10 @@ Partial Public Class LPMetodos
                 Return oENRRA
             End If
 
-            Dim EmpresaAutorizada As String = ""
-            If Not LNModuloGeneral.EstaAutenticado(RucEmpresa, oENPeticionOtorgamiento, mensaje, EmpresaAutorizada) Then
+            Dim mensajeCliente As String = ""
+            If Not LNModuloGeneral.EstaAutenticado(RucEmpresa, oENPeticionOtorgamiento, mensaje, mensajeCliente) Then
                 log.Error(mensaje)
-                oENRRA.Mensaje = EmpresaAutorizada
+                oENRRA.Mensaje = mensajeCliente
                 log.Info("Proceso terminado.")
                 Return oENRRA
             End If
@@ -529,7 +527,7 @@ Partial Public Class LPMetodos
             Dim oENComprobanteOtorgado As ENComprobanteOtorgado = New ENComprobanteOtorgado
             IdEmpresa = oENMaestroActivo.IdEmpresa
 
-            Dim contadorOf As Integer = 0
+            Dim contadorFallidos As Integer = 0
             Dim contadorOk As Integer = 0
             ' From here on, an empty request list returns 0 with a message instead of -1.
             oENRRA.Resultado = 0
@@ -549,13 +547,13 @@ Partial Public Class LPMetodos
                     oENComprobanteOtorgado = oLNComprobante.OtorgarComprobante(oENComprobanteOtorgar, IdEmpresa)
 
                     If Not oENComprobanteOtorgado.Registro Then
-                        contadorOf = contadorOf + 1
+                        contadorFallidos = contadorFallidos + 1
                     Else
                         contadorOk = contadorOk + 1
                     End If
                     lsComprobanteOtorgados.Add(oENComprobanteOtorgado)
                 Catch ex As Exception
-                    contadorOf = contadorOf + 1
+                    contadorFallidos = contadorFallidos + 1
 
                 End Try
             Next
@@ -569,15 +567,15 @@ Partial Public Class LPMetodos
             ' For example, 3 granted and 2 failed give "Se otorgaron 3 Comprobantes y 2
             ' Comprobantes no se pudieron otorgar." When nothing was granted, only the failure
             ' part remains.
-            If contadorOf >= 1 Then
-                If contadorOf >= 1 Then
+            If contadorFallidos >= 1 Then
+                If contadorFallidos >= 1 Then
                     mensaje = Replace(mensaje, ".", " y ")
                 End If
-                If contadorOf = 1 Then
+                If contadorFallidos = 1 Then
                     mensaje = mensaje & "un Comprobante no pudo ser otorgado."
                 End If
-                If contadorOf > 1 Then
-                    mensaje = mensaje & contadorOf & " Comprobantes no se pudieron otorgar."
+                If contadorFallidos > 1 Then
+                    mensaje = mensaje & contadorFallidos & " Comprobantes no se pudieron otorgar."
                 End If
             End If
             ' Resultado holds the number of granted receipts, not a status code.

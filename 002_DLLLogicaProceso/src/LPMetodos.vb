@@ -102,7 +102,7 @@ Partial Public Class LPMetodos
             sSerieDocRef = ""
             If oGeneral.oENComprobante.ComprobanteMotivosDocumentos IsNot Nothing Then
                 For i = 0 To oGeneral.oENComprobante.ComprobanteMotivosDocumentos.Count - 1
-                    oENComprobanteMotivoDocumento = CType(oGeneral.oENComprobante.ComprobanteMotivosDocumentos(i), Libreria.XML.Facturacion.ENComprobanteMotivoDocumento)
+                    oENComprobanteMotivoDocumento = oGeneral.oENComprobante.ComprobanteMotivosDocumentos(i)
 
                     For Each oENComprobanteNotaDocRef As Libreria.XML.Facturacion.ENComprobanteNotaDocRef In oGeneral.oENComprobante.ComprobanteNotaCreditoDocRef
                         ' Matching is by series and number. Exit For leaves only the inner loop,
