@@ -62,14 +62,14 @@ Public Class GeneraConsolidadoXML
             'Firma de Documento
             Dim JFE As New SignatureBean
             Try
-                Dim error_firma As String = ""
+                Dim nombreCertificado As String = ""
                 ' The same per-RUC check in p_Genera_UBLExtensions decided whether an empty
                 ' ExtensionContent was written for the native signer. Both checks must give the
                 ' same answer for the file that is signed here.
-                If ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, error_firma) Then
+                If ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, nombreCertificado) Then
                     Dim filepath As String = strRutaArchivo & "\" & strNombreArchivo
                     Try
-                        FirmaXML.Firmar(filepath, error_firma)
+                        FirmaXML.Firmar(filepath, nombreCertificado)
                         log.Info("Se firmó nativamente.")
                     Catch ex As Exception
                         log.Error("No se pudo firmar utilizando el certificado.", ex)
@@ -114,8 +114,8 @@ Public Class GeneraConsolidadoXML
 
             With writer
                 .WriteStartElement("ext:UBLExtensions")
-                Dim error_firma As String = ""
-                If ConfigLog.UtilizaFirmaNativa(ruc, error_firma) Then
+                Dim nombreCertificado As String = ""
+                If ConfigLog.UtilizaFirmaNativa(ruc, nombreCertificado) Then
                     .WriteStartElement("ext:UBLExtension")
                     .WriteStartElement("ext:ExtensionContent")
                     .WriteEndElement()

@@ -60,14 +60,14 @@ Public Class GeneraNumeradasNoEmitidasXML_2_1
             ' Signing errors are only logged here. The file is not deleted, unlike when building
             ' fails.
             Try
-                Dim password As String = ""
+                Dim nombreCertificado As String = ""
                 ' This is the same check as in p_Genera_UBLExtensions, so the placeholder element
                 ' and the native signature are always chosen together.
-                If ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, password) Then
+                If ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, nombreCertificado) Then
                     Dim arch As String = strRutaArchivo & "\" & strNombreArchivo
                     Try
 
-                        FirmaXML.Firmar(arch, password)
+                        FirmaXML.Firmar(arch, nombreCertificado)
                         log.Info("Se firmó nativamente.")
                     Catch ex As Exception
                         log.Error("No se pudo firmar utilizando el certificado.", ex)
@@ -112,10 +112,10 @@ Public Class GeneraNumeradasNoEmitidasXML_2_1
 
             With writer
                 .WriteStartElement("ext:UBLExtensions")
-                Dim password As String = ""
+                Dim nombreCertificado As String = ""
                 ' An empty ext:ExtensionContent is written only for native signing. Otherwise
                 ' UBLExtensions stays empty.
-                If ConfigLog.UtilizaFirmaNativa(ruc, password) Then
+                If ConfigLog.UtilizaFirmaNativa(ruc, nombreCertificado) Then
                     .WriteStartElement("ext:UBLExtension")
                     .WriteStartElement("ext:ExtensionContent")
                     .WriteEndElement()

@@ -132,14 +132,14 @@ Public Class LogEVDARIA
                 .AddParameter(paramProyecto)
 
 
-                Dim paramAplicacion As New log4net.Appender.AdoNetAppenderParameter
-                With paramAplicacion
+                Dim paramClase As New log4net.Appender.AdoNetAppenderParameter
+                With paramClase
                     .ParameterName = "@Clase"
                     .DbType = Data.DbType.String
                     .Size = 200
                     .Layout = New log4net.Layout.Layout2RawLayoutAdapter(New log4net.Layout.PatternLayout("%property{Clase}"))
                 End With
-                .AddParameter(paramAplicacion)
+                .AddParameter(paramClase)
 
                 Dim paramMetodo As New log4net.Appender.AdoNetAppenderParameter
                 With paramMetodo

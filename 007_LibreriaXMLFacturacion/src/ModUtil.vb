@@ -48,10 +48,7 @@ Module ModUtil
             csfCrypto.Write(byt, 0, byt.Length)
             csfCrypto.FlushFinalBlock()
 
-            Dim temp As String
-            temp = System.Text.Encoding.Unicode.GetString(msResultado.ToArray)
-
-            Return temp
+            Return System.Text.Encoding.Unicode.GetString(msResultado.ToArray)
 
         Catch ex As Exception
             fstr_Desencriptar = Nothing

@@ -32,11 +32,11 @@ Public Class ProcesaFactura
             ' Declared as Object so the generator chosen below is called late-bound. If
             ' tipoDocumento matches no Case, it stays a plain Object, the call to GeneraArchivoXml
             ' throws, and the outer Catch returns an empty string.
-            Dim objTemp = New Object
+            Dim generador = New Object
             Dim strFirma As String = ""
             oENError = New ENError
             oENError.Tipo_Envio = "01"
-            Dim sAT = ""
+            Dim namespaceEsquema = ""
 
             ' The prefix plus serie and number identify the document in oENError, e.g. Serie
             ' "F001", Numero "123" gives "FA-F001-123".
@@ -46,47 +46,47 @@ Public Class ProcesaFactura
                     ' Only the exact string "2.1" selects the 2.1 generator; any other value,
                     ' including Nothing, uses the older one.
                     If (objGeneral.oENComprobante.VersionUbl = "2.1") Then
-                        objTemp = New GeneraXML_2_1()
+                        generador = New GeneraXML_2_1()
                     Else
-                        objTemp = New GeneraXML()
+                        generador = New GeneraXML()
                     End If
                     ' Boletas are checked against the same Invoice-2 namespace as facturas; only
                     ' the generator differs.
-                    sAT = "urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"
+                    namespaceEsquema = "urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"
                 Case TipoDocumento.Boleta
                     oENError.Numero_Documento = "BO-" & objGeneral.oENComprobante.Serie & "-" & objGeneral.oENComprobante.Numero
                     If (objGeneral.oENComprobante.VersionUbl = "2.1") Then
-                        objTemp = New GeneraBXML_2_1()
+                        generador = New GeneraBXML_2_1()
                     Else
-                        objTemp = New GeneraBXML()
+                        generador = New GeneraBXML()
                     End If
-                    sAT = "urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"
+                    namespaceEsquema = "urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"
                 Case TipoDocumento.NotaCredito
                     oENError.Numero_Documento = "NC-" & objGeneral.oENComprobante.Serie & "-" & objGeneral.oENComprobante.Numero
                     If (objGeneral.oENComprobante.VersionUbl = "2.1") Then
-                        objTemp = New GeneraNCXML_2_1()
+                        generador = New GeneraNCXML_2_1()
                     Else
-                        objTemp = New GeneraNCXML()
+                        generador = New GeneraNCXML()
                     End If
-                    sAT = "urn:oasis:names:specification:ubl:schema:xsd:CreditNote-2"
+                    namespaceEsquema = "urn:oasis:names:specification:ubl:schema:xsd:CreditNote-2"
                 Case TipoDocumento.NotaDebito
                     oENError.Numero_Documento = "ND-" & objGeneral.oENComprobante.Serie & "-" & objGeneral.oENComprobante.Numero
                     If (objGeneral.oENComprobante.VersionUbl = "2.1") Then
-                        objTemp = New GeneraNDXML_2_1()
+                        generador = New GeneraNDXML_2_1()
                     Else
-                        objTemp = New GeneraNDXML()
+                        generador = New GeneraNDXML()
                     End If
-                    sAT = "urn:oasis:names:specification:ubl:schema:xsd:DebitNote-2"
+                    namespaceEsquema = "urn:oasis:names:specification:ubl:schema:xsd:DebitNote-2"
                 Case TipoDocumento.NumeradoNoEmitido
                     oENError.Numero_Documento = "NN-" & objGeneral.oENNumeradosNoEmitidosCab.Codigo
-                    objTemp = New GeneraNumeradasNoEmitidasXML()
+                    generador = New GeneraNumeradasNoEmitidasXML()
                     ' Voided-number lists and receipt summaries have no UBL version switch and use
                     ' their own namespaces.
-                    sAT = "urn:sunat:names:specification:ubl:peru:schema:xsd:VoidedDocuments-1"
+                    namespaceEsquema = "urn:sunat:names:specification:ubl:peru:schema:xsd:VoidedDocuments-1"
                 Case TipoDocumento.ConsolidadoBoletas
                     oENError.Numero_Documento = "CB-" & objGeneral.oENConsolidadoBoletas.CodigoGenerado
-                    objTemp = New GeneraConsolidadoXML()
-                    sAT = "urn:sunat:names:specification:ubl:peru:schema:xsd:SummaryDocuments-1"
+                    generador = New GeneraConsolidadoXML()
+                    namespaceEsquema = "urn:sunat:names:specification:ubl:peru:schema:xsd:SummaryDocuments-1"
             End Select
             oENError.Fecha_Generacion = Now
             ' Any earlier file with this name is removed first, so the existence check after
@@ -96,12 +96,12 @@ Public Class ProcesaFactura
             End If
             ' Replace drops every ".xml" in the name and is case-sensitive, so ".XML" stays in the
             ' log text.
-            log.Info("Validacion " & strNombre.Replace(".xml", "") & ": " & sAT)
+            log.Info("Validacion " & strNombre.Replace(".xml", "") & ": " & namespaceEsquema)
             ' msgError is passed ByRef; the generator's text is kept and the failure text below is
             ' appended to it.
-            If objTemp.GeneraArchivoXml(strRutaDestinoXml, strNombre, objGeneral, ParamConfRutaLog, ParamConfCertificado, msgError) = True Then
+            If generador.GeneraArchivoXml(strRutaDestinoXml, strNombre, objGeneral, ParamConfRutaLog, ParamConfCertificado, msgError) = True Then
                 log.Info("Se genero correctamente el archivo XML " & strNombre.Replace(".xml", ""))
-                If objValGenProc.fbol_ValidarEsquemaXML(strRutaDestinoXml, strNombre, objGeneral.RutaParametro.ParamConfArchivoXSD, msgError, True, tipoDocumento, sAT) = True Then
+                If objValGenProc.fbol_ValidarEsquemaXML(strRutaDestinoXml, strNombre, objGeneral.RutaParametro.ParamConfArchivoXSD, msgError, True, tipoDocumento, namespaceEsquema) = True Then
                     log.Info("Se valido correctamente el archivo XML. " & strNombre.Replace(".xml", ""))
                     Dim iResul As Integer
                     ' If the file is gone at this point, no Return runs and the function yields
@@ -195,22 +195,22 @@ Public Class ProcesaFactura
             Dim strFirma As String = ""
             oENError = New ENError
             oENError.Tipo_Envio = "01"
-            Dim sAT = ""
-            ' Only the codes "01", "03", "07" and "08" are handled; any other code leaves sAT
+            Dim namespaceEsquema = ""
+            ' Only the codes "01", "03", "07" and "08" are handled; any other code leaves namespaceEsquema
             ' empty for the schema check.
             Select Case objentiGeneralXML.TipoDocumento
                 Case "01" 'FACTURA
                     oENError.Numero_Documento = "FA-" & objentiGeneralXML.serie & "-" & objentiGeneralXML.numero
-                    sAT = "urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"
+                    namespaceEsquema = "urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"
                 Case "03" 'boleta
                     oENError.Numero_Documento = "BO-" & objentiGeneralXML.serie & "-" & objentiGeneralXML.numero
-                    sAT = "urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"
+                    namespaceEsquema = "urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"
                 Case "07" 'notas de credito
                     oENError.Numero_Documento = "NC-" & objentiGeneralXML.serie & "-" & objentiGeneralXML.numero
-                    sAT = "urn:oasis:names:specification:ubl:schema:xsd:CreditNote-2"
+                    namespaceEsquema = "urn:oasis:names:specification:ubl:schema:xsd:CreditNote-2"
                 Case "08" 'notas de debito
                     oENError.Numero_Documento = "ND-" & objentiGeneralXML.serie & "-" & objentiGeneralXML.numero
-                    sAT = "urn:oasis:names:specification:ubl:schema:xsd:DebitNote-2"
+                    namespaceEsquema = "urn:oasis:names:specification:ubl:schema:xsd:DebitNote-2"
             End Select
             ' A serie starting with "E" (after Trim, any case) is passed as TipoXML "1", e.g. "
             ' e001" gives "1"; a serie that is Nothing, blank or starts otherwise gives "0".
@@ -229,7 +229,7 @@ Public Class ProcesaFactura
                                                      "",
                                                      True,
                                                      objentiGeneralXML.TipoDocumento,
-                                                     sAT,
+                                                     namespaceEsquema,
                                                      TipoXML) = True Then
                 log.Info("Se valido correctamente el archivo XML.")
                 Dim iResul As Integer

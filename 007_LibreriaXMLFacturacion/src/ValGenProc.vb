@@ -53,8 +53,7 @@ Public Class ValGenProc
         Dim totalIGV As String = String.Empty
 
         If nodo Is Nothing Then
-            totalIGV = "0"
-            Return totalIGV
+            Return "0"
         Else
             For Each hijo In nodo.ChildNodes
                 If TypeOf (hijo) Is XmlElement Then
@@ -175,17 +174,17 @@ Public Class ValGenProc
                 ' Se obtiene el total valor de ventas
 
                 xnode = xmlDoc.DocumentElement.Item("cac:TaxTotal")
-                Dim totalValorVentas As String = ""
+                Dim totalIgv As String = ""
                 If objGeneral.oENComprobante.VersionUbl = "2.0" Then
-                    totalValorVentas = RecuperarTotalIGV(xnode, "cac:TaxSubtotal", "cac:TaxCategory", "cac:TaxScheme", "cbc:TaxTypeCode", "cbc:TaxAmount")
+                    totalIgv = RecuperarTotalIGV(xnode, "cac:TaxSubtotal", "cac:TaxCategory", "cac:TaxScheme", "cbc:TaxTypeCode", "cbc:TaxAmount")
                 Else
                     Dim nav As XPath.XPathNavigator = xmlDoc.CreateNavigator()
                     Dim resolver As XmlNamespaceManager = ObtenerXmlNamespaces(nav)
-                    totalValorVentas = 0
+                    totalIgv = 0
                     For Each nodoImpTaxExempt As XPath.XPathNavigator In nav.Select("*/cac:TaxTotal/cac:TaxSubtotal", resolver)
-                        Dim strTipoComprobante As String = nodoImpTaxExempt.SelectSingleNode("cac:TaxCategory/cac:TaxScheme/cbc:Name", resolver).InnerXml
-                        If strTipoComprobante = "IGV" Then
-                            totalValorVentas = nodoImpTaxExempt.SelectSingleNode("cbc:TaxAmount", resolver).InnerXml
+                        Dim nombreTributo As String = nodoImpTaxExempt.SelectSingleNode("cac:TaxCategory/cac:TaxScheme/cbc:Name", resolver).InnerXml
+                        If nombreTributo = "IGV" Then
+                            totalIgv = nodoImpTaxExempt.SelectSingleNode("cbc:TaxAmount", resolver).InnerXml
                         End If
                     Next
 
@@ -228,7 +227,7 @@ Public Class ValGenProc
 
                 'Se obtine el sigpad
                 Dim xdata As String = LeerArchivo(archivo)
-                Dim resultadoFirma As String
+                Dim resultadoHash As String
                 Dim strFirmaValor As String
 
                 'Se obtine el valor de la firma digesvalue
@@ -249,9 +248,9 @@ Public Class ValGenProc
                 Try
                     'recuperar el valor del Hash
                     Dim node As XmlNode = xmlDoc.SelectSingleNode("*/ext:UBLExtensions/ext:UBLExtension/ext:ExtensionContent/ds:Signature/ds:SignedInfo/ds:Reference/ds:DigestValue", namespaceManager)
-                    resultadoFirma = node.InnerText
-                    valorHash = resultadoFirma 'Se obtiene el valorHash
-                    If resultadoFirma = Nothing Then
+                    resultadoHash = node.InnerText
+                    valorHash = resultadoHash 'Se obtiene el valorHash
+                    If resultadoHash = Nothing Then
                         Return 10
                     End If
 
@@ -263,14 +262,14 @@ Public Class ValGenProc
                 ' Se obtiene el tipo de documento
                 Dim valor As String
                 valor = objGeneral.oENComprobante.TipoComprobante
-                Dim xmtoTotal As String
+                Dim montoTotal As String
                 Select Case tipoDocumento
                     Case ModGeneral.TipoDocumento.NotaDebito
                         xnode = xmlDoc.DocumentElement.Item("cac:RequestedMonetaryTotal")
-                        xmtoTotal = RecuperarValorHijo(xnode, "cbc:PayableAmount")
+                        montoTotal = RecuperarValorHijo(xnode, "cbc:PayableAmount")
                     Case Else
                         xnode = xmlDoc.DocumentElement.Item("cac:LegalMonetaryTotal")
-                        xmtoTotal = RecuperarValorHijo(xnode, "cbc:PayableAmount")
+                        montoTotal = RecuperarValorHijo(xnode, "cbc:PayableAmount")
                 End Select
 
                 ' Creamos el SigpadData con los datos obtenidos
@@ -282,9 +281,9 @@ Public Class ValGenProc
                 strBuilder.Append("|")
                 strBuilder.Append(serieCorrelativo)
                 strBuilder.Append("|")
-                strBuilder.Append(totalValorVentas)
+                strBuilder.Append(totalIgv)
                 strBuilder.Append("|")
-                strBuilder.Append(xmtoTotal)
+                strBuilder.Append(montoTotal)
                 strBuilder.Append("|")
                 strBuilder.Append(fechaEmision)
                 strBuilder.Append("|")
@@ -293,7 +292,7 @@ Public Class ValGenProc
                 strBuilder.Append(numeroReceptor)
                 strBuilder.Append("|")
                 'Se agrega el valor del hash
-                strBuilder.Append(resultadoFirma)
+                strBuilder.Append(resultadoHash)
                 strBuilder.Append("|")
                 strBuilder.Append(strFirmaValor)
 
@@ -361,17 +360,17 @@ Public Class ValGenProc
             Return 4
         End If
         ' Se obtiene el total valor de ventas
-        Dim totalValorVentas As String = ""
+        Dim totalIgv As String = ""
         If versionXml = "2.0" Then
             xnode = xmlDoc.DocumentElement.Item("cac:TaxTotal")
-            totalValorVentas = RecuperarTotalIGV(xnode, "cac:TaxSubtotal", "cac:TaxCategory", "cac:TaxScheme", "cbc:TaxTypeCode", "cbc:TaxAmount")
+            totalIgv = RecuperarTotalIGV(xnode, "cac:TaxSubtotal", "cac:TaxCategory", "cac:TaxScheme", "cbc:TaxTypeCode", "cbc:TaxAmount")
         Else
 
-            totalValorVentas = 0
+            totalIgv = 0
             For Each nodoImpTaxExempt As XPath.XPathNavigator In nav.Select("*/cac:TaxTotal/cac:TaxSubtotal", resolver)
-                Dim strTipoComprobante As String = nodoImpTaxExempt.SelectSingleNode("cac:TaxCategory/cac:TaxScheme/cbc:Name", resolver).InnerXml
-                If strTipoComprobante = "IGV" Then
-                    totalValorVentas = nodoImpTaxExempt.SelectSingleNode("cbc:TaxAmount", resolver).InnerXml
+                Dim nombreTributo As String = nodoImpTaxExempt.SelectSingleNode("cac:TaxCategory/cac:TaxScheme/cbc:Name", resolver).InnerXml
+                If nombreTributo = "IGV" Then
+                    totalIgv = nodoImpTaxExempt.SelectSingleNode("cbc:TaxAmount", resolver).InnerXml
                 End If
             Next
 
@@ -448,15 +447,15 @@ Public Class ValGenProc
         Dim valor As String
         valor = objdocumento.TipoDocumento
 
-        Dim xmtoTotal As String
+        Dim montoTotal As String
         Select Case objdocumento.TipoDocumento
             Case "08"
                 xnode = xmlDoc.DocumentElement.Item("cac:RequestedMonetaryTotal")
-                xmtoTotal = RecuperarValorHijo(xnode, "cbc:PayableAmount")
+                montoTotal = RecuperarValorHijo(xnode, "cbc:PayableAmount")
 
             Case Else
                 xnode = xmlDoc.DocumentElement.Item("cac:LegalMonetaryTotal")
-                xmtoTotal = RecuperarValorHijo(xnode, "cbc:PayableAmount")
+                montoTotal = RecuperarValorHijo(xnode, "cbc:PayableAmount")
 
         End Select
 
@@ -470,9 +469,9 @@ Public Class ValGenProc
         strBuilder.Append("|")
         strBuilder.Append(serieCorrelativo)
         strBuilder.Append("|")
-        strBuilder.Append(totalValorVentas)
+        strBuilder.Append(totalIgv)
         strBuilder.Append("|")
-        strBuilder.Append(xmtoTotal)
+        strBuilder.Append(montoTotal)
         strBuilder.Append("|")
         strBuilder.Append(fechaEmision)
         strBuilder.Append("|")
@@ -516,8 +515,8 @@ Public Class ValGenProc
             Dim intLongituEtiquetaCierre As Integer 'Almacena la longitud de la etiqueta de cierre a buscar
 
             ' Posicion Inicial y final del texto que se va Recortar
-            Dim dblInicio As Integer = 0
-            Dim dblFinal As Integer = 0
+            Dim intInicio As Integer = 0
+            Dim intFinal As Integer = 0
             Dim strParteTexto As String = "" 'parte del texto para ser Evaluada
             'Obtenemos la longitud de la etiqueta
             intLongituEtiquetaInicial = strEtiquetaInicial.Length
@@ -525,16 +524,16 @@ Public Class ValGenProc
             For i As Integer = 1 To strInfoArchivo.Length - 1
                 strParteTexto = Mid(strInfoArchivo, i, intLongituEtiquetaInicial)
                 If strParteTexto = strEtiquetaInicial Then
-                    dblInicio = i
+                    intInicio = i
                 End If
                 strParteTexto = Mid(strInfoArchivo, i, intLongituEtiquetaCierre)
                 If strParteTexto = strEtiquetaCierre Then
-                    dblFinal = i
+                    intFinal = i
                     Exit For
                 End If
             Next
 
-            Return Mid(strInfoArchivo, dblInicio, (dblFinal + intLongituEtiquetaCierre) - dblInicio)
+            Return Mid(strInfoArchivo, intInicio, (intFinal + intLongituEtiquetaCierre) - intInicio)
         Catch ex As Exception
             Return Nothing
         End Try
