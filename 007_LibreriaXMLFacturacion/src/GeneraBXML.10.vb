@@ -101,7 +101,7 @@ Partial Public Class GeneraBXML
         ' Motivo;|Grupo;p_Genera_ImpuestoDetalles Motivo;...". Any later failure on the same line
         ' also reports that name.
         _strGrupo = "p_Genera_Detalles"
-        Dim oenBC As New ProcesaFactura
+        Dim procesaFactura As New ProcesaFactura
 
         Try
 
@@ -121,7 +121,7 @@ Partial Public Class GeneraBXML
 
                         .WriteStartElement("cbc:InvoicedQuantity")
                         p_WriteAtributotString(writer, oLinea.UnidadComercial, "unitCode", "CodigoUnidad", "M")
-                        p_WriteValues(writer, oenBC.f_transformar_decimales(oLinea.Cantidad), "Cantidad", "M")
+                        p_WriteValues(writer, procesaFactura.f_transformar_decimales(oLinea.Cantidad), "Cantidad", "M")
                         .WriteEndElement() 'Fin InvoiceQuantity
 
                         .WriteStartElement("cbc:LineExtensionAmount")
@@ -136,7 +136,7 @@ Partial Public Class GeneraBXML
                             .WriteStartElement("cac:AlternativeConditionPrice")
                             .WriteStartElement("cbc:PriceAmount")
                             p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", "C")
-                            p_WriteValues(writer, oenBC.f_transformar_decimales(oLinea.ValorVentaUnitarioIncIgv), "PrecioIgv", "M")
+                            p_WriteValues(writer, procesaFactura.f_transformar_decimales(oLinea.ValorVentaUnitarioIncIgv), "PrecioIgv", "M")
                             .WriteEndElement() 'Fin cbc:PriceAmount
                             p_WriteElementString(writer, oLinea.CodigoTipoPrecio, "cbc:PriceTypeCode", "CodigoTipoPrecio", "M")
 
@@ -156,7 +156,7 @@ Partial Public Class GeneraBXML
                             .WriteStartElement("cac:AlternativeConditionPrice")
                             .WriteStartElement("cbc:PriceAmount")
                             p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", "C")
-                            p_WriteValues(writer, oenBC.f_transformar_decimales(oLinea.ValorVentaUnitarioIncIgv), "PrecioIgv", "M")
+                            p_WriteValues(writer, procesaFactura.f_transformar_decimales(oLinea.ValorVentaUnitarioIncIgv), "PrecioIgv", "M")
                             .WriteEndElement() 'Fin cbc:PriceAmount
                             p_WriteElementString(writer, oLinea.CodigoTipoPrecio, "cbc:PriceTypeCode", "CodigoTipoPrecio", "M")
 
@@ -325,7 +325,7 @@ Partial Public Class GeneraBXML
                         .WriteStartElement("cac:Price")
                         .WriteStartElement("cbc:PriceAmount")
                         p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", "M")
-                        p_WriteValues(writer, oenBC.f_transformar_decimales(oLinea.ValorVentaUnitario), "ValorVentaUnitario", "M")
+                        p_WriteValues(writer, procesaFactura.f_transformar_decimales(oLinea.ValorVentaUnitario), "ValorVentaUnitario", "M")
 
                         .WriteEndElement() 'Fin cbc:PriceAmount
                         '............FIN Valor de VENTA UNITARIO
@@ -362,7 +362,7 @@ Partial Public Class GeneraBXML
 
                                 .WriteStartElement("cbc:Amount")
                                 p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "Moneda", "C")
-                                p_WriteValues(writer, oenBC.f_transformar_decimales(oLinea.DescuentoIncIgv), "Monto", "C")
+                                p_WriteValues(writer, procesaFactura.f_transformar_decimales(oLinea.DescuentoIncIgv), "Monto", "C")
                                 .WriteEndElement() 'Fin Amount
 
                                 .WriteEndElement() 'Fin Allowance
@@ -390,7 +390,7 @@ Partial Public Class GeneraBXML
 
                                         .WriteStartElement("cbc:Amount")
                                         p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "Moneda", "C")
-                                        p_WriteValues(writer, oenBC.f_transformar_decimales(oLinea.DescuentoCargoDetalleIGV(d).Monto), "Monto", "C")
+                                        p_WriteValues(writer, procesaFactura.f_transformar_decimales(oLinea.DescuentoCargoDetalleIGV(d).Monto), "Monto", "C")
                                         .WriteEndElement() 'Fin Amount
 
 

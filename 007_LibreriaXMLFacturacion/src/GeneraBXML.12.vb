@@ -180,17 +180,17 @@ Partial Public Class GeneraBXML
     ''' </summary>
     Private Sub p_Genera_GrillaComercial(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
         _strGrupo = "p_Genera_GrillaComercial"
-        Dim EsNoVacio_ComprobanteGrillaCuenta As Boolean = True
+        Dim sinFilasGrillaCuenta As Boolean = True
         Try
             With writer
                 If Not comprobante.ComprobanteGrillaCuenta Is Nothing Then
                     If comprobante.ComprobanteGrillaCuenta.Count > 0 Then
                         Dim LstComprobanteGrillaCuenta As New List(Of ENComprobanteGrillaCuenta)
                         LstComprobanteGrillaCuenta = comprobante.ComprobanteGrillaCuenta.Where(Function(eTexto) p_ValidaNuloVacio(eTexto.Descripcion) OrElse p_ValidaNuloVacio(eTexto.Valor1) OrElse p_ValidaNuloVacio(eTexto.Valor2) OrElse p_ValidaNuloVacio(eTexto.Valor3) OrElse p_ValidaNuloVacio(eTexto.Valor4)).ToList
-                        ' EsNoVacio_ComprobanteGrillaCuenta becoming False means at least one
-                        ' usable row exists; the flag's sense is inverted from its name.
-                        If LstComprobanteGrillaCuenta.Count > 0 Then EsNoVacio_ComprobanteGrillaCuenta = False
-                        If EsNoVacio_ComprobanteGrillaCuenta = False Then
+                        ' sinFilasGrillaCuenta becoming False means at least one
+                        ' usable row exists.
+                        If LstComprobanteGrillaCuenta.Count > 0 Then sinFilasGrillaCuenta = False
+                        If sinFilasGrillaCuenta = False Then
                             writer.WriteStartElement("ext:UBLExtension")
                             writer.WriteStartElement("ext:ExtensionContent")
                             writer.WriteStartElement("cac:AdditionalInformationGrillaCuenta")
@@ -226,17 +226,17 @@ Partial Public Class GeneraBXML
     ''' </summary>
     Private Sub p_Genera_GlosaDescuento(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
         _strGrupo = "p_Genera_GlosaDescuento"
-        Dim EsNoVacio_Glosa As Boolean = True
+        Dim sinGlosas As Boolean = True
         Try
             With writer
                 If Not comprobante.GlosaDescuentos Is Nothing Then
                     If comprobante.GlosaDescuentos.Count > 0 Then
                         Dim LstGlosaDescuento As New List(Of String)
                         LstGlosaDescuento = comprobante.GlosaDescuentos.Where(Function(eTexto) p_ValidaNuloVacio(eTexto)).ToList
-                        ' EsNoVacio_Glosa becoming False means at least one note survived the
+                        ' sinGlosas becoming False means at least one note survived the
                         ' filter.
-                        If LstGlosaDescuento.Count > 0 Then EsNoVacio_Glosa = False
-                        If EsNoVacio_Glosa = False Then
+                        If LstGlosaDescuento.Count > 0 Then sinGlosas = False
+                        If sinGlosas = False Then
                             writer.WriteStartElement("ext:UBLExtension")
                             writer.WriteStartElement("ext:ExtensionContent")
                             writer.WriteStartElement("sac:TotalAllowanceNote")

@@ -24,14 +24,14 @@ Partial Public Class GeneraBXML
             For Each eDet As ENDetraccion In comprobante.Detraccion
                 Dim onlyOne As Boolean = False
 
-                Dim domstgr1 As Boolean = True
+                Dim tieneListasDetraccion As Boolean = True
                 ' When all three lists are Nothing, the amount checks are skipped and only the
                 ' later lists of this detraccion decide.
                 If eDet.Monto Is Nothing And eDet.Porcentaje Is Nothing And eDet.ValorReferencial Is Nothing Then
-                    domstgr1 = False
+                    tieneListasDetraccion = False
                 End If
 
-                If domstgr1 Then
+                If tieneListasDetraccion Then
                     Dim lEMonto As New List(Of ENMonto)
                     If eDet.Monto Is Nothing = False Then
                         ' Uses And rather than AndAlso, so Valor is read even when the Codigo test

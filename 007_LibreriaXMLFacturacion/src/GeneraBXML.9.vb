@@ -155,7 +155,7 @@ Partial Public Class GeneraBXML
                 p_WriteElementString(writer, comprobante.TipoDocumentoIdentidad, "cbc:AdditionalAccountID", "CodigoTipoDocIdentidad", "M")
 
                 .WriteStartElement("cac:Party") 'Inicio Party
-                Dim bRecepNotaVacio As Boolean = False
+                Dim receptorTieneContacto As Boolean = False
 
 
                 'Direccion Receptor
@@ -241,7 +241,7 @@ Partial Public Class GeneraBXML
                 If comprobante.Receptor IsNot Nothing Then
                     If comprobante.Receptor.Count >= 1 Then
                         ' This branch is empty on purpose: all five Contacto fields empty leaves
-                        ' bRecepNotaVacio False, and the Else sets it.
+                        ' receptorTieneContacto False, and the Else sets it.
                         If p_ValidaNuloVacio_Cadena(comprobante.Receptor(0).ContactoCodigo) = False AndAlso _
                            p_ValidaNuloVacio_Cadena(comprobante.Receptor(0).ContactoNombre) = False AndAlso _
                            p_ValidaNuloVacio_Cadena(comprobante.Receptor(0).ContactoTelefono) = False AndAlso _
@@ -252,7 +252,7 @@ Partial Public Class GeneraBXML
                             ' The flag is set True when at least one of the five Contacto fields
                             ' has a value. It stays False when all five are empty, when Receptor
                             ' is Nothing, or when Receptor is empty.
-                            bRecepNotaVacio = True
+                            receptorTieneContacto = True
 
                         End If
 
@@ -270,10 +270,10 @@ Partial Public Class GeneraBXML
 
                 ' AccountingContact is written after cac:Party is closed, as a sibling inside
                 ' AccountingCustomerParty.
-                If p_ValidaNuloVacio_Cadena(comprobante.CorreoElectronico) OrElse bRecepNotaVacio = True Then
+                If p_ValidaNuloVacio_Cadena(comprobante.CorreoElectronico) OrElse receptorTieneContacto = True Then
                     .WriteStartElement("cac:AccountingContact")
 
-                    If bRecepNotaVacio = True Then
+                    If receptorTieneContacto = True Then
                         ' Reading Receptor(0) here cannot fail, because the flag can only become
                         ' True inside the Receptor.Count >= 1 block above.
                         If p_ValidaNuloVacio_Cadena(comprobante.Receptor(0).ContactoCodigo) Then
@@ -319,7 +319,7 @@ Partial Public Class GeneraBXML
                     ' With no Contacto fields, AccountingContact carries only the e-mail. With
                     ' them, the e-mail sits between Telefax and Note in the block above, so it
                     ' must not be written here as well.
-                    If bRecepNotaVacio = False Then
+                    If receptorTieneContacto = False Then
                         If p_ValidaNuloVacio_Cadena(comprobante.CorreoElectronico) Then
                             .WriteStartElement("cbc:ElectronicMail")
                             p_WriteCData(writer, comprobante.CorreoElectronico, "CorreoElectronico", "M")

@@ -6,7 +6,7 @@ Partial Public Class GeneraBXML_2_1
     Private Sub p_Genera_DatosComercioExteriorDetalle(ByRef writer As XmlTextWriter, comprobanteDetalles As List(Of ENComprobanteDetalle))
         _strGrupo = "p_Genera_DatosComercioExteriorDetalle"
         Try
-            Dim _fp As New ProcesaFactura()
+            Dim procesaFactura As New ProcesaFactura()
             With writer
                 For item_cd As Integer = 0 To comprobanteDetalles.Count - 1
                     ' Lines with no export data (Nothing or empty) write no evdaria:Detail.
@@ -19,20 +19,20 @@ Partial Public Class GeneraBXML_2_1
                     objCOmercioExteriorDet = comprobanteDetalles(item_cd).ComprobanteComercioExteriorDetalle(0)
                     .WriteStartElement("evdaria:Detail")
                     p_WriteElementString(writer, CStr(item_cd + 1), "evdaria:ID", "numero automatico", "C")
-                    p_WriteElementString(writer, _fp.f_transformar_decimales(objCOmercioExteriorDet.Paquetes), "evdaria:Packages", "Paquetes", "C")
+                    p_WriteElementString(writer, procesaFactura.f_transformar_decimales(objCOmercioExteriorDet.Paquetes), "evdaria:Packages", "Paquetes", "C")
 
                     ' In VB a Nothing string equals "", so a missing unit also leaves out the
                     ' whole NetWT block.
                     If objCOmercioExteriorDet.PesoNetoUnidad <> "" Then
                         .WriteStartElement("evdaria:NetWT")
                         p_WriteElementString(writer, objCOmercioExteriorDet.PesoNetoUnidad, "evdaria:UnitCode", "PesoNetoUnidad", "M")
-                        p_WriteElementString(writer, _fp.f_transformar_decimales(objCOmercioExteriorDet.PesoNeto), "evdaria:Value", "PesoNeto", "M")
+                        p_WriteElementString(writer, procesaFactura.f_transformar_decimales(objCOmercioExteriorDet.PesoNeto), "evdaria:Value", "PesoNeto", "M")
                         .WriteEndElement()
                     End If
                     If objCOmercioExteriorDet.PesoBrutoUnidad <> "" Then
                         .WriteStartElement("evdaria:GrossWT")
                         p_WriteElementString(writer, objCOmercioExteriorDet.PesoBrutoUnidad, "evdaria:UnitCode", "PesoBrutoUnidad", "M")
-                        p_WriteElementString(writer, _fp.f_transformar_decimales(objCOmercioExteriorDet.PesoBruto), "evdaria:Value", "PesoBruto", "M")
+                        p_WriteElementString(writer, procesaFactura.f_transformar_decimales(objCOmercioExteriorDet.PesoBruto), "evdaria:Value", "PesoBruto", "M")
                         .WriteEndElement()
                     End If
                     .WriteEndElement()

@@ -93,8 +93,8 @@ Partial Public Class GeneraBXML_2_1
                 ' The same test decides whether p_Genera_UBLExtensions wrote p_Genera_BloqueFirma.
                 ' If the answer changes between the two calls, the written file and the chosen
                 ' signing path no longer match.
-                Dim usaFirmaSHA256 As Boolean = ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, certificado)
-                If usaFirmaSHA256 Then
+                Dim usaFirmaNativa As Boolean = ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, certificado)
+                If usaFirmaNativa Then
                     Dim archivo As String = strRutaArchivo & "\" & strNombreArchivo
                     Try
                         FirmaXML.Firmar(archivo, certificado)

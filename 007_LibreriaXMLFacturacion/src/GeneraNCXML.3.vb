@@ -4,7 +4,6 @@ Imports System.Xml
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography
 Imports System.Web
-Imports SharpZlib = SharpLibZip.ICSharpCode.SharpZipLib
 Partial Public Class GeneraNCXML
 
     ''' <summary>

@@ -63,8 +63,8 @@ Partial Public Class GeneraNCXML
 
 
                     Dim blnUtilizaFirmaNativa As Boolean
-                    Dim strMensajeError As String = ""
-                    blnUtilizaFirmaNativa = ConfigLog.UtilizaFirmaNativa(ruc, strMensajeError)
+                    Dim nombreCertificado As String = ""
+                    blnUtilizaFirmaNativa = ConfigLog.UtilizaFirmaNativa(ruc, nombreCertificado)
 
                     ' The signature placeholder block is written only when native signing is
                     ' configured for this RUC. GeneraArchivoXml makes the same check before

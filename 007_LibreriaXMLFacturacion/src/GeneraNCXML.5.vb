@@ -195,11 +195,11 @@ Partial Public Class GeneraNCXML
                     ' The reference value is written only when it is above zero. Negative or zero
                     ' values leave no property.
                     If _Det_Trans_Bienes.ValorReferencial > 0.0 Then
-                      Dim pro8 As New ProcesaFactura
+                      Dim procesaFactura As New ProcesaFactura
 
                       .WriteStartElement("sac:AdditionalProperty")
                       p_WriteElementString(writer, "3010", "cbc:ID", "ValorReferencial", "M")
-                      p_WriteElementString(writer, pro8.f_transformar_decimales(_Det_Trans_Bienes.ValorReferencial), "cbc:Value", "ValorReferencial", "M")
+                      p_WriteElementString(writer, procesaFactura.f_transformar_decimales(_Det_Trans_Bienes.ValorReferencial), "cbc:Value", "ValorReferencial", "M")
                       .WriteEndElement()
                     End If
 

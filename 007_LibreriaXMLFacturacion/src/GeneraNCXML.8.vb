@@ -20,23 +20,23 @@ Partial Public Class GeneraNCXML
                     strPosicion = strPosicion + " Trama " + i.ToString + vbCr
                     With writer
                         strPosicion = strPosicion + " Null_ImporteTributo "
-                        Dim Null_ImporteTributo As Boolean = ModUtil.p_ValidaNuloVacio(fila.ImporteTributo)
+                        Dim tieneImporteTributo As Boolean = ModUtil.p_ValidaNuloVacio(fila.ImporteTributo)
                         strPosicion = strPosicion + " Null_AfectacionIGV "
-                        Dim Null_AfectacionIGV As Boolean = ModUtil.p_ValidaNuloVacio(fila.AfectacionIGV)
+                        Dim tieneAfectacionIGV As Boolean = ModUtil.p_ValidaNuloVacio(fila.AfectacionIGV)
                         strPosicion = strPosicion + " Null_CodigoTributo "
-                        Dim Null_CodigoTributo As Boolean = ModUtil.p_ValidaNuloVacio(fila.CodigoTributo)
+                        Dim tieneCodigoTributo As Boolean = ModUtil.p_ValidaNuloVacio(fila.CodigoTributo)
                         strPosicion = strPosicion + " Null_SistemaISC "
-                        Dim Null_SistemaISC As Boolean = ModUtil.p_ValidaNuloVacio(fila.SistemaISC)
+                        Dim tieneSistemaISC As Boolean = ModUtil.p_ValidaNuloVacio(fila.SistemaISC)
                         strPosicion = strPosicion + " Null_DesTributo "
-                        Dim Null_DesTributo As Boolean = ModUtil.p_ValidaNuloVacio(fila.DesTributo)
+                        Dim tieneDesTributo As Boolean = ModUtil.p_ValidaNuloVacio(fila.DesTributo)
                         strPosicion = strPosicion + " Null_CodigoUN "
-                        Dim Null_CodigoUN As Boolean = ModUtil.p_ValidaNuloVacio(fila.CodigoUN)
+                        Dim tieneCodigoUN As Boolean = ModUtil.p_ValidaNuloVacio(fila.CodigoUN)
                         strPosicion = strPosicion + " Cero_ImporteTributo "
                         Dim Cero_ImporteTributo As Boolean = ModUtil.p_ValidaMontos(fila.ImporteTributo)
                         strPosicion = strPosicion + " condicion inicial "
                         ' A tax row is written only when all six checks pass. A row failing any of
                         ' them produces no output at all, not a partial TaxTotal.
-                        If Null_ImporteTributo = True And (Null_AfectacionIGV = True Or Null_SistemaISC = True) And Null_CodigoTributo = True And Null_DesTributo = True And Null_CodigoUN = True Then
+                        If tieneImporteTributo = True And (tieneAfectacionIGV = True Or tieneSistemaISC = True) And tieneCodigoTributo = True And tieneDesTributo = True And tieneCodigoUN = True Then
                             .WriteStartElement("cac:TaxTotal")
                             .WriteStartElement("cbc:TaxAmount")
                             strPosicion = strPosicion + " dtComprobante.Moneda 2222 "
@@ -56,7 +56,7 @@ Partial Public Class GeneraNCXML
                             p_WriteValues(writer, Math.Round(fila.ImporteTributo, 2).ToString("#0.00"), "Importe", "C")
                             .WriteEndElement()
                             strPosicion = strPosicion + " condicion Null_AfectacionIGV Null_SistemaISC Null_CodigoTributo  "
-                            If (Null_AfectacionIGV = True Or Null_SistemaISC = True) And Null_CodigoTributo = True And Null_DesTributo = True And Null_CodigoUN = True Then
+                            If (tieneAfectacionIGV = True Or tieneSistemaISC = True) And tieneCodigoTributo = True And tieneDesTributo = True And tieneCodigoUN = True Then
                                 .WriteStartElement("cac:TaxCategory")
                                 strPosicion = strPosicion + " condicion fila.DesTributo = ISC "
                                 ' Only the names "ISC", "IGV" and "IVAP" add a category code. Any
@@ -67,7 +67,7 @@ Partial Public Class GeneraNCXML
                                     p_WriteElementString(writer, fila.AfectacionIGV, "cbc:TaxExemptionReasonCode", "AfectacionIgv", "M")
                                 End If
                                 strPosicion = strPosicion + " condicion Null_CodigoTributo   Null_DesTributo  Null_CodigoUN  "
-                                If Null_CodigoTributo = True And Null_DesTributo = True And Null_CodigoUN = True Then
+                                If tieneCodigoTributo = True And tieneDesTributo = True And tieneCodigoUN = True Then
                                     .WriteStartElement("cac:TaxScheme")
                                     p_WriteElementString(writer, fila.CodigoTributo, "cbc:ID", "CodigoTributo", "C")
                                     p_WriteElementString(writer, fila.DesTributo, "cbc:Name", "Descripcion", "C")

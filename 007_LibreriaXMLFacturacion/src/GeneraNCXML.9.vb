@@ -233,9 +233,9 @@ Partial Public Class GeneraNCXML
     ''' </summary>
     Private Sub p_Genera_GrillaComercial(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
         _strGrupo = "p_Genera_GrillaComercial"
-        ' The flag is inverted. It starts True and becomes False only when filtered rows remain,
-        ' and False means the section is written.
-        Dim lGenera As Boolean = True
+        ' sinFilasGrilla starts True and becomes False only when filtered rows remain, and False
+        ' means the section is written.
+        Dim sinFilasGrilla As Boolean = True
         Try
             With writer
                 If Not comprobante.ComprobanteGrillaCuenta Is Nothing Then
@@ -251,9 +251,9 @@ Partial Public Class GeneraNCXML
                                                                                        AndAlso p_ValidaNuloVacio(eTexto.Valor3) = False) _
                                                                                        OrElse p_ValidaNuloVacio(eTexto.Valor4)).ToList
 
-                        If lstComprobanteGrillaCuenta.Count > 0 Then lGenera = False
+                        If lstComprobanteGrillaCuenta.Count > 0 Then sinFilasGrilla = False
 
-                        If lGenera = False Then
+                        If sinFilasGrilla = False Then
                             .WriteStartElement("ext:UBLExtension")
                             .WriteStartElement("ext:ExtensionContent")
 

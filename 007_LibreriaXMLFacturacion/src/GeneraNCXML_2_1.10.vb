@@ -5,8 +5,8 @@ Partial Public Class GeneraNCXML_2_1
     'Prefijos de los elementos UBL y tipo de mensaje (obligatorio/condicional) del detalle
     Private Const _cac As String = "cac:"
     Private Const _cbc As String = "cbc:"
-    Private Const intUnionCampo As String = ConstantesOperaciones.TipoMensaje.obligatorio
-    Private Const intUnionCampoNulo As String = ConstantesOperaciones.TipoMensaje.condicional
+    Private Const campoObligatorio As String = ConstantesOperaciones.TipoMensaje.obligatorio
+    Private Const campoCondicional As String = ConstantesOperaciones.TipoMensaje.condicional
 
     Private Sub p_Genera_Detalles(ByRef writer As XmlTextWriter,
                                   ByVal comprobanteDetalles As List(Of ENComprobanteDetalle),
@@ -28,29 +28,29 @@ Partial Public Class GeneraNCXML_2_1
                     'Detalle del Comprobante
                     .WriteStartElement(_cac & "CreditNoteLine")
 
-                    p_WriteElementString(writer, detalle.Item, _cbc & "ID", "Item", intUnionCampo)
-                    p_WriteElementString(writer, detalle.Nota, _cbc & "Note", "Nota", intUnionCampoNulo)
+                    p_WriteElementString(writer, detalle.Item, _cbc & "ID", "Item", campoObligatorio)
+                    p_WriteElementString(writer, detalle.Nota, _cbc & "Note", "Nota", campoCondicional)
 
                     ' The attribute calls run before p_WriteValues because an XmlWriter accepts
                     ' attributes on an element only before its content.
                     .WriteStartElement(_cbc & "CreditedQuantity")
-                    p_WriteAtributotString(writer, detalle.UnidadComercial, "unitCode", "CodigoUnidad", intUnionCampo)
+                    p_WriteAtributotString(writer, detalle.UnidadComercial, "unitCode", "CodigoUnidad", campoObligatorio)
                     ' These attributes name the unit code list and are the same on every line.
                     ' Only unitCode varies.
-                    p_WriteAtributotString(writer, "UN/ECE rec 20", "unitCodeListID", "unitCodeListID", intUnionCampo)
-                    p_WriteAtributotString(writer, "United Nations Economic Commission for Europe", "unitCodeListAgencyName", "unitCodeListAgencyName", intUnionCampo)
-                    p_WriteValues(writer, procesaFact.f_transformar_decimales(detalle.Cantidad), "Cantidad", intUnionCampo)
+                    p_WriteAtributotString(writer, "UN/ECE rec 20", "unitCodeListID", "unitCodeListID", campoObligatorio)
+                    p_WriteAtributotString(writer, "United Nations Economic Commission for Europe", "unitCodeListAgencyName", "unitCodeListAgencyName", campoObligatorio)
+                    p_WriteValues(writer, procesaFact.f_transformar_decimales(detalle.Cantidad), "Cantidad", campoObligatorio)
                     .WriteEndElement()
                     ' When Total fails the check, LineExtensionAmount is left out of the line
                     ' entirely.
                     If p_ValidaNuloVacio(detalle.Total) Then
                         .WriteStartElement(_cbc & "LineExtensionAmount")
-                        p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", intUnionCampo)
+                        p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", campoObligatorio)
                         ' Math.Round defaults to banker's rounding, so 2.125 becomes 2.12 and
                         ' 2.375 becomes 2.38. "#0.00" keeps at least one integer digit and exactly
                         ' two decimals, so 0.5 becomes "0.50". ToString without a culture uses the
                         ' thread's current culture for the decimal separator.
-                        p_WriteValues(writer, Math.Round(detalle.Total, 2).ToString("#0.00"), "Total", intUnionCampo)
+                        p_WriteValues(writer, Math.Round(detalle.Total, 2).ToString("#0.00"), "Total", campoObligatorio)
                         .WriteEndElement()
                     End If
                     If p_ValidaNuloVacio(detalle.ValorVentaUnitarioIncIgv) Or p_ValidaNuloVacio(detalle.CodigoTipoPrecio) Then
@@ -64,18 +64,18 @@ Partial Public Class GeneraNCXML_2_1
                             ' itself is written whenever the block is entered.
                             If p_ValidaNuloVacio(detalle.ValorVentaUnitarioIncIgv) Then
                                 .WriteStartElement(_cbc & "PriceAmount")
-                                p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", intUnionCampoNulo)
-                                p_WriteValues(writer, procesaFactuar.f_transformar_decimales(detalle.ValorVentaUnitarioIncIgv), "PrecioIgv", intUnionCampoNulo)
+                                p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", campoCondicional)
+                                p_WriteValues(writer, procesaFactuar.f_transformar_decimales(detalle.ValorVentaUnitarioIncIgv), "PrecioIgv", campoCondicional)
                                 .WriteEndElement()
                             End If
                             'Obtiene 01 Valor unitario / 02 Precio de venta unitario 
                             .WriteStartElement(_cbc & "PriceTypeCode")
                             ' These attributes point the price type code to catalogue 16 of the
                             ' tax authority and are the same on every line.
-                            p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                            p_WriteAtributotString(writer, "Tipo de Precio", "listName", "listName", intUnionCampo)
-                            p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo16", "listURI", "listName", intUnionCampo)
-                            p_WriteValues(writer, detalle.CodigoTipoPrecio, "CodigoTipoPrecio", intUnionCampo)
+                            p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                            p_WriteAtributotString(writer, "Tipo de Precio", "listName", "listName", campoObligatorio)
+                            p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo16", "listURI", "listName", campoObligatorio)
+                            p_WriteValues(writer, detalle.CodigoTipoPrecio, "CodigoTipoPrecio", campoObligatorio)
                             .WriteEndElement()
                             .WriteEndElement()
                             ' Closes PricingReference. The line above closes
@@ -100,7 +100,7 @@ Partial Public Class GeneraNCXML_2_1
                         .WriteStartElement(_cac & "Item")
                         If p_ValidaNuloVacio_Cadena(detalle.Descripcion) Then
                             .WriteStartElement(_cbc & "Description")
-                            p_WriteCData(writer, detalle.Descripcion.Trim().ToString(), "Descripcion", intUnionCampo)
+                            p_WriteCData(writer, detalle.Descripcion.Trim().ToString(), "Descripcion", campoObligatorio)
                             .WriteEndElement()
                         End If
                         ' Extra descriptions follow the main one as repeated Description elements.
@@ -110,7 +110,7 @@ Partial Public Class GeneraNCXML_2_1
                                 For Each dato In detalle.MultiDescripcion
                                     If p_ValidaNuloVacio_Cadena(dato) Then
                                         .WriteStartElement(_cbc & "Description")
-                                        p_WriteCData(writer, CType(dato.Trim, String).ToString(), "Descripcion", intUnionCampoNulo)
+                                        p_WriteCData(writer, dato.Trim(), "Descripcion", campoCondicional)
                                         .WriteEndElement()
                                     End If
                                 Next
@@ -120,23 +120,23 @@ Partial Public Class GeneraNCXML_2_1
 
                         If p_ValidaNuloVacio_Cadena(detalle.InformacionAdicional) Then
                             .WriteStartElement(_cbc & "AdditionalInformation")
-                            p_WriteCData(writer, detalle.InformacionAdicional, "InformacionAdicional", intUnionCampoNulo)
+                            p_WriteCData(writer, detalle.InformacionAdicional, "InformacionAdicional", campoCondicional)
                             .WriteEndElement()
                         End If
 
                         If p_ValidaNuloVacio_Cadena(detalle.Marca) Then
                             .WriteStartElement(_cbc & "BrandName")
-                            p_WriteCData(writer, detalle.Marca, "Marca", intUnionCampoNulo)
+                            p_WriteCData(writer, detalle.Marca, "Marca", campoCondicional)
                             .WriteEndElement()
                         End If
                         If p_ValidaNuloVacio_Cadena(detalle.Modelo) Then
                             .WriteStartElement(_cbc & "ModelName")
-                            p_WriteCData(writer, detalle.Modelo, "Modelo", intUnionCampoNulo)
+                            p_WriteCData(writer, detalle.Modelo, "Modelo", campoCondicional)
                             .WriteEndElement()
                         End If
                         If p_ValidaNuloVacio_Cadena(detalle.Codigo) Then
                             .WriteStartElement(_cac & "SellersItemIdentification")
-                            p_WriteElementStringNulo(writer, detalle.Codigo, _cbc & "ID", "Codigo", intUnionCampoNulo)
+                            p_WriteElementStringNulo(writer, detalle.Codigo, _cbc & "ID", "Codigo", campoCondicional)
                             .WriteEndElement()
                         End If
                         ' Exactly one ID is written here, because the two inner conditions are
@@ -146,13 +146,13 @@ Partial Public Class GeneraNCXML_2_1
                             .WriteStartElement(_cac & "StandardItemIdentification")
                             If p_ValidaNuloVacio_Cadena(detalle.EstructuraGTIN) AndAlso p_ValidaNuloVacio_Cadena(detalle.CodigoProductoGS1) Then
                                 .WriteStartElement(_cbc & "ID")
-                                p_WriteAtributotString(writer, detalle.EstructuraGTIN, "schemeID", "schemeID", intUnionCampo)
-                                p_WriteValues(writer, detalle.CodigoProductoGS1, "CodigoProductoGS1", intUnionCampo)
+                                p_WriteAtributotString(writer, detalle.EstructuraGTIN, "schemeID", "schemeID", campoObligatorio)
+                                p_WriteValues(writer, detalle.CodigoProductoGS1, "CodigoProductoGS1", campoObligatorio)
                                 .WriteEndElement()
                             End If
 
                             If Not p_ValidaNuloVacio_Cadena(detalle.EstructuraGTIN) AndAlso p_ValidaNuloVacio_Cadena(detalle.CodigoProductoGS1) Then
-                                p_WriteElementString(writer, detalle.CodigoProductoGS1, _cbc & "ID", "CodigoProductoGS1", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.CodigoProductoGS1, _cbc & "ID", "CodigoProductoGS1", campoCondicional)
                             End If
                             .WriteEndElement()
 
@@ -164,10 +164,10 @@ Partial Public Class GeneraNCXML_2_1
                             ' list attributes.
                             .WriteStartElement(_cac & "CommodityClassification")
                             .WriteStartElement(_cbc & "ItemClassificationCode")
-                            p_WriteAtributotString(writer, "UNSPSC", "listID", "listID", intUnionCampo)
-                            p_WriteAtributotString(writer, "GS1 US", "listAgencyName", "listAgencyName", intUnionCampo)
-                            p_WriteAtributotString(writer, "Item Classification", "listName", "listName", intUnionCampo)
-                            p_WriteValues(writer, detalle.CodigoProductoSunat, "CodigoProductoSunat", intUnionCampo)
+                            p_WriteAtributotString(writer, "UNSPSC", "listID", "listID", campoObligatorio)
+                            p_WriteAtributotString(writer, "GS1 US", "listAgencyName", "listAgencyName", campoObligatorio)
+                            p_WriteAtributotString(writer, "Item Classification", "listName", "listName", campoObligatorio)
+                            p_WriteValues(writer, detalle.CodigoProductoSunat, "CodigoProductoSunat", campoObligatorio)
                             .WriteEndElement()
                             .WriteEndElement()
                         End If
@@ -178,147 +178,147 @@ Partial Public Class GeneraNCXML_2_1
                         If Not detalle.GastosHipotecario Is Nothing Then
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.CodigoTipoPrestamo) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Tipo de préstamo", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Tipo de préstamo", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
                                 ' Each fixed code must stay paired with the Name text written just
                                 ' above it. The codes run from 7001 to 7011 through the blocks
                                 ' below.
-                                p_WriteValues(writer, "7001", "7001", intUnionCampo)
+                                p_WriteValues(writer, "7001", "7001", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.CodigoTipoPrestamo, _cbc & "Value", "Placa", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.CodigoTipoPrestamo, _cbc & "Value", "Placa", campoCondicional)
                                 .WriteEndElement()
 
                             End If
 
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.CodigoIndicador) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Indicador de Primera Vivienda", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Indicador de Primera Vivienda", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7002", "7002", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7002", "7002", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.CodigoIndicador, _cbc & "Value", "Placa", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.CodigoIndicador, _cbc & "Value", "Placa", campoCondicional)
                                 .WriteEndElement()
 
                             End If
 
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.NumeroPartidaRegistral) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Partida Registral", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Partida Registral", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7003", "7003", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7003", "7003", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.NumeroPartidaRegistral, _cbc & "Value", "NumeroPartidaRegistral", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.NumeroPartidaRegistral, _cbc & "Value", "NumeroPartidaRegistral", campoCondicional)
                                 .WriteEndElement()
 
                             End If
 
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.NumeroContrato) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Número de contrato", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Número de contrato", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7004", "7004", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7004", "7004", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.NumeroContrato, _cbc & "Value", "NumeroContrato", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.NumeroContrato, _cbc & "Value", "NumeroContrato", campoCondicional)
                                 .WriteEndElement()
 
                             End If
 
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.FechaOtorgaCredito) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Fecha de otorgamiento del crédito", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Fecha de otorgamiento del crédito", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7005", "7005", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7005", "7005", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.FechaOtorgaCredito, _cbc & "Value", "NumeroContrato", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.FechaOtorgaCredito, _cbc & "Value", "NumeroContrato", campoCondicional)
                                 .WriteEndElement()
 
                             End If
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.CodigoUbigeo) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Código de ubigeo", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Código de ubigeo", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7006", "7006", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7006", "7006", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.CodigoUbigeo, _cbc & "Value", "CodigoUbigeo", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.CodigoUbigeo, _cbc & "Value", "CodigoUbigeo", campoCondicional)
                                 .WriteEndElement()
                             End If
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.Direccion) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Dirección completa", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Dirección completa", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7007", "7007", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7007", "7007", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.Direccion, _cbc & "Value", "Direccion", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.Direccion, _cbc & "Value", "Direccion", campoCondicional)
                                 .WriteEndElement()
                             End If
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.Urbanizacion) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Urbanización", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Urbanización", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7008", "7008", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7008", "7008", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.Urbanizacion, _cbc & "Value", "Urbanizacion", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.Urbanizacion, _cbc & "Value", "Urbanizacion", campoCondicional)
                                 .WriteEndElement()
                             End If
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.Provincia) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Provincia", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Provincia", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7009", "7009", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7009", "7009", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.Provincia, _cbc & "Value", "Provincia", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.Provincia, _cbc & "Value", "Provincia", campoCondicional)
                                 .WriteEndElement()
                             End If
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.Distrito) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Distrito", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Distrito", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7010", "7010", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7010", "7010", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.Distrito, _cbc & "Value", "Distrito", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.Distrito, _cbc & "Value", "Distrito", campoCondicional)
                                 .WriteEndElement()
                             End If
                             If p_ValidaNuloVacio_Cadena(detalle.GastosHipotecario.Departamento) Then
                                 .WriteStartElement(_cac & "AdditionalItemProperty")
-                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Departamento", _cbc & "Name", "Name", intUnionCampoNulo)
+                                p_WriteElementString(writer, "Créditos Hipotecarios: Dirección del predio - Departamento", _cbc & "Name", "Name", campoCondicional)
                                 .WriteStartElement(_cbc & "NameCode")
 
-                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", intUnionCampo)
-                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", intUnionCampo)
-                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", intUnionCampo)
-                                p_WriteValues(writer, "7011", "7011", intUnionCampo)
+                                p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", campoObligatorio)
+                                p_WriteAtributotString(writer, "Propiedad del item", "listName", "listName", campoObligatorio)
+                                p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55", "listURI", "listURI", campoObligatorio)
+                                p_WriteValues(writer, "7011", "7011", campoObligatorio)
                                 .WriteEndElement()
-                                p_WriteElementString(writer, detalle.GastosHipotecario.Departamento, _cbc & "Value", "Departamento", intUnionCampoNulo)
+                                p_WriteElementString(writer, detalle.GastosHipotecario.Departamento, _cbc & "Value", "Departamento", campoCondicional)
                                 .WriteEndElement()
                             End If
                         End If
@@ -329,8 +329,8 @@ Partial Public Class GeneraNCXML_2_1
                     ' value from ValorVentaUnitario.
                     .WriteStartElement(_cac & "Price")
                     .WriteStartElement(_cbc & "PriceAmount")
-                    p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", intUnionCampoNulo)
-                    p_WriteValues(writer, procesaFact.f_transformar_decimales(detalle.ValorVentaUnitario), "ValorVentaUnitario", intUnionCampo)
+                    p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", campoCondicional)
+                    p_WriteValues(writer, procesaFact.f_transformar_decimales(detalle.ValorVentaUnitario), "ValorVentaUnitario", campoObligatorio)
                     .WriteEndElement()
 
                     'INICIO SE INCLUYE DESCUENTO
@@ -338,10 +338,10 @@ Partial Public Class GeneraNCXML_2_1
                         .WriteStartElement(_cac & "AllowanceCharge")
                         ' In UBL, a ChargeIndicator of false marks this AllowanceCharge as an
                         ' allowance rather than a charge.
-                        p_WriteElementString(writer, "false", _cbc & "ChargeIndicator", "Indicador", intUnionCampoNulo)
+                        p_WriteElementString(writer, "false", _cbc & "ChargeIndicator", "Indicador", campoCondicional)
                         .WriteStartElement(_cbc & "Amount")
-                        p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "Moneda", intUnionCampoNulo)
-                        p_WriteValues(writer, procesaFactuar.f_transformar_decimales(CDec(detalle.DescuentoIncIgv)), "Monto", intUnionCampoNulo)
+                        p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "Moneda", campoCondicional)
+                        p_WriteValues(writer, procesaFactuar.f_transformar_decimales(CDec(detalle.DescuentoIncIgv)), "Monto", campoCondicional)
                         .WriteEndElement()
                         .WriteEndElement()
                     End If

@@ -336,7 +336,7 @@ Partial Public Class GeneraNCXML_2_1
 
         _strGrupo = "p_Genera_Recargo"
 
-        Dim _booNuloVacio As Boolean = False
+        Dim hayMontosOtros As Boolean = False
         Dim lstrSalida As New List(Of ENComprobanteMontosAdicionalesOtros)
 
         Try
@@ -350,11 +350,11 @@ Partial Public Class GeneraNCXML_2_1
                         lstrSalida = (From eTexto As ENComprobanteMontosAdicionalesOtros In comprobante.ComprobanteMontosAdicionalesOtros _
                                      Where eTexto.Codigo = "3001").ToList
 
-                        If lstrSalida.Count > 0 Then _booNuloVacio = True
+                        If lstrSalida.Count > 0 Then hayMontosOtros = True
                     End If
                 End If
 
-                If _booNuloVacio Then
+                If hayMontosOtros Then
                     .WriteStartElement("ext:UBLExtension")
                     .WriteStartElement("ext:ExtensionContent")
                     .WriteStartElement("evdaria:AdditionalInformationCharge")

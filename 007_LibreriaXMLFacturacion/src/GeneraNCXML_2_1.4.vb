@@ -115,23 +115,23 @@ Partial Public Class GeneraNCXML_2_1
 
             ' The keystore signer is created up front because both the fallback path and the
             ' non-native path use it.
-            Dim oClaseZiP As New org.evdaria.comprobanteelectronico.model.xml.ctr.SignatureBean
+            Dim signatureBean As New org.evdaria.comprobanteelectronico.model.xml.ctr.SignatureBean
 
             Try
-                Dim rutaCertificado As String = ""
+                Dim nombreCertificado As String = ""
 
-                If ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, rutaCertificado) Then
+                If ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, nombreCertificado) Then
                     Dim rutaArchivo As String = strRutaArchivo & "\" & strNombreArchivo
 
                     Try
-                        FirmaXML.Firmar(rutaArchivo, rutaCertificado)
+                        FirmaXML.Firmar(rutaArchivo, nombreCertificado)
                         log.Info("Se firmó nativamente.")
                     Catch ex As Exception
                         log.Error("No se pudo firmar utilizando el certificado.", ex)
                         log.Info("Se utilizará la firma JKS")
                         ' Input and output paths are the same, so the keystore signer overwrites
                         ' the unsigned file in place.
-                        oClaseZiP.executeDllLog(
+                        signatureBean.executeDllLog(
                             strRutaArchivo & "\" & strNombreArchivo,
                             strRutaArchivo & "\" & strNombreArchivo,
                             ModGeneral.ParamConfRutaRepositorio,
@@ -141,7 +141,7 @@ Partial Public Class GeneraNCXML_2_1
                         )
                     End Try
                 Else
-                    oClaseZiP.executeDllLog(
+                    signatureBean.executeDllLog(
                         strRutaArchivo & "\" & strNombreArchivo,
                         strRutaArchivo & "\" & strNombreArchivo,
                         ModGeneral.ParamConfRutaRepositorio,
@@ -246,12 +246,12 @@ Partial Public Class GeneraNCXML_2_1
                 p_Genera_MontoLetrasAdicional(writer, comprobante)
 
                 Dim strRuc As String = ruc
-                Dim rutaCertificado As String = ""
+                Dim nombreCertificado As String = ""
 
                 ' This is the same check used at signing time, so the signature block is written
                 ' only when the native signer will be tried. Both checks must agree for a given
                 ' RUC.
-                If ConfigLog.UtilizaFirmaNativa(strRuc, rutaCertificado) Then
+                If ConfigLog.UtilizaFirmaNativa(strRuc, nombreCertificado) Then
                     'estampa de firma nativa 
                     p_Genera_BloqueFirma(writer, comprobante)
                 End If

@@ -31,20 +31,20 @@ Partial Public Class GeneraNCXML_2_1
 
                If Not comprobante.redondeo Is Nothing Then
 
-                   Dim red As New List(Of ENRedondeo)
-                   Dim vnulo As Boolean = True
+                   Dim redondeos As New List(Of ENRedondeo)
+                   Dim sinRedondeos As Boolean = True
 
                    ' Only positive rounding amounts are written, one PayableRoundingAmount per
                    ' entry. Zero or negative entries, or an empty list, write nothing.
-                   red = comprobante.redondeo.Where(Function(ePar) ePar.MontoRedondeo > 0).ToList()
+                   redondeos = comprobante.redondeo.Where(Function(ePar) ePar.MontoRedondeo > 0).ToList()
 
-                   If red.Count > 0 Then
-                       vnulo = False
+                   If redondeos.Count > 0 Then
+                       sinRedondeos = False
                    End If
 
-                   If Not vnulo Then
+                   If Not sinRedondeos Then
 
-                       For Each Elemento As ENRedondeo In red
+                       For Each Elemento As ENRedondeo In redondeos
 
                            .WriteStartElement("cbc:PayableRoundingAmount") '---ET Opcional---------'
                            p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", "M")

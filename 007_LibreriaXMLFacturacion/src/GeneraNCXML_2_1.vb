@@ -251,7 +251,7 @@ Partial Public Class GeneraNCXML_2_1
         _strGrupo = "p_Genera_Sucursal"
         ' This starts False and becomes True only when some branch has at least one field that
         ' passes p_ValidaNuloVacio_Cadena.
-        Dim blleliminar As Boolean = False
+        Dim haySucursalConDatos As Boolean = False
 
         Try
             With writer
@@ -265,7 +265,7 @@ Partial Public Class GeneraNCXML_2_1
                                 Or p_ValidaNuloVacio_Cadena(Sucursal.Telefono) _
                                 Or p_ValidaNuloVacio_Cadena(Sucursal.Nombre) _
                                 Or p_ValidaNuloVacio_Cadena(Sucursal.Fax) Then
-                                blleliminar = True
+                                haySucursalConDatos = True
                                 ' One branch with data is enough to decide, so the scan stops at
                                 ' the first match.
                                 Exit For
@@ -274,7 +274,7 @@ Partial Public Class GeneraNCXML_2_1
                         ' The scan above only decides whether any branch has data. Once one does,
                         ' every branch in the list is written, including branches where every
                         ' field is empty, and those produce an empty branch element.
-                        If blleliminar Then
+                        If haySucursalConDatos Then
                             For Each Sucursal As ENSucursal In comprobante.Sucursal
                                 .WriteStartElement("ext:UBLExtension")
                                 .WriteStartElement("ext:ExtensionContent")

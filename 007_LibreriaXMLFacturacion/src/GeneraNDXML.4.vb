@@ -170,27 +170,27 @@ Partial Public Class GeneraNDXML
 
             ' The JKS signer is created every time, even when native signing succeeds and it
             ' is never used.
-            Dim sigan As org.evdaria.comprobanteelectronico.model.xml.ctr.SignatureBean = New org.evdaria.comprobanteelectronico.model.xml.ctr.SignatureBean
+            Dim signatureBean As org.evdaria.comprobanteelectronico.model.xml.ctr.SignatureBean = New org.evdaria.comprobanteelectronico.model.xml.ctr.SignatureBean
 
             Try
-                Dim strCertificadoBase64 As String = ""
-                If (ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, strCertificadoBase64)) Then
+                Dim nombreCertificado As String = ""
+                If (ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, nombreCertificado)) Then
                     Dim path As String
 
                     path = strRutaArchivo & "\" & strNombreArchivo
 
                     Try
-                        FirmaXML.Firmar(path, strCertificadoBase64)
+                        FirmaXML.Firmar(path, nombreCertificado)
                         log.Info("Se firmó nativamente.")
                     Catch ex As Exception
                         log.Error("No se pudo firmar utilizando el certificado.", ex)
                         log.Info("Se utilizará la firma JKS")
                         ' This fallback takes the same file as input and output, so the JKS
                         ' signature overwrites the unsigned XML.
-                        sigan.executeDllLog(strRutaArchivo & "\" & strNombreArchivo, strRutaArchivo & "\" & strNombreArchivo, ParamConfRutaRepositorio, oGeneral.UsuarioCertificado, oGeneral.ContrasenaCertificado, oGeneral.ContrasenaRepositorio)
+                        signatureBean.executeDllLog(strRutaArchivo & "\" & strNombreArchivo, strRutaArchivo & "\" & strNombreArchivo, ParamConfRutaRepositorio, oGeneral.UsuarioCertificado, oGeneral.ContrasenaCertificado, oGeneral.ContrasenaRepositorio)
                     End Try
                 Else
-                    sigan.executeDllLog(strRutaArchivo & "\" & strNombreArchivo, strRutaArchivo & "\" & strNombreArchivo, ParamConfRutaRepositorio, oGeneral.UsuarioCertificado, oGeneral.ContrasenaCertificado, oGeneral.ContrasenaRepositorio)
+                    signatureBean.executeDllLog(strRutaArchivo & "\" & strNombreArchivo, strRutaArchivo & "\" & strNombreArchivo, ParamConfRutaRepositorio, oGeneral.UsuarioCertificado, oGeneral.ContrasenaCertificado, oGeneral.ContrasenaRepositorio)
                     log.Info("Se firmó utilizando el almacen.jks.")
                 End If
 
@@ -302,10 +302,10 @@ Partial Public Class GeneraNDXML
 
                     p_Genera_MontoLetrasAdicional(writer, comprobante)
 
-                    Dim strCertificadoBase64 As String = ""
+                    Dim nombreCertificado As String = ""
                     ' This is the same check GeneraArchivoXml makes with the same RUC, so the
                     ' signature block is written only when native signing will be tried first.
-                    If (ConfigLog.UtilizaFirmaNativa(ruc, strCertificadoBase64)) Then
+                    If (ConfigLog.UtilizaFirmaNativa(ruc, nombreCertificado)) Then
                         p_Genera_BloqueFirma(writer, comprobante)
                     End If
                 End If

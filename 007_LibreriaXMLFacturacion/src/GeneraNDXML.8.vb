@@ -88,16 +88,16 @@ Partial Public Class GeneraNDXML
                                     .WriteStartElement("cbc:PriceAmountItem")
                                     ' The currency attribute comes from the document, not from the
                                     ' line. Every line price is written in comprobante.Moneda.
-                                    p_WriteAtributotString(writer, CStr(comprobante.Moneda), "currencyID", "Moneda", "C")
-                                    p_WriteValues(writer, CStr(loProcesaFactura.f_transformar_decimales(lDetalle.PrecioVentaItem)), "Monto", "C")
+                                    p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "Moneda", "C")
+                                    p_WriteValues(writer, loProcesaFactura.f_transformar_decimales(lDetalle.PrecioVentaItem), "Monto", "C")
                                     .WriteEndElement()
                                 End If
 
                                 If p_ValidaNuloVacio_Cadena(lDetalle.Lote) = True Then
-                                    p_WriteElementStringNulo(writer, CStr(lDetalle.Lote), "cbc:Lote", "Lote", "C")
+                                    p_WriteElementStringNulo(writer, lDetalle.Lote, "cbc:Lote", "Lote", "C")
                                 End If
                                 If p_ValidaNuloVacio_Cadena(lDetalle.OrdenFabricacion) = True Then
-                                    p_WriteElementStringNulo(writer, CStr(lDetalle.OrdenFabricacion), "cbc:ManufacturingOrder", "OrdenFabricacion", "C")
+                                    p_WriteElementStringNulo(writer, lDetalle.OrdenFabricacion, "cbc:ManufacturingOrder", "OrdenFabricacion", "C")
                                 End If
 
                                 ' A package count with a unit is written as an element with a
@@ -106,11 +106,11 @@ Partial Public Class GeneraNDXML
                                 If lDetalle.Bulto > 0 Then
                                     If p_ValidaNuloVacio_Cadena(lDetalle.BultoUnidad) = True Then
                                         .WriteStartElement("cbc:packages")
-                                        p_WriteAtributotString(writer, CStr(lDetalle.BultoUnidad), "UnitCode", "BultoUnidad", "M")
-                                        p_WriteValues(writer, CStr(loProcesaFactura.f_transformar_decimales(lDetalle.Bulto)), "Bulto", "M")
+                                        p_WriteAtributotString(writer, lDetalle.BultoUnidad, "UnitCode", "BultoUnidad", "M")
+                                        p_WriteValues(writer, loProcesaFactura.f_transformar_decimales(lDetalle.Bulto), "Bulto", "M")
                                         .WriteEndElement()
                                     Else
-                                        p_WriteElementString(writer, CStr(loProcesaFactura.f_transformar_decimales(lDetalle.Bulto)), "cbc:packages", "Bulto", "C")
+                                        p_WriteElementString(writer, loProcesaFactura.f_transformar_decimales(lDetalle.Bulto), "cbc:packages", "Bulto", "C")
                                     End If
                                 End If
 
@@ -127,21 +127,21 @@ Partial Public Class GeneraNDXML
                                     p_WriteElementString(writer, CStr(lDetalle.ImporteBrutoItem), "cbc:GrossAmountItem", "ImporteBrutoItem", "C")
                                 End If
                                 If p_ValidaNuloVacio_Cadena(lDetalle.CodigoAlmacenItem) = True Then
-                                    p_WriteElementStringNulo(writer, CStr(lDetalle.CodigoAlmacenItem), "cbc:StockCode", "CodigoAlmacenItem", "C")
+                                    p_WriteElementStringNulo(writer, lDetalle.CodigoAlmacenItem, "cbc:StockCode", "CodigoAlmacenItem", "C")
                                 End If
 
                                 If p_ValidaNuloVacio_Cadena(lDetalle.UnidadMedidaEmisor) = True Then
-                                    p_WriteElementStringNulo(writer, CStr(lDetalle.UnidadMedidaEmisor), "cbc:UnitCommercialCode", "UnidadMedidaEmisor", "C")
+                                    p_WriteElementStringNulo(writer, lDetalle.UnidadMedidaEmisor, "cbc:UnitCommercialCode", "UnidadMedidaEmisor", "C")
                                 End If
                                 ' The DateTime default formats as 0001-01-01. It is treated here
                                 ' as "no expiry date", the same test the opening check uses, so
                                 ' the two places must be changed together.
-                                If lDetalle.FechaCaducidad.ToString("yyyy-MM-dd") <> "0001-01-01" Then p_WriteElementString(writer, CStr(lDetalle.FechaCaducidad.ToString("yyyy-MM-dd")), "cbc:Expirydate", "FechaCaducidad", "C")
+                                If lDetalle.FechaCaducidad.ToString("yyyy-MM-dd") <> "0001-01-01" Then p_WriteElementString(writer, lDetalle.FechaCaducidad.ToString("yyyy-MM-dd"), "cbc:Expirydate", "FechaCaducidad", "C")
                                 If p_ValidaNuloVacio_Cadena(lDetalle.Sku) = True Then
-                                    p_WriteElementStringNulo(writer, CStr(lDetalle.Sku), "cbc:Sku", "Sku", "C")
+                                    p_WriteElementStringNulo(writer, lDetalle.Sku, "cbc:Sku", "Sku", "C")
                                 End If
                                 If p_ValidaNuloVacio_Cadena(lDetalle.OrdenCompraCliente) = True Then
-                                    p_WriteElementStringNulo(writer, CStr(lDetalle.OrdenCompraCliente), "cbc:CustomerPurchaseOrder", "OrdenCompraCliente", "C")
+                                    p_WriteElementStringNulo(writer, lDetalle.OrdenCompraCliente, "cbc:CustomerPurchaseOrder", "OrdenCompraCliente", "C")
                                 End If
 
                                 If p_ValidaNuloVacio_Cadena(lDetalle.GlosaLibreDescripcion) = True Then
@@ -234,7 +234,7 @@ Partial Public Class GeneraNDXML
                         .WriteStartElement("ext:ExtensionContent")
                         .WriteStartElement("sac:AdditionalInformationEVDARIA")
                         .WriteStartElement("sac:EVDARIACustomer")
-                        p_WriteElementString(writer, CStr(comprobante.Network), "cbc:Network", "Network", "C")
+                        p_WriteElementString(writer, comprobante.Network, "cbc:Network", "Network", "C")
                         .WriteEndElement()
                         .WriteEndElement()
                         .WriteEndElement()
@@ -263,7 +263,7 @@ Partial Public Class GeneraNDXML
                     .WriteStartElement("cbc:CopyRecipient")
                     ' The e-mail text goes through p_WriteCData rather than a plain element
                     ' string.
-                    p_WriteCData(writer, CStr(comprobante.CorreoJsonTercero), "CorreoJsonTercero", "C")
+                    p_WriteCData(writer, comprobante.CorreoJsonTercero, "CorreoJsonTercero", "C")
                     .WriteEndElement()
                     .WriteEndElement()
                     .WriteEndElement()
@@ -343,8 +343,8 @@ Partial Public Class GeneraNDXML
                                 .WriteStartElement("sac:Linea")
                                 ' Descripcion goes through CStr. When the text is Nothing, this
                                 ' gives an empty string.
-                                p_WriteElementString(writer, CStr(comprobante.ComprobanteGrilla(I).Descripcion), "cbc:Description", "Descripcion", "C")
-                                p_WriteElementString(writer, CStr(comprobante.ComprobanteGrilla(I).valor), "cbc:Value", "valor", "C")
+                                p_WriteElementString(writer, comprobante.ComprobanteGrilla(I).Descripcion, "cbc:Description", "Descripcion", "C")
+                                p_WriteElementString(writer, comprobante.ComprobanteGrilla(I).valor, "cbc:Value", "valor", "C")
                                 .WriteEndElement()
                             End If
                         Next
@@ -406,101 +406,101 @@ Partial Public Class GeneraNDXML
                             ' other fields are written with p_WriteElementString.
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Empresa) = True Then
                                 .WriteStartElement("cbc:Business")
-                                p_WriteCData(writer, CStr(comprobante.Salud.Empresa), "Empresa", "C")
+                                p_WriteCData(writer, comprobante.Salud.Empresa, "Empresa", "C")
                                 .WriteEndElement()
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Paciente) = True Then
                                 .WriteStartElement("cbc:Patient")
-                                p_WriteCData(writer, CStr(comprobante.Salud.Paciente), "Paciente", "C")
+                                p_WriteCData(writer, comprobante.Salud.Paciente, "Paciente", "C")
                                 .WriteEndElement()
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Titular) = True Then
                                 .WriteStartElement("cbc:Holder")
-                                p_WriteCData(writer, CStr(comprobante.Salud.Titular), "Titular", "C")
+                                p_WriteCData(writer, comprobante.Salud.Titular, "Titular", "C")
                                 .WriteEndElement()
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.CartaGarantia) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.CartaGarantia), "cbc:Guarantee", "CartaGarantia", "C")
+                                p_WriteElementString(writer, comprobante.Salud.CartaGarantia, "cbc:Guarantee", "CartaGarantia", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Poliza) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Poliza), "cbc:Policy", "Poliza", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Poliza, "cbc:Policy", "Poliza", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.OAM) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.OAM), "cbc:Oam", "OAM", "C")
+                                p_WriteElementString(writer, comprobante.Salud.OAM, "cbc:Oam", "OAM", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.OrdenAtencion) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.OrdenAtencion), "cbc:CareOrder", "OrdenAtencion", "C")
+                                p_WriteElementString(writer, comprobante.Salud.OrdenAtencion, "cbc:CareOrder", "OrdenAtencion", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Vigencia) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Vigencia), "cbc:Validity", "Vigencia", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Vigencia, "cbc:Validity", "Vigencia", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Aseguradora) = True Then
                                 .WriteStartElement("cbc:Insurance")
-                                p_WriteCData(writer, CStr(comprobante.Salud.Aseguradora), "Aseguradora", "C")
+                                p_WriteCData(writer, comprobante.Salud.Aseguradora, "Aseguradora", "C")
                                 .WriteEndElement()
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Historia) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Historia), "cbc:ClinicHistory", "Historia", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Historia, "cbc:ClinicHistory", "Historia", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Coaseguro) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Coaseguro), "cbc:Coinsurance", "Coaseguro", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Coaseguro, "cbc:Coinsurance", "Coaseguro", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Medico) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Medico), "cbc:Doctor", "Medico", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Medico, "cbc:Doctor", "Medico", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Consultorio) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Consultorio), "cbc:Office", "Consultorio", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Consultorio, "cbc:Office", "Consultorio", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Usuario) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Usuario), "cbc:User", "Usuario", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Usuario, "cbc:User", "Usuario", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Transaccion) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Transaccion), "cbc:Transaction", "Transaccion", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Transaccion, "cbc:Transaction", "Transaccion", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Liquidacion) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Liquidacion), "cbc:Liquidation", "Liquidacion", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Liquidacion, "cbc:Liquidation", "Liquidacion", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Concepto) = True Then
                                 ' Concepto is written under the element name cbc:Description.
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Concepto), "cbc:Description", "Concepto", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Concepto, "cbc:Description", "Concepto", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Habitacion) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Habitacion), "cbc:Room", "Habitacion", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Habitacion, "cbc:Room", "Habitacion", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Codigo) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Codigo), "cbc:Code", "Codigo", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Codigo, "cbc:Code", "Codigo", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.OrdenServicio) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.OrdenServicio), "cbc:ServiceOrder", "OrdenServicio", "C")
+                                p_WriteElementString(writer, comprobante.Salud.OrdenServicio, "cbc:ServiceOrder", "OrdenServicio", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Expediente) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Expediente), "cbc:FileNumber", "Expediente", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Expediente, "cbc:FileNumber", "Expediente", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.ModalidadPago) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.ModalidadPago), "cbc:PaymentMethod", "ModalidadPago", "C")
+                                p_WriteElementString(writer, comprobante.Salud.ModalidadPago, "cbc:PaymentMethod", "ModalidadPago", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.VigenciaOa) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.VigenciaOa), "cbc:PermanenceOrderAttention", "VigenciaOa", "C")
+                                p_WriteElementString(writer, comprobante.Salud.VigenciaOa, "cbc:PermanenceOrderAttention", "VigenciaOa", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.TotalBruto) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.TotalBruto), "cbc:TotalGrossAmount", "TotalBruto", "C")
+                                p_WriteElementString(writer, comprobante.Salud.TotalBruto, "cbc:TotalGrossAmount", "TotalBruto", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.PagoPaciente) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.PagoPaciente), "cbc:PatientPaymentAmount", "PagoPaciente", "C")
+                                p_WriteElementString(writer, comprobante.Salud.PagoPaciente, "cbc:PatientPaymentAmount", "PagoPaciente", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.CopagoVariable) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.CopagoVariable), "cbc:VariableCopayment", "CopagoVariable", "C")
+                                p_WriteElementString(writer, comprobante.Salud.CopagoVariable, "cbc:VariableCopayment", "CopagoVariable", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Cobertura) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.Cobertura), "cbc:Coberage", "Cobertura", "C")
+                                p_WriteElementString(writer, comprobante.Salud.Cobertura, "cbc:Coberage", "Cobertura", "C")
                             End If
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.FechaCita) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.FechaCita), "cbc:AppointmentDate", "FechaCita", "C")
+                                p_WriteElementString(writer, comprobante.Salud.FechaCita, "cbc:AppointmentDate", "FechaCita", "C")
                             End If
                             ' CodigoAsegurado is written last, but it can open the block by itself
                             ' because of the OrElse in the test above.
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.CodigoAsegurado) = True Then
-                                p_WriteElementString(writer, CStr(comprobante.Salud.CodigoAsegurado), "cbc:SecuredCode", "CodigoAsegurado", "C")
+                                p_WriteElementString(writer, comprobante.Salud.CodigoAsegurado, "cbc:SecuredCode", "CodigoAsegurado", "C")
                             End If
                             .WriteEndElement()
                             .WriteEndElement()

@@ -46,7 +46,7 @@ Partial Public Class GeneraNDXML
     Private Sub p_Genera_GrillaComercial(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
         _strGrupo = "p_Genera_GrillaComercial"
 
-        Dim ldato As Boolean = True
+        Dim sinDatos As Boolean = True
 
         Try
 
@@ -61,11 +61,11 @@ Partial Public Class GeneraNDXML
                                                                                          Return Not ((Not p_ValidaNuloVacio(eTexto.Descripcion)) AndAlso (Not p_ValidaNuloVacio(eTexto.Valor1)) AndAlso (Not p_ValidaNuloVacio(eTexto.Valor2)) AndAlso (Not p_ValidaNuloVacio(eTexto.Valor3))) OrElse p_ValidaNuloVacio(eTexto.Valor4)
                                                                                      End Function).ToList()
 
-                        ' ldato starts True and is cleared only when rows remain, so False here
+                        ' sinDatos starts True and is cleared only when rows remain, so False here
                         ' means the section is written.
-                        If lListaEncontrado.Count > 0 Then ldato = False
+                        If lListaEncontrado.Count > 0 Then sinDatos = False
 
-                        If ldato = False Then
+                        If sinDatos = False Then
 
                             .WriteStartElement("ext:UBLExtension")
                             .WriteStartElement("ext:ExtensionContent")

@@ -169,7 +169,7 @@ Partial Public Class GeneraNDXML
 
         Me._strGrupo = "p_Genera_Texto"
         ' Stays True, meaning no block, unless the filter keeps at least one entry.
-        Dim vinciso As Boolean = True
+        Dim sinTextos As Boolean = True
         Try
 
             With writer
@@ -189,13 +189,13 @@ Partial Public Class GeneraNDXML
                                     OrElse p_ValidaNuloVacio(eTexto.Texto10)).ToList
 
                         If ListaTextoCopia.Count > 0 Then
-                            vinciso = False
+                            sinTextos = False
                         End If
 
                         ' One sac:FreeText element holds every kept entry. Two entries that
                         ' both carry Texto1 give two cbc:FreeText1 siblings inside the same
                         ' element, in list order.
-                        If vinciso = False Then
+                        If sinTextos = False Then
                             .WriteStartElement("ext:UBLExtension")
                             .WriteStartElement("ext:ExtensionContent")
                             .WriteStartElement("sac:FreeText")
@@ -308,7 +308,7 @@ Partial Public Class GeneraNDXML
         Me._strGrupo = "p_Genera_Sucursal"
         Try
             With writer
-                Dim vecl As Boolean = False
+                Dim haySucursalConDatos As Boolean = False
                 If comprobante.Sucursal IsNot Nothing Then
                     If comprobante.Sucursal.Count > 0 Then
 
@@ -321,12 +321,12 @@ Partial Public Class GeneraNDXML
                                 Or p_ValidaNuloVacio_Cadena(eSucursal.Telefono) Or p_ValidaNuloVacio_Cadena(eSucursal.Nombre) _
                                 Or p_ValidaNuloVacio_Cadena(eSucursal.Fax)) Then
 
-                                vecl = True
+                                haySucursalConDatos = True
                                 Exit For
                             End If
                         Next
 
-                        If vecl Then
+                        If haySucursalConDatos Then
                             ' Every branch in the list is written, including branches that
                             ' would fail the scan above on their own. The number of branch
                             ' blocks therefore always equals the list count.

@@ -257,7 +257,7 @@ Partial Public Class GeneraNDXML_2_1
                     If comercioExterior.Seguro > 0 Then p_WriteElementString(writer, processFactura.f_transformar_decimales(comercioExterior.Seguro), "evdaria:InsuranceValueAmount", "Seguro", "C")
                     If comercioExterior.Flete > 0 Then
                         .WriteStartElement("evdaria:FreightAllowanceCharge")
-                        p_WriteElementString(writer, processFactura.f_transformar_decimales(CDec(comercioExterior.Flete)), "evdaria:Amount", "Flete", "C")
+                        p_WriteElementString(writer, processFactura.f_transformar_decimales(comercioExterior.Flete), "evdaria:Amount", "Flete", "C")
                         .WriteEndElement()
                     End If
                     If comercioExterior.CodigoPuertoDesembarque <> "" Then

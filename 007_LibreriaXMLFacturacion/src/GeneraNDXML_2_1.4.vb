@@ -20,7 +20,7 @@ Partial Public Class GeneraNDXML_2_1
         Dim miDetalle As ENComercioExteriorDetalle
         _strGrupo = "p_Genera_DatosComercioExteriorDetalle"
         Try
-            Dim fac As New ProcesaFactura
+            Dim procesaFactura As New ProcesaFactura
             mywriter = writer
             For i = 0 To comprobanteDetalles.Count - 1
                 If comprobanteDetalles(i).ComprobanteComercioExteriorDetalle IsNot Nothing Then
@@ -31,13 +31,13 @@ Partial Public Class GeneraNDXML_2_1
                     ' The ID is the 1-based position in comprobanteDetalles. Skipped lines leave
                     ' gaps, so data on the first and third lines gives IDs 1 and 3.
                     p_WriteElementString(writer, i + 1, "evdaria:ID", "numero automatico", "C")
-                    p_WriteElementString(writer, fac.f_transformar_decimales(miDetalle.Paquetes), "evdaria:Packages", "Paquetes", "C")
+                    p_WriteElementString(writer, procesaFactura.f_transformar_decimales(miDetalle.Paquetes), "evdaria:Packages", "Paquetes", "C")
                     ' NetWT is written only when the unit is set. Nothing also counts as empty in
                     ' VB string comparison.
                     If miDetalle.PesoNetoUnidad <> "" Then
                         mywriter.WriteStartElement("evdaria:NetWT")
                         p_WriteElementString(writer, miDetalle.PesoNetoUnidad, "evdaria:UnitCode", "PesoNetoUnidad", "M")
-                        p_WriteElementString(writer, fac.f_transformar_decimales(miDetalle.PesoNeto), "evdaria:Value", "PesoNeto", "M")
+                        p_WriteElementString(writer, procesaFactura.f_transformar_decimales(miDetalle.PesoNeto), "evdaria:Value", "PesoNeto", "M")
                         mywriter.WriteEndElement()
                     End If
                     ' GrossWT follows the same rule, so each weight block can appear without the
@@ -45,7 +45,7 @@ Partial Public Class GeneraNDXML_2_1
                     If miDetalle.PesoBrutoUnidad <> "" Then
                         mywriter.WriteStartElement("evdaria:GrossWT")
                         p_WriteElementString(writer, miDetalle.PesoBrutoUnidad, "evdaria:UnitCode", "PesoBrutoUnidad", "M")
-                        p_WriteElementString(writer, fac.f_transformar_decimales(miDetalle.PesoBruto), "evdaria:Value", "PesoBruto", "M")
+                        p_WriteElementString(writer, procesaFactura.f_transformar_decimales(miDetalle.PesoBruto), "evdaria:Value", "PesoBruto", "M")
                         mywriter.WriteEndElement()
                     End If
 
@@ -151,14 +151,14 @@ Partial Public Class GeneraNDXML_2_1
             'Fin de Escritura
             Dim myFirmaCtr As New org.evdaria.comprobanteelectronico.model.xml.ctr.SignatureBean
             Try
-                Dim strRuta As String = ""
+                Dim nombreCertificado As String = ""
                 ' The certificate signer is tried first. If it throws, the error is logged and the
                 ' same file is signed with the keystore instead, so one failure does not fail the
                 ' document.
-                If UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, strRuta) Then
+                If UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, nombreCertificado) Then
                     Dim archivoXML As String = strRutaArchivo & "\" & strNombreArchivo
                     Try
-                        FirmaXML.Firmar(archivoXML, strRuta)
+                        FirmaXML.Firmar(archivoXML, nombreCertificado)
                         log.Info("Se firmó nativamente.")
                     Catch ex As Exception
                         log.Error("No se pudo firmar utilizando el certificado.", ex)

@@ -1,6 +1,5 @@
 Imports System.Xml
 Imports ProyPruebaFirma_v1_2.FirmaXML
-Imports The.XmlDsig
 Imports System.Math
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography
@@ -12,7 +11,7 @@ Partial Public Class GeneraXML
         _strGrupo = "p_Genera_PrecioVentaItem"
         ' One instance per call handles the decimal formatting of the price and package
         ' amounts.
-        Dim classPeru As New ProcesaFactura
+        Dim procesaFactura As New ProcesaFactura
         Try
 
             ' The flag records whether the wrapper elements were opened, so the matching
@@ -91,7 +90,7 @@ Partial Public Class GeneraXML
                                     ' currency.
                                     .WriteStartElement("cbc:PriceAmountItem")
                                     p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "Moneda", "C")
-                                    p_WriteValues(writer, classPeru.f_transformar_decimales(ordId.PrecioVentaItem), "Monto", "C")
+                                    p_WriteValues(writer, procesaFactura.f_transformar_decimales(ordId.PrecioVentaItem), "Monto", "C")
                                     .WriteEndElement()
                                 End If
 
@@ -106,12 +105,12 @@ Partial Public Class GeneraXML
 
                                         .WriteStartElement("cbc:packages")
                                         p_WriteAtributotString(writer, ordId.BultoUnidad, "UnitCode", "BultoUnidad", "M")
-                                        p_WriteValues(writer, classPeru.f_transformar_decimales(ordId.Bulto), "Bulto", "M")
+                                        p_WriteValues(writer, procesaFactura.f_transformar_decimales(ordId.Bulto), "Bulto", "M")
                                         .WriteEndElement()
 
                                     Else
 
-                                        p_WriteElementString(writer, classPeru.f_transformar_decimales(ordId.Bulto), "cbc:packages", "Bulto", "C")
+                                        p_WriteElementString(writer, procesaFactura.f_transformar_decimales(ordId.Bulto), "cbc:packages", "Bulto", "C")
 
                                     End If
 

@@ -417,27 +417,27 @@ Partial Public Class GeneraXML
             tw.Close()
 
 
-            Dim dd As New SignatureBean
+            Dim signatureBean As New SignatureBean
             Try
-                Dim motivo As String = ""
+                Dim nombreCertificado As String = ""
                 ' When native signing is chosen but throws, the catch below signs again with
                 ' the JKS store instead. The file is therefore signed once either way, and
                 ' only a failure in the fallback reaches the outer handler.
-                If ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, motivo) Then
+                If ConfigLog.UtilizaFirmaNativa(oGeneral.oENEmpresa.Ruc, nombreCertificado) Then
                     Dim rutaArchivo As String = strRutaArchivo & "\" & strNombreArchivo
 
                     Try
-                        FirmaXML.Firmar(rutaArchivo, motivo)
+                        FirmaXML.Firmar(rutaArchivo, nombreCertificado)
                         log.Info("Se firmó nativamente.")
                     Catch ex As Exception
                         log.Error("No se pudo firmar utilizando el certificado.", ex)
                         log.Info("Se utilizará la firma JKS")
                         ' The input and output paths are the same, so the unsigned file is
                         ' replaced by the signed one.
-                        dd.executeDllLog(strRutaArchivo & "\" & strNombreArchivo, strRutaArchivo & "\" & strNombreArchivo, ModGeneral.ParamConfRutaRepositorio, oGeneral.UsuarioCertificado, oGeneral.ContrasenaCertificado, oGeneral.ContrasenaRepositorio)
+                        signatureBean.executeDllLog(strRutaArchivo & "\" & strNombreArchivo, strRutaArchivo & "\" & strNombreArchivo, ModGeneral.ParamConfRutaRepositorio, oGeneral.UsuarioCertificado, oGeneral.ContrasenaCertificado, oGeneral.ContrasenaRepositorio)
                     End Try
                 Else
-                    dd.executeDllLog(strRutaArchivo & "\" & strNombreArchivo, strRutaArchivo & "\" & strNombreArchivo, ModGeneral.ParamConfRutaRepositorio, oGeneral.UsuarioCertificado, oGeneral.ContrasenaCertificado, oGeneral.ContrasenaRepositorio)
+                    signatureBean.executeDllLog(strRutaArchivo & "\" & strNombreArchivo, strRutaArchivo & "\" & strNombreArchivo, ModGeneral.ParamConfRutaRepositorio, oGeneral.UsuarioCertificado, oGeneral.ContrasenaCertificado, oGeneral.ContrasenaRepositorio)
                     log.Info("Se firmó utilizando el almacen.jks.")
                 End If
 

@@ -50,14 +50,14 @@ Partial Public Class GeneraXML
             For Each item_Detraccion As ENDetraccion In comprobante.Detraccion
                 Dim yaValidado As Boolean = False
 
-                Dim entro As Boolean = True
+                Dim tieneListasDetraccion As Boolean = True
                 ' An item whose three lists are all null skips the amount checks but still goes
                 ' through BienesServicios, NumeroCuenta, the resources and the transport checks
                 ' below.
                 If item_Detraccion.Monto Is Nothing And item_Detraccion.Porcentaje Is Nothing And item_Detraccion.ValorReferencial Is Nothing Then
-                    entro = False
+                    tieneListasDetraccion = False
                 End If
-                If entro Then
+                If tieneListasDetraccion Then
                     Dim detraccionMontoList As List(Of ENMonto) = New List(Of ENMonto)()
                     If item_Detraccion.Monto IsNot Nothing Then
                         ' Only entries whose Codigo passes ModUtil.p_ValidaNuloVacio and whose

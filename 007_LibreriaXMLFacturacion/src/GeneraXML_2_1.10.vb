@@ -54,17 +54,17 @@ Partial Public Class GeneraXML_2_1
             'FIN DE VENTA ANTICIPADA
             'INICIO DE REDONDEOS
             If Not comprobante.redondeo Is Nothing Then
-                Dim _listRedES As New List(Of ENRedondeo)
-                Dim Redondeo As Boolean = True
+                Dim redondeosPositivos As New List(Of ENRedondeo)
+                Dim sinRedondeos As Boolean = True
                 ' Zero and negative adjustments are dropped. Each remaining entry writes its own
                 ' PayableRoundingAmount element, so an empty list writes none.
-                _listRedES = comprobante.redondeo.Where(Function(ePar) ePar.MontoRedondeo > 0).ToList
-                If _listRedES.Count > 0 Then
-                    Redondeo = False
+                redondeosPositivos = comprobante.redondeo.Where(Function(ePar) ePar.MontoRedondeo > 0).ToList
+                If redondeosPositivos.Count > 0 Then
+                    sinRedondeos = False
                 End If
 
-                If Redondeo = False Then
-                    For Each item As ENRedondeo In _listRedES
+                If sinRedondeos = False Then
+                    For Each item As ENRedondeo In redondeosPositivos
                         documentoXML.WriteStartElement("cbc:PayableRoundingAmount")
                         ModUtil.p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", "M")
                         ModUtil.p_WriteValues(writer, Math.Round(item.MontoRedondeo, 2).ToString("#0.00"), "MontoRedondeo", "M")

@@ -160,20 +160,20 @@ Partial Public Class GeneraXML_2_1
                                         'Agregando la busqueda de descuento por porcentaje.
                                         If descDetalle.Porcentaje > 0 Or parDetalle.PorcentajeDescuento > 0 Then
                                             ''XML PECOSA NO ACEPTA MULTIFACTOR (PORCENTAJE) + MONTO O BASE EN  NIVEL DE ITEM (DETALLE)
-                                            Dim puntaje As Double = 0
+                                            Dim porcentajeDescuento As Double = 0
                                             If parDetalle.PorcentajeDescuento > 0 Then
-                                                puntaje = parDetalle.PorcentajeDescuento
+                                                porcentajeDescuento = parDetalle.PorcentajeDescuento
                                             End If
                                             If descDetalle.Porcentaje > 0 Then
-                                                puntaje = descDetalle.Porcentaje
+                                                porcentajeDescuento = descDetalle.Porcentaje
                                             End If
 
-                                            If puntaje > 0 Then
-                                                ' The factor text comes from GenerarFactor(puntaje).
+                                            If porcentajeDescuento > 0 Then
+                                                ' The factor text comes from GenerarFactor(porcentajeDescuento).
                                                 ' It is written whenever a percentage is present,
                                                 ' independently of whether Monto or MontoBase are
                                                 ' written below.
-                                                p_WriteElementString(writer, GenerarFactor(puntaje), "cbc:MultiplierFactorNumeric", "PorcentajeDescuento", "C")
+                                                p_WriteElementString(writer, GenerarFactor(porcentajeDescuento), "cbc:MultiplierFactorNumeric", "PorcentajeDescuento", "C")
                                             End If
 
                                         End If

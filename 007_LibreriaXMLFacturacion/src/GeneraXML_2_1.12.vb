@@ -34,11 +34,11 @@ Partial Public Class GeneraXML_2_1
         _strGrupo = "p_Genera_ImpuestoDetalles"
 
         Try
-            Dim SBRUC As Boolean
-            Dim SBDescripcion As Boolean
-            Dim SBNombreCorto As Boolean
-            Dim SBCodigoUN As Boolean
-            Dim SBTributo As Boolean
+            Dim tieneAfectacionIgv As Boolean
+            Dim tieneCodigoUN As Boolean
+            Dim tieneDesTributo As Boolean
+            Dim tieneCodigoTributo As Boolean
+            Dim tieneImporteTributo As Boolean
 
             ' A Nothing list writes no TaxTotal at all. An empty list still writes a TaxTotal that
             ' holds only the total amount.
@@ -56,24 +56,21 @@ Partial Public Class GeneraXML_2_1
                     For Each Titem In listaDetalleImpuestos
                         Dim item As ENComprobanteDetalleImpuestos = CType(Titem, ENComprobanteDetalleImpuestos)
 
-                        SBTributo = p_ValidaNuloVacio(item.ImporteTributo)
-                        ' The flag names do not match the fields they test. SBRUC tracks
-                        ' AfectacionIGV, SBCodigoUN tracks CodigoTributo and SBDescripcion tracks
-                        ' CodigoUN. Read the conditions below by field, not by flag name.
-                        SBRUC = p_ValidaNuloVacio(item.AfectacionIGV)
-                        SBCodigoUN = p_ValidaNuloVacio(item.CodigoTributo)
-                        SBNombreCorto = p_ValidaNuloVacio(item.DesTributo)
-                        SBDescripcion = p_ValidaNuloVacio(item.CodigoUN)
+                        tieneImporteTributo = p_ValidaNuloVacio(item.ImporteTributo)
+                        tieneAfectacionIgv = p_ValidaNuloVacio(item.AfectacionIGV)
+                        tieneCodigoTributo = p_ValidaNuloVacio(item.CodigoTributo)
+                        tieneDesTributo = p_ValidaNuloVacio(item.DesTributo)
+                        tieneCodigoUN = p_ValidaNuloVacio(item.CodigoUN)
                         p_ValidaMontos(item.ImporteTributo)
 
-                        Dim SBTasas = p_ValidaNuloVacio(item.SistemaISC)
+                        Dim tieneSistemaISC = p_ValidaNuloVacio(item.SistemaISC)
 
                         ' A subtotal needs all of these: a tax amount, a tax code, a description
                         ' and a UN code, plus either the IGV affectation or the ISC system. Items
                         ' that fail this are dropped silently, but the TaxTotal amount above still
                         ' carries the full ImpuestoTotal.
-                        If SBTributo And (SBRUC Or SBTasas) And SBCodigoUN _
-                        And SBNombreCorto And SBDescripcion Then
+                        If tieneImporteTributo And (tieneAfectacionIgv Or tieneSistemaISC) And tieneCodigoTributo _
+                        And tieneDesTributo And tieneCodigoUN Then
                             .WriteStartElement("cac:TaxSubtotal")
                             .WriteStartElement("cbc:TaxableAmount")
                             p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", "M")
@@ -89,7 +86,7 @@ Partial Public Class GeneraXML_2_1
                             ' category Percent below is different and keeps zero.
                             If p_ValidaMontos(item.ImpuestoPorcentual) > 0 Then p_WriteElementString(writer, item.ImpuestoPorcentual, "cbc:Percent", "ImpuestoPorcentual", "C")
 
-                            If (SBRUC Or SBTasas) And SBCodigoUN And SBNombreCorto And SBDescripcion Then
+                            If (tieneAfectacionIgv Or tieneSistemaISC) And tieneCodigoTributo And tieneDesTributo And tieneCodigoUN Then
                                 .WriteStartElement("cac:TaxCategory")
 
                                 ' A rate of zero is still written, which covers exempt or
@@ -111,7 +108,7 @@ Partial Public Class GeneraXML_2_1
                                     .WriteEndElement()
                                 End If
 
-                                If SBCodigoUN And SBNombreCorto And SBDescripcion Then
+                                If tieneCodigoTributo And tieneDesTributo And tieneCodigoUN Then
                                     .WriteStartElement("cac:TaxScheme")
                                     .WriteStartElement("cbc:ID")
                                     ' These attributes tie the ID to SUNAT catalogue 05, so
@@ -153,9 +150,9 @@ Partial Public Class GeneraXML_2_1
 
         _strGrupo = "p_Genera_PrecioVentaItem"
 
-        ' func is used only for f_transformar_decimales. It is created before the Try, so a
+        ' procesaFactura is used only for f_transformar_decimales. It is created before the Try, so a
         ' failure while building it escapes without the "|Proc;" wrapping.
-        Dim func As New ProcesaFactura
+        Dim procesaFactura As New ProcesaFactura
         Dim SwGeneraAdiciona As Boolean
 
         Try
@@ -215,7 +212,7 @@ Partial Public Class GeneraXML_2_1
                                 p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "Moneda", "C")
                                 ' Price and Bulto go through f_transformar_decimales. The other
                                 ' amounts in this block are passed as they stand.
-                                p_WriteValues(writer, func.f_transformar_decimales(item.PrecioVentaItem), "Monto", "C")
+                                p_WriteValues(writer, procesaFactura.f_transformar_decimales(item.PrecioVentaItem), "Monto", "C")
                                 .WriteEndElement()
                             End If
 
@@ -226,7 +223,7 @@ Partial Public Class GeneraXML_2_1
                                 If p_ValidaNuloVacio_Cadena(item.BultoUnidad) Then
                                     .WriteStartElement("evdaria:packages")
                                     p_WriteAtributotString(writer, item.BultoUnidad, "UnitCode", "BultoUnidad", "M")
-                                    p_WriteValues(writer, func.f_transformar_decimales(item.Bulto), "Bulto", "M")
+                                    p_WriteValues(writer, procesaFactura.f_transformar_decimales(item.Bulto), "Bulto", "M")
                                     .WriteEndElement()
                                 End If
 

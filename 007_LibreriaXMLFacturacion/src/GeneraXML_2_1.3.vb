@@ -43,7 +43,7 @@ Partial Public Class GeneraXML_2_1
     Private Sub p_Genera_DatosComercioExteriorDetalle(ByRef writer As XmlTextWriter, comprobanteDetalles As List(Of ENComprobanteDetalle))
         _strGrupo = "p_Genera_DatosComercioExteriorDetalle"
         Try
-            Dim ogclase As New ProcesaFactura
+            Dim procesaFactura As New ProcesaFactura
             With writer
                 For i As Integer = 0 To comprobanteDetalles.Count - 1
                     If comprobanteDetalles(i).ComprobanteComercioExteriorDetalle Is Nothing OrElse comprobanteDetalles(i).ComprobanteComercioExteriorDetalle.Count = 0 Then Continue For
@@ -51,21 +51,21 @@ Partial Public Class GeneraXML_2_1
                     .WriteStartElement("evdaria:Detail")
 
                     p_WriteElementString(writer, (i + 1), "evdaria:ID", "numero automatico", "C")
-                    p_WriteElementString(writer, ogclase.f_transformar_decimales(ocomercio.Paquetes), "evdaria:Packages", "Paquetes", "C")
+                    p_WriteElementString(writer, procesaFactura.f_transformar_decimales(ocomercio.Paquetes), "evdaria:Packages", "Paquetes", "C")
 
                     ' In Visual Basic, Nothing compares equal to "", so a null unit also leaves
                     ' out the whole NetWT block, value included.
                     If ocomercio.PesoNetoUnidad <> "" Then
                         .WriteStartElement("evdaria:NetWT")
                         p_WriteElementString(writer, ocomercio.PesoNetoUnidad, "evdaria:UnitCode", "PesoNetoUnidad", "M")
-                        p_WriteElementString(writer, ogclase.f_transformar_decimales(ocomercio.PesoNeto), "evdaria:Value", "PesoNeto", "M")
+                        p_WriteElementString(writer, procesaFactura.f_transformar_decimales(ocomercio.PesoNeto), "evdaria:Value", "PesoNeto", "M")
                         .WriteEndElement()
                     End If
 
                     If ocomercio.PesoBrutoUnidad <> "" Then
                         .WriteStartElement("evdaria:GrossWT")
                         p_WriteElementString(writer, ocomercio.PesoBrutoUnidad, "evdaria:UnitCode", "PesoBrutoUnidad", "M")
-                        p_WriteElementString(writer, ogclase.f_transformar_decimales(ocomercio.PesoBruto), "evdaria:Value", "PesoBruto", "M")
+                        p_WriteElementString(writer, procesaFactura.f_transformar_decimales(ocomercio.PesoBruto), "evdaria:Value", "PesoBruto", "M")
                         .WriteEndElement()
                     End If
 
