@@ -148,14 +148,14 @@ Module ModUtil
                 rutaSalida = Path.GetFullPath(strRutaZip & "\" & entryIn.Name)
                 If rutaSalida.StartsWith(rutaBase, StringComparison.OrdinalIgnoreCase) Then
                     Directory.CreateDirectory(Path.GetDirectoryName(rutaSalida))
-                End If
-                If entryIn.IsFile AndAlso rutaSalida.StartsWith(rutaBase, StringComparison.OrdinalIgnoreCase) Then
-                    fsOut = File.Create(rutaSalida)
-                    size = CType(entryIn.Size, Integer)
-                    ReDim buffer(size)
-                    size = zipInStream.Read(buffer, 0, buffer.Length)
-                    fsOut.Write(buffer, 0, size)
-                    fsOut.Close()
+                    If entryIn.IsFile Then
+                        fsOut = File.Create(rutaSalida)
+                        size = CType(entryIn.Size, Integer)
+                        ReDim buffer(size)
+                        size = zipInStream.Read(buffer, 0, buffer.Length)
+                        fsOut.Write(buffer, 0, size)
+                        fsOut.Close()
+                    End If
                 End If
                 entryIn = zipInStream.GetNextEntry
             End While
