@@ -183,8 +183,8 @@ Public Class LNComprobante
             ' MsgError is replaced with the closing-error text before the database error is
             ' appended.
             Try
-                If cn.State = ConnectionState.Open Then cn.Close()
                 oSqlTransaction.Rollback()
+                If cn.State = ConnectionState.Open Then cn.Close()
             Catch ex2 As Exception
                 MsgError = "Error Al cerrar la conexion, "
             End Try
@@ -194,6 +194,8 @@ Public Class LNComprobante
             ErrorLog.GuardarErrores(oErrorLog, ErrorLog.Mensaje.ErrorAccesoDatos)
             MsgError = MsgError & "Error al registrar en la Base de Datos - " & ex.Message
             Return False
+        Finally
+            If cn.State = ConnectionState.Open Then cn.Close()
         End Try
 
     End Function
@@ -221,9 +223,10 @@ Public Class LNComprobante
 
     Public Function ActualizarObtencionXML(ByVal oENComprobante As ENComprobante) As Boolean
         Dim oADComprobante As New DLL_AccesoDatos.ADComprobante
-        ' The update's outcome is not inspected, and no return value is assigned, so the function
-        ' returns the Boolean default, False.
+        ' The update's outcome is not inspected. The function returns True once the call
+        ' completes without an exception.
         oADComprobante.ActualizarObtencionXML(oENComprobante)
+        Return True
     End Function
 
     Public Function ObtenerIdComprobante(ByRef oENComprobante As Libreria.XML.Facturacion.ENComprobante) As Integer
