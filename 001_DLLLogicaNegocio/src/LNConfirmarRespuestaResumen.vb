@@ -25,6 +25,8 @@ Public Class LNConfirmarRespuestaResumen
                 DetalleRespuestaError.IdResumenCliente = 0
                 DetalleRespuestaError.TipoResumen = ""
                 DetalleRespuestaError.DescripcionError = "El Resumen de la posicion " & i & ", no contiene datos"
+                CantidadFallos = CantidadFallos + 1
+                ListaDetaleError.Add(DetalleRespuestaError)
             Else
                 DetalleRespuestaError.NombreResumen = oResumen.NombreResumen
                 DetalleRespuestaError.IdResumenCliente = oResumen.IdResumenCliente
@@ -32,11 +34,12 @@ Public Class LNConfirmarRespuestaResumen
                 If oResumen.NombreResumen.Length < 24 Then
                     CantidadFallos = CantidadFallos + 1
                     DetalleRespuestaError.DescripcionError = "El nombre del resumen no es valido"
-                End If
+                    ListaDetaleError.Add(DetalleRespuestaError)
+                Else
                 valor = oADConfirmarRespuestaResumen.ConfirmarRespuestaResumen(Activo, oResumen)
-                ' Only results below -1 count as failures and are added to the error list. Any
+                ' Only negative results count as failures and are added to the error list. Any
                 ' other value counts as processed.
-                If valor < -1 Then
+                If valor < 0 Then
                     CantidadFallos = CantidadFallos + 1
                     Select Case valor
                         Case -1
@@ -55,6 +58,7 @@ Public Class LNConfirmarRespuestaResumen
                     ListaDetaleError.Add(DetalleRespuestaError)
                 Else
                     CantidadProcesados = CantidadProcesados + 1
+                End If
                 End If
             End If
         Next
