@@ -29,10 +29,10 @@ Public Class LNConsultarRespuestaResumen
             For index = 0 To dtResumenes.Rows.Count - 1
                 oENResumen = New DLL_EntidadNegocio.ConsultarRespuestaResumen.ENResumenRespuesta
                 oENResumen.NombreResumen = dtResumenes.Rows(index)("Nombre").ToString
-                ' The date is formatted with FormatoFecha and parsed back with the current
-                ' culture, so parts the format does not render are lost.
-                oENResumen.FechaEmisionResumen = CDate(Format(CDate(dtResumenes.Rows(index)("FechaEmision")), oENFormato.FormatoFecha))
-                oENResumen.FechaRespuesta = CDate(Format(CDate(dtResumenes.Rows(index)("FechaRespuesta")), oENFormato.FormatoFecha))
+                ' The date is formatted with FormatoFecha and parsed back with the same
+                ' format, so parts the format does not render are lost.
+                oENResumen.FechaEmisionResumen = Date.ParseExact(Format(CDate(dtResumenes.Rows(index)("FechaEmision")), oENFormato.FormatoFecha), oENFormato.FormatoFecha, System.Globalization.CultureInfo.CurrentCulture)
+                oENResumen.FechaRespuesta = Date.ParseExact(Format(CDate(dtResumenes.Rows(index)("FechaRespuesta")), oENFormato.FormatoFecha), oENFormato.FormatoFecha, System.Globalization.CultureInfo.CurrentCulture)
                 oENResumen.IdResumenCliente = CInt(dtResumenes.Rows(index)("IdComprobanteCliente").ToString)
                 oENResumen.TipoResumen = dtResumenes.Rows(index)("TipoResumen").ToString
                 ' The tracking id of each row is used for that row's error lookup.
