@@ -72,8 +72,8 @@ Public Class LNConsultarXmlComprobante
                                 Dim libreria As New ValidationDocument
                                 .NombreXML = "R-" & dt.Rows(0).Item("NombreArchivo").ToString()
                                 .ArchivoXML = CType(dt.Rows(0).Item("Archivo"), Byte())
-                                ' If unpacking fails this yields Nothing, while Resultado stays
-                                ' True.
+                                ' If unpacking fails the exception reaches the Catch below,
+                                ' which sets Resultado False.
                                 .ArchivoXML = GenerarXmlDesdeZipRespuesta(.NombreXML, RutaProcesaOk, .ArchivoXML)
                             End If
                         End If
@@ -152,7 +152,7 @@ Public Class LNConsultarXmlComprobante
     ''' <summary>
     ''' The zip entry must be named like the archive with ".xml". For "R-A.xml", the files are
     ''' "R-A.zip", extracted "R-A.xml" and rewritten "RR-A.xml", and all three are deleted on
-    ''' success. Any exception returns Nothing, and files already written stay in rutaProcesaOk.
+    ''' success. Any exception is rethrown, and files already written stay in rutaProcesaOk.
     ''' </summary>
     Private Function GenerarXmlDesdeZipRespuesta(nombreArchivoZip As String, rutaProcesaOk As String, archivo As Byte()) As Byte()
         Dim bytesXml As Byte() = Nothing
@@ -181,7 +181,7 @@ Public Class LNConsultarXmlComprobante
             Dim patharchivo As String = nombreNuevoArchivo
             Dim fstream As FileStream = New FileStream(nombreNuevoArchivo, FileMode.Open, FileAccess.Read)
             Dim breader As BinaryReader = New BinaryReader(fstream, System.Text.Encoding.UTF8)
-            ' CInt throws for files over Integer.MaxValue bytes. The Catch then returns Nothing.
+            ' CInt throws for files over Integer.MaxValue bytes. The Catch then rethrows it.
             Dim bytes As Byte() = breader.ReadBytes(CInt(largoArchivo))
             bytesXml = bytes
             fstream.Dispose()
@@ -193,7 +193,7 @@ Public Class LNConsultarXmlComprobante
                 File.Delete(nombreNuevoArchivo)
             End If
         Catch ex As Exception
-
+            Throw
         End Try
         Return bytesXml
     End Function
