@@ -408,6 +408,7 @@ Partial Public Class ValidationDocument
             For index = 0 To oComprobanteImpuestos.Count - 1
                 If oComprobanteImpuestos.ElementAt(index) Is Nothing Then
                     CadenaError = "No se enviaron datos en ComprobanteImpuesto en el grupo #" & (index + 1).ToString
+                    Return False
                 End If
 
                 CadenaError = " No se enviaron los datos de ComprobanteImpuesto en el grupo #" & (index + 1).ToString & " en; "
@@ -429,25 +430,26 @@ Partial Public Class ValidationDocument
 
                 If bRpta = True Then
                     CadenaError = ""
-                    Exit Function
+                Else
+                    Return False
                 End If
             Next
         End If
-        Return True
+        Return bRpta
     End Function
 
     Public Function Validar_TipoCambio(ByVal oTipoCambio As List(Of ENTipoCambio), ByRef dtTipoCambio As DataTable, ByRef CadenaError As String) As Boolean
         Dim bRpta As Boolean
 
+        If oTipoCambio Is Nothing Then
+            CadenaError = "Tipo de Cambio: Su listado obtenido tiene 0 elementos."
+            Exit Function
+        End If
         For index = 0 To oTipoCambio.Count - 1
             bRpta = False
-            If oTipoCambio Is Nothing Then
-                CadenaError = "Tipo de Cambio: Su listado obtenido tiene 0 elementos."
-                Exit Function
-            End If
             Dim ValObtenido = (Not (oTipoCambio(index).MonedaOrigen Is Nothing) AndAlso Not oTipoCambio(index).MonedaOrigen.Equals(String.Empty)) OrElse _
                                (Not (oTipoCambio(index).MonedaDestino Is Nothing) AndAlso Not oTipoCambio(index).MonedaDestino.Equals(String.Empty)) OrElse _
-                               (oTipoCambio(index).TipoCambio = Decimal.Zero AndAlso Not oTipoCambio(index).TipoCambio > Decimal.Zero)
+                               (oTipoCambio(index).TipoCambio > Decimal.Zero)
 
             If ValObtenido Then
                 bRpta = True
