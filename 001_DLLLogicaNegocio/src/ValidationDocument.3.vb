@@ -105,7 +105,7 @@ Partial Public Class ValidationDocument
                         AddError("01", "Comprobante", "ValidationDocument", "No se han enviado datos del Comprobante")
                     Else
 
-                        If IsNothing(ObjGeneral.oENComprobante.FechaEmision.ToString) Then
+                        If ObjGeneral.oENComprobante.FechaEmision = Nothing Then
                             blnAllCheck = False
                             AddError("05", "Comprobante", "ValidationDocument", "No se ha enviado la Fecha de Emisión del Comprobante")
                         End If
@@ -406,13 +406,12 @@ Partial Public Class ValidationDocument
                                         Exit Function
                                     End If
                                     If Not TipoDocumento = Libreria.XML.Facturacion.ModGeneral.TipoDocumento.NotaDebito Then
-                                        ' Only the first motivo is read, so for a credit note with
-                                        ' a reference list ComprobanteMotivosDocumentos must hold
-                                        ' at least one entry, since ElementAt(0) throws on an
-                                        ' empty sequence. When that first code is "03" the Serie
+                                        ' Only the first motivo is read. When the motivo list is
+                                        ' Nothing or empty the Serie of the modified document is
+                                        ' required. When that first code is "03" the Serie
                                         ' of the modified document is not required. Debit notes
                                         ' skip this check and need only the Numero below.
-                                        If Not ObjGeneral.oENComprobante.ComprobanteMotivosDocumentos.ElementAt(0).CodigoMotivoEmision = "03" Then
+                                        If ObjGeneral.oENComprobante.ComprobanteMotivosDocumentos Is Nothing OrElse ObjGeneral.oENComprobante.ComprobanteMotivosDocumentos.Count <= 0 OrElse Not ObjGeneral.oENComprobante.ComprobanteMotivosDocumentos.ElementAt(0).CodigoMotivoEmision = "03" Then
                                             strVariable = IIf(ObjGeneral.oENComprobante.ComprobanteNotaCreditoDocRef(x).Serie = vbNullString, "", ObjGeneral.oENComprobante.ComprobanteNotaCreditoDocRef(x).Serie)
                                             If strVariable = vbNullString Then
                                                 blnAllCheck = False
@@ -455,9 +454,9 @@ Partial Public Class ValidationDocument
                             End If
                         Else
 
-                            ' On this branch ComprobanteMotivosDocumentos must not be Nothing,
-                            ' because Count is read without a guard.
-                            If ObjGeneral.oENComprobante.ComprobanteMotivosDocumentos.Count <= 0 Then
+                            ' On this branch a Nothing or empty ComprobanteMotivosDocumentos
+                            ' is reported as missing.
+                            If ObjGeneral.oENComprobante.ComprobanteMotivosDocumentos Is Nothing OrElse ObjGeneral.oENComprobante.ComprobanteMotivosDocumentos.Count <= 0 Then
 
                                 blnAllCheck = False
                                 AddError("05", "Comprobante", "ValidationDocument", "No se ha enviado información de los Documentos que se modifican")
@@ -524,11 +523,12 @@ Partial Public Class ValidationDocument
 
                         End If
 
-                        ' Unlike the invoice branch, neither ComprobanteDetalle nor its entries
-                        ' are tested for Nothing here, so both must be non-null. Every line needs
+                        ' A Nothing ComprobanteDetalle is reported as missing, but unlike the
+                        ' invoice branch its entries are not tested for Nothing, so they must be
+                        ' non-null. Every line needs
                         ' a non-zero Item. Debit notes also need a non-zero ValorVentaUnitario and
                         ' Total, while credit notes need nothing else per line.
-                        If ObjGeneral.oENComprobante.ComprobanteDetalle.Count <= 0 Then
+                        If ObjGeneral.oENComprobante.ComprobanteDetalle Is Nothing OrElse ObjGeneral.oENComprobante.ComprobanteDetalle.Count <= 0 Then
                             blnAllCheck = False
                             AddError("05", "ComprobanteDetalle", "ValidationDocument", "No se ha enviado elementos del Detalle del Comprobante")
                         Else
@@ -598,28 +598,28 @@ Partial Public Class ValidationDocument
                     blnChecknogravada = True
                     blnCheckexonerada = True
 
-                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).CodigoTipoDocumento.ToString) Then
+                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).CodigoTipoDocumento) Then
                         blnAllCheck = False
                         AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado el codigo de tipo de documento del detalle del resumen de comprobantes")
                     End If
 
 
-                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).Serie.ToString) Then
+                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).Serie) Then
                         blnAllCheck = False
                         AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado la serie del detalle del resumen de comprobantes")
                     End If
 
-                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).NumeroInicial.ToString) Then
+                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).NumeroInicial) Then
                         blnAllCheck = False
                         AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado el número correlativo Inicial del detalle del resumen de comprobantes")
                     End If
 
-                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).NumeroFinal.ToString) Then
+                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).NumeroFinal) Then
                         blnAllCheck = False
                         AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado el número correlativo Final del detalle del resumen de comprobantes")
                     End If
 
-                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).Importe.ToString) Then
+                    If IsNothing(ObjGeneral.oENConsolidadoBoletas.ConsolidadoBoletasDetalle(i).Importe) Then
                         blnAllCheck = False
                         AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado el importe del detalle del resumen de comprobantes")
                     End If
@@ -675,7 +675,7 @@ Partial Public Class ValidationDocument
                     Return blnAllCheck
                 End If
 
-                If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.Codigo.ToString) Then
+                If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.Codigo) Then
                     blnAllCheck = False
                     AddError("01", "NumeradosNoEmitidosDetalle", "ValidationDocument", "No se ha enviado el Codigo de Numerados No Emitidos")
                 End If
@@ -687,24 +687,24 @@ Partial Public Class ValidationDocument
                     AddError("01", "NumeradosNoEmitidosDetalle", "ValidationDocument", "No de han enviado datos de Items de Numerados No Emitidos")
                 Else
                     For i As Integer = 0 To ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Count - 1
-                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).Item.ToString) Then
+                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).Item) Then
                             blnAllCheck = False
                             AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado el Número de Item del detalle de Numerados no Emitidos")
                         End If
 
-                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).CodigoTipoDocumento.ToString) Then
+                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).CodigoTipoDocumento) Then
                             blnAllCheck = False
                             AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado el Codigo Tipo Documento del detalle de Numerados no Emitidos")
                         End If
-                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).SerieDocumento.ToString) Then
+                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).SerieDocumento) Then
                             blnAllCheck = False
                             AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado la Serie del detalle de Numerados no Emitidos")
                         End If
-                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).NumeroDocumento.ToString) Then
+                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).NumeroDocumento) Then
                             blnAllCheck = False
                             AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado el Número del detalle de Numerados no Emitidos")
                         End If
-                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).MotivoBaja.ToString) Then
+                        If IsNothing(ObjGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i).MotivoBaja) Then
                             blnAllCheck = False
                             AddError("05", "NumeradosNoEmitidos", "ValidationDocument", "No se ha especificado el Motivo de baja del detalle de Numerados no Emitidos")
                         End If
