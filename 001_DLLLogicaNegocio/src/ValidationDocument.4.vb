@@ -144,15 +144,15 @@ Partial Public Class ValidationDocument
     Public Function Descomprimir(ByVal directorio As String, Optional ByVal zipFic As String = "") As String
 
         ''  Variables
-        Dim zipStream As ZipInputStream
+        Dim zipStream As ZipInputStream = Nothing
         Dim zipEntry As ZipEntry
-        Dim fileStream As FileStream
+        Dim fileStream As FileStream = Nothing
 
         Dim archivoXML As String = String.Empty
         Try
 
             If Not zipFic.ToLower.EndsWith(".zip") Then
-                zipFic = Directory.GetFiles(zipFic, "*.zip")(0)
+                zipFic = Path.GetFileName(Directory.GetFiles(If(directorio = "", ".", directorio), "*.zip")(0))
             End If
 
             If directorio = "" Then
@@ -225,6 +225,8 @@ Partial Public Class ValidationDocument
 
         Catch ex As Exception
             log.Error("Catch: " & ex.Message, ex)
+            If fileStream IsNot Nothing Then fileStream.Close()
+            If zipStream IsNot Nothing Then zipStream.Close()
 
             Return archivoXML
         End Try
@@ -232,8 +234,11 @@ Partial Public Class ValidationDocument
     Public Sub EscribirCarpetaArchivo(ByVal ruta As String, ByVal nombrearchivo As String, ByVal archivo_bytes As Byte())
         Dim xml_writer As New System.IO.FileStream(ruta & "\" & nombrearchivo, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite)
         Dim binary_writer As New System.IO.BinaryWriter(xml_writer)
-        binary_writer.Write(archivo_bytes)
-        binary_writer.Close()
+        Try
+            binary_writer.Write(archivo_bytes)
+        Finally
+            binary_writer.Close()
+        End Try
     End Sub
 
 End Class
