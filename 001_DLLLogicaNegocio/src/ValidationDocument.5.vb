@@ -3,6 +3,7 @@ Imports Libreria.XML.Facturacion
 Imports Libreria.XML.Facturacion.ModGeneral
 Imports DLL_AccesoDatos
 Imports System.Data.SqlTypes
+Imports System.Linq
 Partial Public Class ValidationDocument
 
 
@@ -585,10 +586,9 @@ Partial Public Class ValidationDocument
 
 
                     With oGeneral.oENComprobante
-                        ' Everything from here to the end of this If, including the required
-                        ' ComprobanteDetalleImpuestos block, runs only when the line has a
-                        ' DescuentoCargoDetalle collection. A line whose DescuentoCargoDetalle is
-                        ' Nothing skips the tax checks entirely.
+                        ' The discount and charge checks run only when the line has a
+                        ' DescuentoCargoDetalle collection. The required
+                        ' ComprobanteDetalleImpuestos block below runs for every line.
                         If objComprobanteDetalle.DescuentoCargoDetalle IsNot Nothing Then
                             For Each objDescuentoCargoDetalle As ENDescuentoCargoDetalle In objComprobanteDetalle.DescuentoCargoDetalle
                                 If oGeneral.oENComprobante.TipoComprobante = "01" OrElse oGeneral.oENComprobante.TipoComprobante = "03" Then
@@ -621,6 +621,7 @@ Partial Public Class ValidationDocument
 
                                 End If
                             Next
+                        End If
                             If oGeneral.oENComprobante.TipoComprobante = "01" OrElse oGeneral.oENComprobante.TipoComprobante = "03" Then
                                 If objComprobanteDetalle.DescuentoCargoDetalleIGV IsNot Nothing Then
                                     For Each objDescuentoCargoDetalleIGV As ENDescuentoCargoDetalleIGV In objComprobanteDetalle.DescuentoCargoDetalleIGV
@@ -716,7 +717,6 @@ Partial Public Class ValidationDocument
                                     End If
                                 End If
                             Next
-                        End If
                         ' Fishery item dates are checked only on a factura.
                         If (.TipoComprobante = "01") Then
                             If (objComprobanteDetalle.HidrobiologicoItem IsNot Nothing) Then
@@ -781,6 +781,11 @@ Partial Public Class ValidationDocument
 
                 Next
             End If
+        End If
+
+        If (oGeneral.oENComprobante Is Nothing) Then
+            cadenaError = "No se ha enviado la entidad comprobante."
+            Return False
         End If
 
         ' From here on, a leading dot refers to oENComprobante.
@@ -1717,8 +1722,8 @@ Partial Public Class ValidationDocument
                 ' "0001" does not match NumeroDocRef "1". Later checks rely on this list being
                 ' empty or holding only matched references.
                 Dim listaReferenciasNotaConSerie As List(Of ENComprobanteNotaDocRef) =
-                        (From notaCreditoDocRef As ENComprobanteNotaDocRef In .ComprobanteNotaCreditoDocRef
-                         Join motivoDocumento As ENComprobanteMotivoDocumento In .ComprobanteMotivosDocumentos
+                        (From notaCreditoDocRef As ENComprobanteNotaDocRef In If(.ComprobanteNotaCreditoDocRef, Enumerable.Empty(Of ENComprobanteNotaDocRef)())
+                         Join motivoDocumento As ENComprobanteMotivoDocumento In If(.ComprobanteMotivosDocumentos, Enumerable.Empty(Of ENComprobanteMotivoDocumento)())
                              On notaCreditoDocRef.Serie Equals motivoDocumento.SerieDocRef And
                                 notaCreditoDocRef.Numero Equals motivoDocumento.NumeroDocRef
                          Select notaCreditoDocRef).ToList
