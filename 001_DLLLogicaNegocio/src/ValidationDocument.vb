@@ -164,13 +164,13 @@ Partial Public Class ValidationDocument
                 ' and 2. A group skipped for having more than one record uses no number.
                 dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("IdDetraccion") = dtComprobanteDetraccion.Rows.Count.ToString
 
-                If oDetraccionValorReferencial(0).Codigo Is Nothing AndAlso Not oDetraccionValorReferencial(0).Codigo.Equals("2003") Then
+                If oDetraccionValorReferencial(0).Codigo Is Nothing OrElse Not oDetraccionValorReferencial(0).Codigo.Equals("2003") Then
                     CadenaError &= "El codigo ingresado en el Valor Referencial de la Detracción no es válido. "
 
                 Else
                     dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Codigo") = oDetraccionValorReferencial(0).Codigo.ToString
                 End If
-                If oDetraccionValorReferencial(0).Valor.Equals(0) AndAlso oDetraccionValorReferencial(0).Valor > 0.0 Then
+                If oDetraccionValorReferencial(0).Valor <= 0.0 Then
                     CadenaError &= "El valor ingresado en el Valor Referencial de la Detracción no es valido, debe ser mayor a Cero. "
                 Else
                     dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Valor") = oDetraccionValorReferencial(0).Valor.ToString
@@ -198,13 +198,13 @@ Partial Public Class ValidationDocument
                 ' Codigo for the amount is written only under UBL 2.0, so any other version leaves
                 ' that column DBNull on this row.
                 If versionUBL = "2.0" Then
-                    If oDetraccionmonto(0).Codigo Is Nothing AndAlso Not oDetraccionmonto(0).Codigo.Equals("2003") Then
+                    If oDetraccionmonto(0).Codigo Is Nothing OrElse Not oDetraccionmonto(0).Codigo.Equals("2003") Then
                         CadenaError &= "El codigo ingresado en el Monto de la Detracción no es válido. "
                     Else
                         dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Codigo") = oDetraccionmonto(0).Codigo.ToString
                     End If
                 End If
-                If oDetraccionmonto(0).Valor.Equals(0) AndAlso oDetraccionmonto(0).Valor > 0.0 Then
+                If oDetraccionmonto(0).Valor <= 0.0 Then
                     CadenaError &= "El valor ingresado en el Monto de la Detracción no es valido, debe ser mayor a Cero. "
                 Else
                     dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Valor") = oDetraccionmonto(0).Valor.ToString
@@ -226,13 +226,13 @@ Partial Public Class ValidationDocument
 
                 ' As with the amount, Codigo for the percentage is written only under UBL 2.0.
                 If versionUBL = "2.0" Then
-                    If oDetraccionporcentaje(0).Codigo Is Nothing AndAlso Not oDetraccionporcentaje(0).Codigo.Equals("2003") Then
+                    If oDetraccionporcentaje(0).Codigo Is Nothing OrElse Not oDetraccionporcentaje(0).Codigo.Equals("2003") Then
                         CadenaError &= "El codigo ingresado en el Porcentaje de la Detracción, no es válido. "
                     Else
                         dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Codigo") = oDetraccionporcentaje(0).Codigo.ToString
                     End If
                 End If
-                If oDetraccionporcentaje(0).Valor.Equals(0) AndAlso oDetraccionporcentaje(0).Valor > 0.0 Then
+                If oDetraccionporcentaje(0).Valor <= 0.0 Then
                     CadenaError &= "El valor ingresado en el Porcentaje de la Detracción no es valido, debe ser mayor a Cero. "
                 Else
                     dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Valor") = oDetraccionporcentaje(0).Valor.ToString
@@ -283,7 +283,7 @@ Partial Public Class ValidationDocument
 
                 ' As with the amount, Codigo for the account number is written only under UBL 2.0.
                 If versionUBL = "2.0" Then
-                    If oDetraccionNumeroCuenta(0).Codigo Is Nothing AndAlso Not oDetraccionNumeroCuenta(0).Codigo.Equals("2003") Then
+                    If oDetraccionNumeroCuenta(0).Codigo Is Nothing Then
                         CadenaError &= "El codigo ingresado en el Número de Cuenta de la Detracción, no es valido. "
                     Else
                         dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Codigo") = oDetraccionNumeroCuenta(0).Codigo.ToString
@@ -326,12 +326,12 @@ Partial Public Class ValidationDocument
                         dtComprobanteDetraccion.Rows.Add()
                         dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("IdDetraccion") = dtComprobanteDetraccion.Rows.Count.ToString
 
-                        If ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Codigo Is Nothing AndAlso ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Codigo.Length <> 4 Then
+                        If ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Codigo Is Nothing OrElse ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Codigo.Length <> 4 Then
                             CadenaError &= "El Codigo ingresado en el RecursosHidrobiologicos_Nombre de la Detracción no es valido, la cantidad de digitos debe ser de 4. "
                         Else
                             dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Codigo") = ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Codigo.ToString
                         End If
-                        If ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Nombre Is Nothing AndAlso Not ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Nombre.Length < 1 And ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Nombre.Length <= 100 Then
+                        If ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Nombre Is Nothing OrElse ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Nombre.Length < 1 OrElse ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Nombre.Length > 100 Then
                             CadenaError &= "El Nombre ingresado en el RecursosHidrobiologicos_Nombre de la Detracción no es valido, la cantidad de digitos deber ser entre 1 a 100. "
                         Else
                             dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Valor") = ListaDetraccion_RecursosHidrobiologicos_Nombre(0).Nombre.ToString
@@ -355,12 +355,12 @@ Partial Public Class ValidationDocument
                         dtComprobanteDetraccion.Rows.Add()
                         dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("IdDetraccion") = dtComprobanteDetraccion.Rows.Count.ToString
 
-                        If ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Codigo Is Nothing AndAlso ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Codigo.Length <> 4 Then
+                        If ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Codigo Is Nothing OrElse ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Codigo.Length <> 4 Then
                             CadenaError &= "El Codigo ingresado en el RecursosHidrobiologicos_Descripcion de la Detracción no es valido, la cantidad de digitos debe ser de 4. "
                         Else
                             dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Codigo") = ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Codigo.ToString
                         End If
-                        If ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Descripcion Is Nothing AndAlso Not ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Descripcion.Length < 1 And ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Descripcion.Length <= 150 Then
+                        If ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Descripcion Is Nothing OrElse ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Descripcion.Length < 1 OrElse ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Descripcion.Length > 150 Then
                             CadenaError &= "La Descripción ingresada en el RecursosHidrobiologicos_Descripcion de la Detracción no es valido, la cantidad de digitos deber ser entre 1 a 150. "
                         Else
                             dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Valor") = ListaDetraccion_RecursosHidrobiologicos_Descripcion(0).Descripcion.ToString
@@ -382,12 +382,12 @@ Partial Public Class ValidationDocument
                         dtComprobanteDetraccion.Rows.Add()
                         dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("IdDetraccion") = dtComprobanteDetraccion.Rows.Count.ToString
 
-                        If ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).Codigo Is Nothing AndAlso ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).Codigo.Length <> 4 Then
+                        If ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).Codigo Is Nothing OrElse ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).Codigo.Length <> 4 Then
                             CadenaError &= "El Codigo ingresado en el RecursosHidrobiologicos_LugarDescarga de la Detracción no es valido, la cantidad de digitos debe ser de 4. "
                         Else
                             dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Codigo") = ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).Codigo.ToString
                         End If
-                        If ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).LugarDescarga Is Nothing AndAlso Not ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).LugarDescarga.Length < 1 And ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).LugarDescarga.Length <= 100 Then
+                        If ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).LugarDescarga Is Nothing OrElse ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).LugarDescarga.Length < 1 OrElse ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).LugarDescarga.Length > 100 Then
                             CadenaError &= "El Lugar Descarga ingresado en el RecursosHidrobiologicos_LugarDescarga de la Detracción no es valido, la cantidad de digitos deber ser entre 1 a 100. "
                         Else
                             dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Valor") = ListaDetraccion_RecursosHidrobiologicos_LugarDescarga(0).LugarDescarga.ToString
@@ -410,12 +410,12 @@ Partial Public Class ValidationDocument
                         dtComprobanteDetraccion.Rows.Add()
                         dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("IdDetraccion") = dtComprobanteDetraccion.Rows.Count.ToString
 
-                        If ListaDetraccion_RecursosHidrobiologicos_FechaDescarga(0).Codigo Is Nothing AndAlso ListaDetraccion_RecursosHidrobiologicos_FechaDescarga(0).Codigo.Length <> 4 Then
+                        If ListaDetraccion_RecursosHidrobiologicos_FechaDescarga(0).Codigo Is Nothing OrElse ListaDetraccion_RecursosHidrobiologicos_FechaDescarga(0).Codigo.Length <> 4 Then
                             CadenaError &= "El Codigo ingresado en el RecursosHidrobiologicos_FechaDescarga de la Detracción no es valido, la cantidad de digitos debe ser de 4. "
                         Else
                             dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Codigo") = ListaDetraccion_RecursosHidrobiologicos_FechaDescarga(0).Codigo.ToString
                         End If
-                        If ListaDetraccion_RecursosHidrobiologicos_FechaDescarga(0).FechaDescarga = Nothing AndAlso Not IsDate(ListaDetraccion_RecursosHidrobiologicos_FechaDescarga(0).FechaDescarga) Then
+                        If ListaDetraccion_RecursosHidrobiologicos_FechaDescarga(0).FechaDescarga = Nothing Then
                             CadenaError &= "La Fecha Descarga ingresada en el RecursosHidrobiologicos_FechaDescarga de la Detracción no es valido, Ingresar una Fecha valida. "
                         Else
                             dtComprobanteDetraccion.Rows(dtComprobanteDetraccion.Rows.Count - 1).Item("Valor") = ListaDetraccion_RecursosHidrobiologicos_FechaDescarga(0).FechaDescarga.ToString
