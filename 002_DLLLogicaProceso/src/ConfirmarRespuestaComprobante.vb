@@ -110,6 +110,7 @@ Public Class ConfirmarRespuestaComprobante
                 oRespuesta.CodigoResultado = -1
                 oRespuesta.Descripcion = "Ruc de Empresa no encontrado"
                 log.Error(mensajeError & oRespuesta.Descripcion)
+                Return oRespuesta
             End If
             '****************************************************************************************************************
             mensajeError = "(E005) "
@@ -155,7 +156,7 @@ Public Class ConfirmarRespuestaComprobante
             oRespuesta.CodigoResultado = -1
             oRespuesta.Descripcion = "Ocurrio un error al intentar confirmar los comprobantes"
             oRespuesta.DetalleRespuestaError = Nothing
-            log.Error(mensajeError & oRespuesta.Descripcion)
+            log.Error(mensajeError & oRespuesta.Descripcion, ex)
             Return oRespuesta
 
 
