@@ -15,7 +15,7 @@ Public Class ConfirmarRespuestaResumen
 #Region "Declaracion de Variables"
     Private oADComprobante As New ADComprobante
     Public oENxmlFACT As New ENxmlFACT
-    Dim log As log4net.ILog = log4net.LogManager.GetLogger(GetType(ConfirmarRespuestaComprobante))
+    Dim log As log4net.ILog = log4net.LogManager.GetLogger(GetType(ConfirmarRespuestaResumen))
     ''' <descripcion>Proceso de confirmacion de respuesta de resumen</descripcion>
     '''<fecha_creacion>2015-05</fecha_creacion>
     '''<fecha_modificacion>2015-07-30</fecha_modificacion>
@@ -94,6 +94,7 @@ Public Class ConfirmarRespuestaResumen
                 objRespuesta.CodigoResultado = -1
                 objRespuesta.Descripcion = "Error: Ruc de Empresa no encontrado."
                 log.Error(strPaso & objRespuesta.Descripcion)
+                Return objRespuesta
             End If
 
             Dim objLogicaNegocio As New LNConfirmarRespuestaResumen
