@@ -474,7 +474,7 @@ Partial Public Class LPMensajes
 
                     ' The serie is trimmed and upper-cased before matching, so surrounding spaces
                     ' and lower case do not fail the check.
-                    If Not ovalidacion.fbol_ValidaExpresion("[F,B]{1}[A-Z0-9]{3}", Trim(Serie).ToUpper) Then
+                    If Not ovalidacion.fbol_ValidaExpresion("^[FB]{1}[A-Z0-9]{3}$", Trim(Serie).ToUpper) Then
                         MensajeError = "La Serie:" & Serie & ": No tiene formato correcto, debe empezar con F o B y el resto tienen que ser caracteres alfanumericos (El tamaño de la serie es de 4 carácteres)."
                         Return False
                     End If
