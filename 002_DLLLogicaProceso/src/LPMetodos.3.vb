@@ -63,6 +63,12 @@ Partial Public Class LPMetodos
         oLNMaestroActivo = New LNMaestroActivo
         oENMaestrosActivos = New ENMaestrosActivos
 
+        If oENEnvioTipoCambio Is Nothing Then
+            Cadena = "No se ha especificado los atributos de la entidad "
+            Log.Error(Cadena)
+            Return False
+        End If
+
         ' A missing Ruc is passed as an empty string.
         If oLNMaestroActivo.MaestrosActivados(CStr(IIf(oENEnvioTipoCambio.Ruc Is Nothing, "", oENEnvioTipoCambio.Ruc)), oENMaestrosActivos, Cadena) = False Then
             Log.Error(Cadena)
@@ -78,12 +84,6 @@ Partial Public Class LPMetodos
             Log.Error(Cadena)
             Log.Info("Proceso terminado.")
             Cadena = mensajeAutenticacion
-            Return False
-        End If
-
-        If oENEnvioTipoCambio Is Nothing Then
-            Cadena = "No se ha especificado los atributos de la entidad "
-            Log.Error(Cadena)
             Return False
         End If
 
