@@ -407,8 +407,8 @@ Partial Public Class LPMetodos
             ' for Listar and for tracking.
             intIdConsolidado = oADResumenComprobante.RegistrarTotal(oResumen, strReferenciaSerie, dtSust, dtImpt, IdResumenCliente, TipoGeneracion, strIdComprobante)
             log.Info("Inicia Generacion de XML")
-            ' If the Id is below 1, XML generation is skipped. The function then reaches its end
-            ' and returns the Boolean default, False.
+            ' If the Id is below 1, XML generation is skipped and the function returns False with
+            ' an error message in Cadena.
             If intIdConsolidado >= 1 Then
 
                 '-setear parametros de la configuracion del XML
@@ -561,6 +561,11 @@ Partial Public Class LPMetodos
                 log.Info("Proceso terminado.")
                 Return True
 
+            Else
+                Cadena = "Error: No se pudo registrar el resumen para la empresa " & oResumen.RucEmpresa
+                log.Error(Cadena & " " & Proceso)
+                log.Info("Proceso terminado.")
+                Return False
             End If
 
         Catch ex As Exception
