@@ -185,6 +185,7 @@ Partial Public Class LPMetodos
                 Dim CodigoAntes As String = ""
                 If oENconsulta.TipoConsulta = 1 Then
                     If Not oENconsulta.NComprobante Is Nothing Then
+                        CodigoAntes = oENconsulta.NComprobante.TipoComprobante
                         ' When TipoDocumento is on, the client sends its own equivalence code, and
                         ' ListarCodxEq maps it to the internal type. An empty result means the
                         ' code is not registered for this RUC.
@@ -195,13 +196,15 @@ Partial Public Class LPMetodos
                                 ' found-document response both use the mapped code from here on.
                                 oENconsulta.NComprobante.TipoComprobante = oLNTipoComprobante.ListarCodxEq(oENconsulta.RucEmpresa, oENconsulta.NComprobante.TipoComprobante)
                                 If oENconsulta.NComprobante.TipoComprobante.ToString = String.Empty Then
-                                    Cadena = "Comprobante: " & oENconsulta.NComprobante.Serie.ToString & "-" & oENconsulta.NComprobante.Numero.ToString & "; Error: El valor " & CodigoAntes.ToString & " no se encuentra registrado."
+                                    Cadena = "Comprobante: " & oENconsulta.NComprobante.Serie & "-" & oENconsulta.NComprobante.Numero & "; Error: El valor " & CodigoAntes & " no se encuentra registrado."
+                                    oENRespuesta.Respuesta = -3
+                                    oENRespuesta.IdDocumentoCliente = -1
                                     log.Error(Cadena)
                                     log.Info("Proceso terminado.")
                                     Return oENRespuesta
                                 End If
                             Catch ex As Exception
-                                Cadena = "Comprobante: " & oENconsulta.NComprobante.Serie.ToString & "-" & oENconsulta.NComprobante.Numero.ToString & "; Error: El valor " & CodigoAntes.ToString & " no se encuentra registrado."
+                                Cadena = "Comprobante: " & oENconsulta.NComprobante.Serie & "-" & oENconsulta.NComprobante.Numero & "; Error: El valor " & CodigoAntes & " no se encuentra registrado."
                                 oENRespuesta.Respuesta = -3
                                 oENRespuesta.IdDocumentoCliente = -1
                                 log.Error(Cadena, ex)
@@ -629,6 +632,12 @@ Partial Public Class LPMetodos
                     log.Info("Proceso terminado.")
                     Return oENConsultaComprobanteAdjunto
                 End If
+            Else
+                oENConsultaComprobanteAdjunto.Respuesta = 2
+                oENConsultaComprobanteAdjunto.Descripcion = "Error al listar los documentos adjuntos"
+                log.Error(oENConsultaComprobanteAdjunto.Descripcion)
+                log.Info("Proceso terminado.")
+                Return oENConsultaComprobanteAdjunto
             End If
         Catch ex As Exception
             ' The detailed message goes only to the log. The caller gets a generic text with
