@@ -568,14 +568,16 @@ RutinaContinua:
 
             End If
 
-            ' Runs after the barcode step. When both are requested, reading the hash sets code 0
-            ' and its message over any barcode failure. The row count is already known to be above
+            ' Runs after the barcode step. When both are requested, a barcode failure keeps its
+            ' code and message while the hash is still read. The row count is already known to be above
             ' zero here.
             If peticion.CodigoHash Then
 
                 If oTB_ResultadoConsultarInformacionComprobante.Rows.Count > 0 Then
-                    descripcionrespuesta = "Proceso correctamente"
-                    codigorespuesta = "0"
+                    If codigorespuesta <> "-1" Then
+                        descripcionrespuesta = "Proceso correctamente"
+                        codigorespuesta = "0"
+                    End If
                     hash = oTB_ResultadoConsultarInformacionComprobante.Rows(0)("valorhash")
                 End If
 
