@@ -374,7 +374,7 @@ Partial Public Class LPMetodos
 
                         End If
                     Else
-                        If ext.Trim.Length = 0 Then
+                        If ext Is Nothing OrElse ext.Trim.Length = 0 Then
                             listaAdjunto.Add(oentidad.ListaAdjunto(i).NombreAdjunto & ", no tiene extensión ")
                         Else
                             listaAdjunto.Add(oentidad.ListaAdjunto(i).NombreAdjunto & ", tiene la extensión " & ext & " la cual no esta permitida")
@@ -429,9 +429,10 @@ Partial Public Class LPMetodos
                 End If
             End If
         Catch ex As Exception
-            ' This handler only logs. The response is returned with whatever fields were set
-            ' before the exception.
+            ' This handler logs the detail and returns Codigo -1 with a generic description.
             log.Error("Comprobante :" & oentidad.Ruc & "-" & oentidad.TipoComprobante & "-" & oentidad.Serie & "-" & oentidad.Numero & "   " & ex.Message.ToString())
+            oENRRA.Codigo = -1
+            oENRRA.Descripcion = "Error: Se presento inconvenientes en la solicitud"
 
         End Try
         Try
