@@ -75,7 +75,7 @@ Partial Public Class LPMetodos
                         Validando = False
                     End If
                 Next
-                If Not CadenaError.ToString().Trim() = "" Then
+                If Not String.IsNullOrWhiteSpace(CadenaError) Then
                     CadenaError = CadenaError.Remove(CadenaError.Length - 1)
                 End If
             End If
@@ -87,6 +87,9 @@ Partial Public Class LPMetodos
         Dim Errores As String = ""
         If correo.Trim.Contains(";") Then
             Errores = "El delimitador de correo es la coma"
+        End If
+        If Errores <> "" Then
+            Return Errores
         End If
         Return correo
 
