@@ -133,7 +133,7 @@ Public Module Utilitarios
             flag = False
         Else
             ' Reached only after a match; with soloPositivos, a value such as 000 fails.
-            If soloPositivos And CLng(valor) <= 0 Then
+            If soloPositivos AndAlso CLng(valor) <= 0 Then
                 flag = False
             End If
         End If
