@@ -903,7 +903,7 @@ Public Class ADComprobante
         End Try
     End Function
     ''' <summary>
-    ''' Errors here are neither logged nor rethrown; the caller just gets Nothing.
+    ''' Errors here are logged but not rethrown; the caller just gets Nothing.
     ''' </summary>
     Public Function Validar_Ruc(ByVal empresa As Integer) As System.Data.DataTable
         Dim oSqlCmd As New SqlCommand
@@ -913,6 +913,7 @@ Public Class ADComprobante
         Try
             Return ADMetodosADO.FillDataTable("FacturacionProveedor.sp_valida_ruc", oSqlCmd)
         Catch ex As Exception
+            log.Error("Catch: " & ex.Message.ToString(), ex)
             Return Nothing
         End Try
     End Function
