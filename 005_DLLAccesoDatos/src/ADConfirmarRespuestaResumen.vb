@@ -25,8 +25,8 @@ Public Class ADConfirmarRespuestaResumen
 
     End Function
     ''' <summary>
-    ''' Returns the scalar the validation procedure yields. Any exception is logged and reported as
-    ''' 0.
+    ''' Returns the scalar the validation procedure yields. Any exception is logged and rethrown to
+    ''' the caller.
     ''' </summary>
     Public Function ValidarResumenConfirmadoExistente(oENDetalleResumen As ENDetalleResumen) As Integer
         Dim cmd As New SqlCommand()
@@ -40,7 +40,7 @@ Public Class ADConfirmarRespuestaResumen
             Return idResumen
         Catch ex As Exception
             log.Error("Catch: " + ex.Message, ex)
-            Return 0
+            Throw
         End Try
     End Function
 End Class
