@@ -57,8 +57,8 @@ Public Class ADEmpresa
     End Function
 
     ''' <summary>
-    ''' Updates the company identified by IdEmpresa with the same fields as Registrar. Swallowed
-    ''' exceptions likewise make it return 0.
+    ''' Updates the company identified by IdEmpresa with the same fields as Registrar. Exceptions
+    ''' reach the caller, so 0 means no matching row.
     ''' </summary>
     Public Function Actualizar(ByVal oENEmpresa As ENEmpresa) As Integer
         Dim cmd As New SqlCommand
@@ -79,6 +79,7 @@ Public Class ADEmpresa
         Try
             Return ADMetodosADO.ExecuteNonQuery("Maestro.usp_Empresa_upd", cmd)
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
