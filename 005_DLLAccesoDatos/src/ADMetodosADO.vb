@@ -355,6 +355,7 @@ Public NotInheritable Class ADMetodosADO
             cnx.Open()
             dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As System.Exception
+            cnx.Dispose()
             Throw New System.Exception(ex.Message)
         Finally
             ' Disposing the command does not close the returned reader or its connection.
