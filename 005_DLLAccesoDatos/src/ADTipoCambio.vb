@@ -36,6 +36,8 @@ Public Class ADTipoCambio
         Catch ex As Exception
             log.Error("Catch: " + ex.Message, ex)
             Throw New Exception(ex.Message)
+        Finally
+            oConexion.Close()
         End Try
     End Function
 End Class
