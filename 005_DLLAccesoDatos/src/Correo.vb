@@ -476,7 +476,7 @@ Public Class Correo
     ''' </summary>
     Public Sub EnviarMensaje(ByVal vMensaje As cMensaje)
         Try
-            Dim oMensaje As New MailMessage
+            Using oMensaje As New MailMessage
             Dim oSmtp As SmtpClient
             With oMensaje
                 ' De must be set. SmtpClient.Send throws when From is Nothing.
@@ -491,6 +491,12 @@ Public Class Correo
                 For i As Integer = 0 To lMails.Length - 1
                     .To.Add(lMails(i))
                 Next
+
+                If vMensaje.Copia <> "" Then
+                    For Each sCopia As String In Split(vMensaje.Copia, ";")
+                        If sCopia <> "" Then .CC.Add(sCopia)
+                    Next
+                End If
 
                 .Subject = vMensaje.Asunto
                 .Body = vMensaje.Contenido
@@ -510,7 +516,12 @@ Public Class Correo
             ' Only the host is given. Port and credentials stay at the SmtpClient defaults,
             ' including any taken from the application configuration.
             oSmtp = New SmtpClient(vMensaje.Servidor)
-            oSmtp.Send(oMensaje)
+            Try
+                oSmtp.Send(oMensaje)
+            Finally
+                oSmtp.Dispose()
+            End Try
+            End Using
 
         Catch ex As Exception
             ' Callers receive a plain System.Exception carrying only the message text. The
