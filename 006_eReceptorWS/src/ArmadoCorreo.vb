@@ -34,7 +34,7 @@ Public Class ArmadoCorreo
                 If (objGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos(i) Is Nothing) Then
                     ' The counter is 1-based, so the second of three items reads "[2/3]".
                     correo = correo + _vacio + "* oENNumeradosNoEmitidosCab.NumeradosNoEmitidos [" + _
-                            (i + 1).ToString + "/" + CStr(objGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Count) + "] = Nothing"
+                            (i + 1).ToString + "/" + CStr(objGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Count) + "] = Nothing<br>" + vbNewLine
                 Else
                     correo = correo + _vacio + "* oENNumeradosNoEmitidosCab.NumeradosNoEmitidos [" + _
                             (i + 1).ToString + "/" + CStr(objGeneral.oENNumeradosNoEmitidosCab.NumeradosNoEmitidos.Count) + "]:<br>" + vbNewLine
