@@ -101,8 +101,8 @@ Public Class WSComprobante
     Public Function RegistrarTipoCambio(ByVal oENEnvioTipoCambio As ENEnvioTipoCambio, ByRef Cadena As String) As Boolean
         Dim oLPMetodos As New LPMetodos
         ' A TipoIntegracion that is Nothing, empty or only spaces defaults to "WS".
-        ' oENEnvioTipoCambio itself must not be Nothing.
-        If IsNothing(oENEnvioTipoCambio.TipoIntegracion) OrElse oENEnvioTipoCambio.TipoIntegracion.ToString.Trim = "" Then
+        ' A Nothing oENEnvioTipoCambio is passed on for LPMetodos to refuse.
+        If oENEnvioTipoCambio IsNot Nothing AndAlso (IsNothing(oENEnvioTipoCambio.TipoIntegracion) OrElse oENEnvioTipoCambio.TipoIntegracion.ToString.Trim = "") Then
             oENEnvioTipoCambio.TipoIntegracion = "WS"
         End If
 
@@ -239,6 +239,7 @@ Public Class WSComprobante
         ' This is evaluated once, before the try, so the temporary register and remove steps both
         ' follow the same setting.
         Dim ValidarDuplicado As Boolean = oLNComprobante.ValidarRegistroMapeo("EvitarDuplicado", oGeneral, Nothing)
+        Dim TemporalRegistrado As Boolean = False
 
         Try
 
@@ -263,6 +264,7 @@ Public Class WSComprobante
                     log.Error(DtResultado.Rows(0).Item(1).ToString)
                     Return False
                 Else
+                    TemporalRegistrado = True
                     log.Info(DtResultado.Rows(0).Item(1).ToString)
                 End If
             End If
@@ -289,6 +291,18 @@ Public Class WSComprobante
             ' example in EliminarComprobanteTemporal, the caller still gets Registrar's result. A
             ' failure before it leaves False.
             log.Error("Ocurrió un error en el proceso: " & proceso & ", catch: " & ex.Message, ex)
+            If TemporalRegistrado AndAlso proceso = "Registro de comprobante" Then
+                Try
+                    Dim DtEliminar As DataTable = oADComprobante.EliminarComprobanteTemporal(oGeneral.oENEmpresa.Ruc, oGeneral.oENComprobante.TipoComprobante, oGeneral.oENComprobante.Serie, oGeneral.oENComprobante.Numero)
+                    If DtEliminar.Rows(0).Item(0).ToString = "1" Then
+                        log.Error(DtEliminar.Rows(0).Item(1).ToString)
+                    Else
+                        log.Info(DtEliminar.Rows(0).Item(1).ToString)
+                    End If
+                Catch ex2 As Exception
+                    log.Error("Ocurrió un error en el proceso: EliminarComprobanteTemporal, catch: " & ex2.Message, ex2)
+                End Try
+            End If
         End Try
 
         Return Resultado
