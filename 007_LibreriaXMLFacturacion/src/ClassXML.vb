@@ -43,7 +43,7 @@ Public Class GeneraConsolidadoXML
             objWriter.WriteAttributeString("xmlns:sac", "urn:sunat:names:specification:ubl:peru:schema:xsd:SunatAggregateComponents-1")
             objWriter.WriteAttributeString("xmlns:ds", "http://www.w3.org/2000/09/xmldsig#")
             objWriter.WriteAttributeString("xmlns:xsi", "http://www.w3.org/2001/XMLSchema-instance")
-            objWriter.WriteAttributeString("xmlns:schemaLocation", "urn:sunat:names:specification:ubl:peru:schema:xsd:SummaryDocuments-1 ..\xsd\maindoc\UBLPE-SummaryDocuments-1.1.xsd")
+            objWriter.WriteAttributeString("xsi:schemaLocation", "urn:sunat:names:specification:ubl:peru:schema:xsd:SummaryDocuments-1 ..\xsd\maindoc\UBLPE-SummaryDocuments-1.1.xsd")
 
             ' These calls fix the order of the children of SummaryDocuments: extensions, header,
             ' signature, issuer, then lines. The summary schema expects this sequence.
