@@ -55,9 +55,12 @@ Public Class ConfigLog
 
             ' Takes Valor from the first row whose CodigoConfiguracion is RutaLog; with no such
             ' row the value is Nothing and the fallback below applies.
-            Dim ruta = (From c In tabla.Rows
+            Dim ruta As Object = Nothing
+            If tabla IsNot Nothing Then
+                ruta = (From c In tabla.Rows
                         Where c("CodigoConfiguracion") = "RutaLog"
                         Select c("Valor")).FirstOrDefault
+            End If
 
             configXML.RutaLog = CStr(ruta)
             ' Kept globally so later database calls reuse this connection string.
