@@ -1,6 +1,7 @@
 Imports System.Xml
 Imports System.IO
 Imports System.Data
+Imports System.Text.RegularExpressions
 Public Class FormatearXML
     ''' <summary>
     ''' Formatea el metodo del XML enviado para qeu quede con los prefijos del fabricante
@@ -16,9 +17,9 @@ Public Class FormatearXML
             xDoc.XmlResolver = Nothing
             Dim XMLString As String = System.IO.File.ReadAllText(rutaArchivo)
             xDoc.InnerXml = XMLString
-            ' With an XML declaration the root element is the second child; without one, Item(1)
-            ' is Nothing and the root is the first child.
-            Dim nodoRoot As XmlNode = xDoc.ChildNodes.Item(1)
+            ' The root element is taken from DocumentElement, whatever declaration, comments or
+            ' processing instructions surround it.
+            Dim nodoRoot As XmlNode = xDoc.DocumentElement
             If nodoRoot Is Nothing Then nodoRoot = xDoc.ChildNodes.Item(0)
             If Not nodoRoot.Attributes Is Nothing Then
                 For Each attNodo As XmlAttribute In nodoRoot.Attributes
@@ -75,8 +76,8 @@ Public Class FormatearXML
                             ' with that name gets the prefix, not only the node that was found.
                             ' For example, "cbc|ID" turns "<ID>" into "<cbc:ID>" and "</ID>" into
                             ' "</cbc:ID>".
-                            nuevoXML = nuevoXML.Replace("<" & nodoInvalido, "<" & PrefijoCliente & ":" & nodoInvalido)
-                            nuevoXML = nuevoXML.Replace("</" & nodoInvalido, "</" & PrefijoCliente & ":" & nodoInvalido)
+                            nuevoXML = Regex.Replace(nuevoXML, "<" & Regex.Escape(nodoInvalido) & "(?=[\s/>])", "<" & PrefijoCliente & ":" & nodoInvalido)
+                            nuevoXML = Regex.Replace(nuevoXML, "</" & Regex.Escape(nodoInvalido) & "(?=[\s>])", "</" & PrefijoCliente & ":" & nodoInvalido)
                         End If
                     End If
                 Next
