@@ -189,10 +189,9 @@ Partial Public Class GeneraBXML
 
                                         .WriteEndElement() 'Fin cbc:ChargeIndicator
 
-                                        ' Descripcion must not be Nothing. Calling ToString on it
-                                        ' would throw, and the catch at 366 would wrap that
-                                        ' exception.
-                                        If oDsctoDet.Descripcion.ToString.Length > 0 Then
+                                        ' A Descripcion that is Nothing or empty writes no
+                                        ' AllowanceChargeReason element.
+                                        If oDsctoDet.Descripcion IsNot Nothing AndAlso oDsctoDet.Descripcion.ToString.Length > 0 Then
                                             .WriteStartElement("cbc:AllowanceChargeReason")
                                             p_WriteValues(writer, oDsctoDet.Descripcion, "MotivoDescuentoCargoDetalle", "C")
                                             .WriteEndElement() 'Fin cbc:AllowanceChargeReason
