@@ -52,10 +52,14 @@ Partial Public Class GeneraBXML
                             Exit For
                         End If
                     Next
-                    ' The second pass writes a sac:Detail for every item, including items with no
-                    ' optional data. Each Detail always holds at least cbc:Item.
+                    ' The second pass writes a sac:Detail for every item up to the first empty
+                    ' entry, including items with no optional data. Each Detail always holds at
+                    ' least cbc:Item.
                     If flag Then
                         For Each row As ENComprobanteDetalle In comprobante.ComprobanteDetalle
+                            If row Is Nothing Then
+                                Exit For
+                            End If
                             escritor.WriteStartElement("sac:Detail")
 
                             ' cbc:Item is written for every row, with no check on its value,
