@@ -12,15 +12,14 @@ Partial Public Class GeneraBXML
             End If
             If comprobante.DireccionEntregaBienServicio IsNot Nothing Then
                 If comprobante.DireccionEntregaBienServicio.Count > 0 Then
-                    Dim oEDirecEntrega As ENDireccionEntregaBienServicio
-                    For Each oEDirecEntrega In comprobante.DireccionEntregaBienServicio
+                    ' Only the first delivery address is written, so only it is checked.
+                    Dim oEDirecEntrega As ENDireccionEntregaBienServicio = comprobante.DireccionEntregaBienServicio(0)
                         If p_ValidaNuloVacio_Cadena(oEDirecEntrega.Calle) Or p_ValidaNuloVacio_Cadena(oEDirecEntrega.CodDistrito) _
                             Or p_ValidaNuloVacio_Cadena(oEDirecEntrega.CodPais) Or p_ValidaNuloVacio_Cadena(oEDirecEntrega.Departamento) _
                             Or p_ValidaNuloVacio_Cadena(oEDirecEntrega.Distrito) Or p_ValidaNuloVacio_Cadena(oEDirecEntrega.Provincia) _
                             Or p_ValidaNuloVacio_Cadena(oEDirecEntrega.Urbanizacion) Then
                             NecesitaTag = True
                         End If
-                    Next
                 End If
             End If
             If comprobante.Vendedor IsNot Nothing Then
