@@ -222,7 +222,7 @@ Partial Public Class GeneraBXML
                         ModUtil.p_WriteValues(writer, objProcFact.f_transformar_decimales(ce.TamanhoMercaderia), "TamanhoMercaderia", "M")
                         .WriteEndElement()
                     Else
-                        ModUtil.p_WriteElementString(writer, ce.TamanhoMercaderia, "cbc:merchandiseSize", "TamanhoMercaderia", "C")
+                        ModUtil.p_WriteElementString(writer, objProcFact.f_transformar_decimales(ce.TamanhoMercaderia), "cbc:merchandiseSize", "TamanhoMercaderia", "C")
                     End If
                 End If
 
