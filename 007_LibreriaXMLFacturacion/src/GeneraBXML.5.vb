@@ -66,7 +66,7 @@ Partial Public Class GeneraBXML
                         ' and cheque number are all blank. A bank name alone is enough. VB's And
                         ' evaluates every operand, so all these columns must exist in the table
                         ' even when an earlier test already decides the result.
-                        If Not (comprobante.dtTerminosFormaPago.Rows(i).Item("CodigoFormaPago").ToString = "" And IsDate(comprobante.dtTerminosFormaPago.Rows(i).Item("FechaVencimiento")) = False And comprobante.dtTerminosFormaPago.Rows(i).Item("CodigoBanco").ToString = "" And Not (comprobante.dtTerminosFormaPago.Rows(i).Item("NumerodeCheque") <> "")) Or comprobante.dtTerminosFormaPago.Rows(i).Item("NombreBanco") <> "" Then
+                        If Not (comprobante.dtTerminosFormaPago.Rows(i).Item("CodigoFormaPago").ToString = "" And IsDate(comprobante.dtTerminosFormaPago.Rows(i).Item("FechaVencimiento")) = False And comprobante.dtTerminosFormaPago.Rows(i).Item("CodigoBanco").ToString = "" And Not (comprobante.dtTerminosFormaPago.Rows(i).Item("NumerodeCheque").ToString <> "")) Or comprobante.dtTerminosFormaPago.Rows(i).Item("NombreBanco").ToString <> "" Then
                             .WriteStartElement("cac:PaymentMeans")
                             p_WriteElementString(writer, CStr(intCauta), "cbc:ID", "ID", "C")
                             p_WriteElementString(writer, comprobante.dtTerminosFormaPago.Rows(i).Item("CodigoFormaPago").ToString, "cbc:PaymentMeansCode", "CodigoFormaPago", "C")
@@ -85,7 +85,7 @@ Partial Public Class GeneraBXML
                                 .WriteStartElement("cac:PayerFinancialAccount")
                                 p_WriteElementString(writer, comprobante.dtTerminosFormaPago.Rows(i).Item("NumerodeCheque").ToString, "cbc:PaymentNote", "NumerodeCheque", "C")
 
-                                If comprobante.dtTerminosFormaPago.Rows(i).Item("NombreBanco") <> "" Then
+                                If comprobante.dtTerminosFormaPago.Rows(i).Item("NombreBanco").ToString <> "" Then
                                     .WriteStartElement("cac:FinancialInstitutionBranch")
                                     p_WriteElementString(writer, comprobante.dtTerminosFormaPago.Rows(i).Item("NombreBanco").ToString, "cbc:Name", "NombreBanco", "C")
                                     .WriteEndElement()
