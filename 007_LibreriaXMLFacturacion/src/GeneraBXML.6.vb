@@ -252,17 +252,17 @@ Partial Public Class GeneraBXML
                 Return True
             End If
 
-            ' Compares against the short-date text of the default Date value, so a date never
+            ' Compares the date part against the default Date value, so a date never
             ' assigned does not count as data.
-            If comprobante.Hospedaje.FechaIngresoPais.ToShortDateString <> "01/01/0001" Then
+            If comprobante.Hospedaje.FechaIngresoPais.Date <> Date.MinValue Then
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaIngresoHospedaje.ToShortDateString <> "01/01/0001" Then
+            If comprobante.Hospedaje.FechaIngresoHospedaje.Date <> Date.MinValue Then
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaSalidaHospedaje.ToShortDateString <> "01/01/0001" Then
+            If comprobante.Hospedaje.FechaSalidaHospedaje.Date <> Date.MinValue Then
                 Return True
             End If
 
@@ -271,7 +271,7 @@ Partial Public Class GeneraBXML
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaConsumo.ToShortDateString <> "01/01/0001" Then
+            If comprobante.Hospedaje.FechaConsumo.Date <> Date.MinValue Then
                 Return True
             End If
 
