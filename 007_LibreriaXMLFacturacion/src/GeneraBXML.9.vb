@@ -366,7 +366,7 @@ Partial Public Class GeneraBXML
                                     p_WriteValues(writer, "false", "IndicadorDescuentoCargoCabecera", "M")
                                 End If
                                 .WriteEndElement()
-                                If Not item.Descripcion.ToString.Length < 0 Then
+                                If item.Descripcion IsNot Nothing AndAlso item.Descripcion.ToString.Length > 0 Then
                                     .WriteStartElement("cbc:AllowanceChargeReason")
                                     p_WriteValues(writer, item.Descripcion, "MotivoDescuentoCargoCabecera", "C")
                                     .WriteEndElement()
