@@ -171,10 +171,10 @@ Partial Public Class GeneraBXML
                             p_WriteElementString(writer, eVeh.Placa, "cbc:Plate", "Placa", "C")
                         End If
                         If ModUtil.p_ValidaNuloVacio_Cadena(eVeh.Modelo) Then
-                            p_WriteElementString(writer, eVeh.Modelo, "cbc:Model", "Placa", "C")
+                            p_WriteElementString(writer, eVeh.Modelo, "cbc:Model", "Modelo", "C")
                         End If
                         If ModUtil.p_ValidaNuloVacio_Cadena(eVeh.Marca) Then
-                            p_WriteElementString(writer, eVeh.Marca, "cbc:BrandName", "Placa", "C")
+                            p_WriteElementString(writer, eVeh.Marca, "cbc:BrandName", "Marca", "C")
                         End If
                         If eVeh.Kilometro > 0 Then p_WriteElementString(writer, eVeh.Kilometro, "cbc:Kilometres", "Kilometro", "C")
                         If ModUtil.p_ValidaNuloVacio_Cadena(eVeh.NroOrdenTrabajo) Then p_WriteElementString(writer, eVeh.NroOrdenTrabajo, "cbc:workorder", "NroOrdenTrabajo", "C")
@@ -220,13 +220,14 @@ Partial Public Class GeneraBXML
                     If comprobante.Texto.Count > 0 Then
 
                         Dim lTexto = New List(Of ENTexto)()
-                        ' The filter looks only at Texto1 through Texto10. A row filled only in
-                        ' Texto11 through Texto15 is dropped here, and its text is not written.
+                        ' The filter looks at Texto1 through Texto15. A row with none of them
+                        ' filled is dropped here.
                         lTexto = (From eTexto As ENTexto In comprobante.Texto
                                       Where ModUtil.p_ValidaNuloVacio(eTexto.Texto1) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto2) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto3) _
                                             OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto4) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto5) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto6) _
                                             OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto7) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto8) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto9) _
-                                            OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto10)
+                                            OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto10) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto11) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto12) _
+                                            OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto13) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto14) OrElse ModUtil.p_ValidaNuloVacio(eTexto.Texto15)
                                   Select eTexto).ToList
 
                         If lTexto.Count > 0 Then
