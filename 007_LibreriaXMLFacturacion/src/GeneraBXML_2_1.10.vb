@@ -353,7 +353,7 @@ Partial Public Class GeneraBXML_2_1
                                 .FechaIngreso, "FechaIngreso", "cbc:StartDate")
 
                             If validaFechaSalida Then p_Genera_AdditionalItemProperty(writer, "Beneficio Hospedajes: Fecha de Salida del Establecimiento", "4004",
-                                       .FechaSalida, "FechaSalida", "cbc:StartDate")
+                                       .FechaSalida, "FechaSalida", "cbc:EndDate")
 
                             ' Days of stay carry their value as a DurationMeasure in DAY units
                             ' inside UsabilityPeriod, a shape none of the other property calls
