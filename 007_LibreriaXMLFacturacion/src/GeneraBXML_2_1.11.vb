@@ -50,7 +50,7 @@ Partial Public Class GeneraBXML_2_1
                             .WriteEndElement()
 
                             '20200717 - se agrega porcentaje impuesto al total y subtotal de impuesto
-                            If p_ValidaMontos(objImpuesto.ImpuestoPorcentual) > 0 Then
+                            If p_ValidaMontos(objImpuesto.ImpuestoPorcentual) = True Then
                                 p_WriteElementString(writer, objImpuesto.ImpuestoPorcentual, "cbc:Percent", "ImpuestoPorcentual", "C")
                             End If
 
@@ -186,6 +186,8 @@ Partial Public Class GeneraBXML_2_1
                             ' Once the block is open, every line gets a Detail, including lines
                             ' that did not qualify in the first pass.
                             For Each objDetallePrecioVenta As ENComprobanteDetalle In comprobante.ComprobanteDetalle
+                                ' te sale del ciclo for porque no hay mas objetos en la lista
+                                If objDetallePrecioVenta Is Nothing Then Exit For
 
                                 .WriteStartElement("evdaria:Detail")
 
