@@ -14,11 +14,8 @@ Partial Public Class GeneraBXML_2_1
         Try
             If (comprobante.Salud IsNot Nothing) Then
                 With comprobante.Salud
-                    ' The block is written only when at least one of these fourteen fields passes
-                    ' the check. Aseguradora, Historia, Coaseguro, Medico, Consultorio, Usuario,
-                    ' Transaccion, OrdenServicio, Expediente, ModalidadPago, VigenciaOa,
-                    ' TotalBruto, PagoPaciente, CopagoVariable and Cobertura are not in this list.
-                    ' When only those are filled, nothing at all is written for them.
+                    ' The block is written only when at least one of the fields below passes
+                    ' the check.
                     If (ModUtil.p_ValidaNuloVacio_Cadena(.CartaGarantia) = True OrElse
                         ModUtil.p_ValidaNuloVacio_Cadena(.Empresa) = True OrElse
                         ModUtil.p_ValidaNuloVacio_Cadena(.OAM) = True OrElse
@@ -32,7 +29,22 @@ Partial Public Class GeneraBXML_2_1
                         ModUtil.p_ValidaNuloVacio_Cadena(.Habitacion) = True OrElse
                         ModUtil.p_ValidaNuloVacio_Cadena(.Codigo) = True OrElse
                         ModUtil.p_ValidaNuloVacio_Cadena(.FechaCita) = True OrElse
-                        ModUtil.p_ValidaNuloVacio_Cadena(.CodigoAsegurado) = True
+                        ModUtil.p_ValidaNuloVacio_Cadena(.CodigoAsegurado) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.Aseguradora) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.Historia) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.Coaseguro) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.Medico) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.Consultorio) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.Usuario) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.Transaccion) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.OrdenServicio) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.Expediente) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.ModalidadPago) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.VigenciaOa) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.TotalBruto) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.PagoPaciente) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.CopagoVariable) = True OrElse
+                        ModUtil.p_ValidaNuloVacio_Cadena(.Cobertura) = True
                         ) Then
 
                         ' Opens three nested elements: ext:UBLExtension, ext:ExtensionContent and
