@@ -248,7 +248,11 @@ Partial Public Class GeneraBXML_2_1
                 ' The Shipment ID is always 01, with one Shipment per Delivery.
                 ModUtil.p_WriteElementString(writer, "01", "cbc:ID", "Correlativo", "M")
 
-                For x = 0 To cantidadConsignment - 1
+                Dim cantidadPosiciones As Integer = Math.Max(
+                    If(ctp.CargaTramoDetalle Is Nothing, 0, ctp.CargaTramoDetalle.Count()),
+                    If(ctp.CargaVehiculoDetalle Is Nothing, 0, ctp.CargaVehiculoDetalle.Count()))
+
+                For x = 0 To cantidadPosiciones - 1
 
                     Dim CargaTramoDetalleI As ENCargaTramoDetalle = Nothing
                     ' Pairing is by index. An index past the end, or a Nothing list, leaves the
@@ -355,7 +359,7 @@ Partial Public Class GeneraBXML_2_1
                                 w.WriteStartElement("cbc:ID")
                                 ModUtil.p_WriteAtributotString(writer, "Ubigeos", "schemeName", "Ubigeos", "M")
                                 ModUtil.p_WriteAtributotString(writer, "PE:INEI", "schemeAgencyName", "PE:INEI", "M")
-                                ModUtil.p_WriteValues(writer, CargaTramoDetalleI.CodigoUbigeoDestino, "CodigoUbigeoOrigen", "M")
+                                ModUtil.p_WriteValues(writer, CargaTramoDetalleI.CodigoUbigeoDestino, "CodigoUbigeoDestino", "M")
                                 w.WriteEndElement()
 
                                 w.WriteEndElement() ' "cac:Location"
