@@ -340,22 +340,21 @@ Partial Public Class GeneraBXML_2_1
                     p_WriteElementString(writer, comprobante.Hospedaje.PaisResidencia, "evdaria:Value", "ValorPaisResidencia", "M")
                     .WriteEndElement()     'Fin Propiedad Hospedaje
                 End If
-                ' ToShortDateString follows the current culture. This test relies on a culture
-                ' that renders the default date as 01/01/0001. The value itself is always
-                ' written as yyyy-MM-dd.
-                If comprobante.Hospedaje.FechaIngresoPais.ToShortDateString <> "01/01/0001" Then
+                ' An unset Date holds 0001-01-01, so that value means no date was given. The
+                ' value itself is always written as yyyy-MM-dd.
+                If comprobante.Hospedaje.FechaIngresoPais.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                     .WriteStartElement("evdaria:AdditionalProperty")    'InicioPropiedadHostapedaje
                     p_WriteElementString(writer, "4002", "evdaria:ID", "CodigoFechaIngresoPais", "M")
                     p_WriteElementString(writer, comprobante.Hospedaje.FechaIngresoPais.ToString("yyyy-MM-dd"), "evdaria:Value", "ValorFechaIngresoPais", "M")
                     .WriteEndElement()     'Fin Propiedad Hospedaje
                 End If
-                If comprobante.Hospedaje.FechaIngresoHospedaje.ToShortDateString <> "01/01/0001" Then
+                If comprobante.Hospedaje.FechaIngresoHospedaje.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                     .WriteStartElement("evdaria:AdditionalProperty")    'InicioPropiedadHostapedaje
                     p_WriteElementString(writer, "4003", "evdaria:ID", "CodigoFechaIngresoHospedaje", "M")
                     p_WriteElementString(writer, comprobante.Hospedaje.FechaIngresoHospedaje.ToString("yyyy-MM-dd"), "evdaria:Value", "ValorFechaIngresoHospedaje", "M")
                     .WriteEndElement()     'Fin Propiedad Hospedaje
                 End If
-                If comprobante.Hospedaje.FechaSalidaHospedaje.ToShortDateString <> "01/01/0001" Then
+                If comprobante.Hospedaje.FechaSalidaHospedaje.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                     .WriteStartElement("evdaria:AdditionalProperty")    'InicioPropiedadHostapedaje
                     p_WriteElementString(writer, "4004", "evdaria:ID", "CodigoFechaSalidaHospedaje", "M")
                     p_WriteElementString(writer, comprobante.Hospedaje.FechaSalidaHospedaje.ToString("yyyy-MM-dd"), "evdaria:Value", "ValorFechaSalidaHospedaje", "M")
@@ -368,7 +367,7 @@ Partial Public Class GeneraBXML_2_1
                     p_WriteElementString(writer, comprobante.Hospedaje.DiasPermanencia, "evdaria:Value", "ValorDiasPermanencia", "M")
                     .WriteEndElement()     'Fin Propiedad Hospedaje
                 End If
-                If comprobante.Hospedaje.FechaConsumo.ToShortDateString <> "01/01/0001" Then
+                If comprobante.Hospedaje.FechaConsumo.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                     .WriteStartElement("evdaria:AdditionalProperty")    'InicioPropiedadHostapedaje
                     p_WriteElementString(writer, "4006", "evdaria:ID", "CodigoFechaConsumo", "M")
                     p_WriteElementString(writer, comprobante.Hospedaje.FechaConsumo.ToString("yyyy-MM-dd"), "evdaria:Value", "FechaConsumo", "M")
