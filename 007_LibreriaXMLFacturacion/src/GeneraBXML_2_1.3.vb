@@ -76,7 +76,7 @@ Partial Public Class GeneraBXML_2_1
                                         .WriteStartElement("cac:PaymentMeans")
                                         .WriteStartElement("cbc:PaymentMeansCode")
                                         p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName ", "M") 'listAgencyName
-                                        p_WriteAtributotString(writer, "Medio de pago", "listName ", "listName ", "M") 'listName
+                                        p_WriteAtributotString(writer, "Medio de pago", "listName", "listName ", "M") 'listName
                                         p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo59", "listURI", "schemeURI", "M") 'listURI
 
                                         p_WriteValues(writer, numeroCuenta.CodigoFormaPago, "Valor", "M")
@@ -104,7 +104,7 @@ Partial Public Class GeneraBXML_2_1
                             If p_ValidaNuloVacio_Cadena(comprobante.FormaPagoFerroviario.FormaPago) Then
                                 .WriteStartElement("cbc:PaymentMeansCode")
                                 p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName ", "M") 'listAgencyName
-                                p_WriteAtributotString(writer, "Medio de pago", "listName ", "listName ", "M") 'listName
+                                p_WriteAtributotString(writer, "Medio de pago", "listName", "listName ", "M") 'listName
                                 p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo59", "listURI", "schemeURI", "M") 'listURI
                                 p_WriteValues(writer, comprobante.FormaPagoFerroviario.FormaPago, "Valor", "M")
                                 .WriteEndElement()
@@ -155,20 +155,19 @@ Partial Public Class GeneraBXML_2_1
                                         Next
                                     End If
 
-                                    ' The filtered lists only decide whether PaymentTerms is
-                                    ' written at all. The percent and amount written below come
-                                    ' from the first entry of the unfiltered list, which need not
-                                    ' be an entry that passed the filter.
-                                    If eDet.Porcentaje IsNot Nothing AndAlso eDet.Porcentaje.Count >= 1 Then
-                                        Dim ePor As ENPorcentaje = eDet.Porcentaje(0)
+                                    ' The filtered lists decide whether PaymentTerms is written
+                                    ' at all. The percent and amount written below come from the
+                                    ' first entry of the filtered lists.
+                                    If lPor.Count > 0 Then
+                                        Dim ePor As ENPorcentaje = lPor(0)
                                         ' Math.Round defaults to half-to-even, so 2.125 becomes
                                         ' 2.12. ToString has no format, so 12.5 is written as
                                         ' "12.5", with the current culture's decimal separator.
                                         p_WriteElementString(writer, Math.Round(ePor.Valor, 2).ToString, "cbc:PaymentPercent", "ValorPorcentajeDetraccion", "M") 'CA23
                                     End If
 
-                                    If eDet.Monto IsNot Nothing AndAlso eDet.Monto.Count >= 1 Then
-                                        Dim eMonto As ENMonto = eDet.Monto(0)
+                                    If lmonto.Count > 0 Then
+                                        Dim eMonto As ENMonto = lmonto(0)
                                         .WriteStartElement("cbc:Amount")
                                         ' The currency is always PEN, whatever the invoice
                                         ' currency.
