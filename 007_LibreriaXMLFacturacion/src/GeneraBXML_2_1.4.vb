@@ -64,15 +64,15 @@ Partial Public Class GeneraBXML_2_1
                         ' direcciones2 cannot be Nothing here, because the enclosing test already
                         ' checked the collection.
                         If direcciones2.Count > 0 Then
-                            ' A single cac:Address wraps every kept address, so with two addresses
-                            ' their fields follow one another inside the same element.
+                            ' UBL allows one cac:Address in cac:DeliveryLocation, so only the
+                            ' first kept address is written.
                             .WriteStartElement("cac:DeliveryLocation")
-                            .WriteStartElement("cac:Address")
                             ' Fields are written in UBL AddressType order: ID,
                             ' CitySubdivisionName, CityName, CountrySubentity, District,
                             ' AddressLine, Country. The arrival and origin addresses below use the
                             ' same order.
-                            For Each v_ENDireccion As ENDireccionEntregaBienServicio In direcciones2
+                            For Each v_ENDireccion As ENDireccionEntregaBienServicio In direcciones2.Take(1)
+                                .WriteStartElement("cac:Address")
                                 If ModUtil.p_ValidaNuloVacio_Cadena(v_ENDireccion.CodDistrito) Then
                                     .WriteStartElement("cbc:ID")
                                     ModUtil.p_WriteAtributotString(writer, "Ubigeos", "schemeName", "schemeName", "M")
@@ -102,8 +102,8 @@ Partial Public Class GeneraBXML_2_1
                                     ModUtil.p_WriteElementString(writer, v_ENDireccion.CodPais, "cbc:IdentificationCode", "Ubigeo", "C")
                                     .WriteEndElement()
                                 End If
+                                .WriteEndElement()
                             Next
-                            .WriteEndElement()
                             .WriteEndElement()
                         End If
                     End If
@@ -179,9 +179,9 @@ Partial Public Class GeneraBXML_2_1
 
                         '[76] Codigo de motivo de traslado
                         If (comprobante.InformacionGuia.TotalPesoBruto > 0) OrElse ModUtil.p_ValidaNuloVacio_Cadena(comprobante.InformacionGuia.CodigoMotivoTraslado) Then
-                            ' The outer test also passes on weight alone, but the weight is
-                            ' written only inside this branch. A positive TotalPesoBruto without
-                            ' CodigoMotivoTraslado therefore writes nothing here.
+                            ' The outer test also passes on weight alone, and the weight is
+                            ' written after the motivo check, so a positive TotalPesoBruto
+                            ' without CodigoMotivoTraslado is still written here.
                             If ModUtil.p_ValidaNuloVacio_Cadena(comprobante.InformacionGuia.CodigoMotivoTraslado) Then
                                 .WriteStartElement("cbc:ID")
                                 ModUtil.p_WriteAtributotString(writer, "Motivo de Traslado", "schemeName", "CodigoMoneda", "M")
@@ -189,6 +189,7 @@ Partial Public Class GeneraBXML_2_1
                                 ModUtil.p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo20", "schemeURI", "schemeURI", "M")
                                 ModUtil.p_WriteValues(writer, comprobante.InformacionGuia.CodigoMotivoTraslado, "CodigoMotivoTraslado", "M")
                                 .WriteEndElement()
+                            End If
                                 If comprobante.InformacionGuia.TotalPesoBruto > 0 Then
                                     .WriteStartElement("cbc:GrossWeightMeasure")
                                     ModUtil.p_WriteAtributotString(writer, comprobante.InformacionGuia.UnidadPesoBruto, "unitCode", "CodigoMoneda", "M")
@@ -200,7 +201,6 @@ Partial Public Class GeneraBXML_2_1
                                     ModUtil.p_WriteValues(writer, Math.Round(comprobante.InformacionGuia.TotalPesoBruto, 2).ToString("#0.00"), "TotalPesoBruto", "M")
                                     .WriteEndElement()
                                 End If
-                            End If
                         End If
                         ''FIN [76] Codigo de motivo de traslado
 
@@ -210,13 +210,13 @@ Partial Public Class GeneraBXML_2_1
                             OrElse ModUtil.p_ValidaNuloVacio_Cadena(comprobante.InformacionGuia.VehiculoConstanciaInscripcion) _
                             OrElse (ModUtil.p_ValidaNuloVacio_Cadena(comprobante.InformacionGuia.TransportistaRuc) AndAlso ModUtil.p_ValidaNuloVacio_Cadena(comprobante.InformacionGuia.TransportistaCodigo)) _
                             OrElse (ModUtil.p_ValidaNuloVacio_Cadena(comprobante.InformacionGuia.Transportista) OrElse ModUtil.p_ValidaNuloVacio_Cadena(comprobante.InformacionGuia.RegistroMTC)) _
+                            OrElse (ModUtil.p_ValidaNuloVacio_Cadena(comprobante.InformacionGuia.CodigoTipoDocumento) AndAlso ModUtil.p_ValidaNuloVacio_Cadena(comprobante.InformacionGuia.NumeroDocumento)) _
                             ) _
                          OrElse Not (comprobante.InformacionGuia.Secundarios Is Nothing) Then
                             ' cac:ShipmentStage opens for date, mode, carrier or vehicle fields,
-                            ' or a non-null Secundarios. Main driver data alone does not open it,
-                            ' so CodigoTipoDocumento and NumeroDocumento with none of these are
-                            ' not written. A non-null but empty Secundarios can open it with no
-                            ' children.
+                            ' main driver data, or a non-null Secundarios. Main driver data is
+                            ' CodigoTipoDocumento and NumeroDocumento together. A non-null but
+                            ' empty Secundarios can open it with no children.
                             .WriteStartElement("cac:ShipmentStage") 'OPCIONAL
                             ' This test leaves out the vehicle fields, so vehicle-only input skips
                             ' mode, period and carrier but still reaches cac:TransportMeans below,
@@ -316,7 +316,7 @@ Partial Public Class GeneraBXML_2_1
                                     ModUtil.p_WriteAtributotString(writer, comprobante.InformacionGuia.CodigoTipoDocumento, "schemeID", "CodigoMoneda", "M") 'OJO AQUI NO DICE QUE ES CONDUCTOR ID -----
                                     ModUtil.p_WriteAtributotString(writer, "Documento de Identidad", "schemeName", "schemeName", "M")
                                     ModUtil.p_WriteAtributotString(writer, "PE:SUNAT", "schemeAgencyName", "schemeAgencyName", "M")
-                                    ModUtil.p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI ", "schemeURI  ", "M")
+                                    ModUtil.p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI", "schemeURI  ", "M")
                                     ModUtil.p_WriteValues(writer, comprobante.InformacionGuia.NumeroDocumento, "NumeroDocumento", "C") 'OJO AQUI NO DICE QUE ES CONDUCTOR ID
                                     .WriteEndElement()
                                     .WriteEndElement() 'LOOP
@@ -334,7 +334,7 @@ Partial Public Class GeneraBXML_2_1
                                         ModUtil.p_WriteAtributotString(writer, v_ENSecundarios.CodigoTipoDocumento, "schemeID", "CodigoMoneda", "M") 'OJO AQUI NO DICE QUE ES CONDUCTOR ID -----
                                         ModUtil.p_WriteAtributotString(writer, "Documento de Identidad", "schemeName", "schemeName", "M")
                                         ModUtil.p_WriteAtributotString(writer, "PE:SUNAT", "schemeAgencyName", "schemeAgencyName", "M")
-                                        ModUtil.p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI ", "schemeURI  ", "M")
+                                        ModUtil.p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI", "schemeURI  ", "M")
                                         ModUtil.p_WriteValues(writer, v_ENSecundarios.NumeroDocumento, "NumeroDocumento", "C") 'OJO AQUI NO DICE QUE ES CONDUCTOR ID
                                         .WriteEndElement()
                                         .WriteEndElement() 'LOOP
