@@ -392,17 +392,17 @@ Partial Public Class GeneraBXML_2_1
                 Return True
             End If
 
-            ' A date whose short-date text is "01/01/0001" counts as unset. The same rule applies
+            ' A date that falls on Date.MinValue counts as unset. The same rule applies
             ' to the other dates of this group.
-            If comprobante.Hospedaje.FechaIngresoPais.ToShortDateString <> "01/01/0001" Then
+            If comprobante.Hospedaje.FechaIngresoPais.Date <> Date.MinValue Then
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaIngresoHospedaje.ToShortDateString <> "01/01/0001" Then
+            If comprobante.Hospedaje.FechaIngresoHospedaje.Date <> Date.MinValue Then
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaSalidaHospedaje.ToShortDateString <> "01/01/0001" Then
+            If comprobante.Hospedaje.FechaSalidaHospedaje.Date <> Date.MinValue Then
                 Return True
             End If
 
@@ -411,7 +411,7 @@ Partial Public Class GeneraBXML_2_1
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaConsumo.ToShortDateString <> "01/01/0001" Then
+            If comprobante.Hospedaje.FechaConsumo.Date <> Date.MinValue Then
                 Return True
             End If
 
