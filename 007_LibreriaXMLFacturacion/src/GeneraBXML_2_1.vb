@@ -167,8 +167,8 @@ Partial Public Class GeneraBXML_2_1
                         p_WriteElementStringNulo(writer, regi.MedidaLlantas, "evdaria:RimSize", "MedidaLlantas", "C")
 
                         If p_ValidaNuloVacio_Cadena(regi.Placa) Then p_WriteElementString(writer, regi.Placa, "evdaria:Plate", "Placa", "C")
-                        If p_ValidaNuloVacio_Cadena(regi.Modelo) Then p_WriteElementString(writer, regi.Modelo, "evdaria:Model", "Placa", "C")
-                        If p_ValidaNuloVacio_Cadena(regi.Marca) Then p_WriteElementString(writer, regi.Marca, "evdaria:BrandName", "Placa", "C")
+                        If p_ValidaNuloVacio_Cadena(regi.Modelo) Then p_WriteElementString(writer, regi.Modelo, "evdaria:Model", "Modelo", "C")
+                        If p_ValidaNuloVacio_Cadena(regi.Marca) Then p_WriteElementString(writer, regi.Marca, "evdaria:BrandName", "Marca", "C")
                         If regi.Kilometro > 0.0 Then p_WriteElementString(writer, CStr(regi.Kilometro), "evdaria:Kilometres", "Kilometro", "C")
                         If p_ValidaNuloVacio_Cadena(regi.NroOrdenTrabajo) Then p_WriteElementString(writer, regi.NroOrdenTrabajo, "evdaria:workorder", "NroOrdenTrabajo", "C")
                         If p_ValidaNuloVacio_Cadena(regi.Zona) Then p_WriteElementString(writer, regi.Zona, "evdaria:zone", "Zona", "C")
@@ -217,9 +217,8 @@ Partial Public Class GeneraBXML_2_1
             With writer
                 If comprobante.Texto IsNot Nothing Then
                     If comprobante.Texto.Count > 0 Then
-                        ' An item is kept when any of Texto1 to Texto10 passes p_ValidaNuloVacio.
-                        ' Texto11 to Texto15 are not part of this test, so an item whose only
-                        ' values sit in those fields is dropped before writing.
+                        ' An item is kept when any of Texto1 to Texto15 passes p_ValidaNuloVacio.
+                        ' An item with no value in any of those fields is dropped before writing.
                         Dim Ltexto As New List(Of ENTexto)
 
                         'Elimina Objetos cuales objetusu
@@ -233,7 +232,12 @@ Partial Public Class GeneraBXML_2_1
                                      AndAlso Not p_ValidaNuloVacio(eTexto.Texto7) _
                                      AndAlso Not p_ValidaNuloVacio(eTexto.Texto8) _
                                      AndAlso Not p_ValidaNuloVacio(eTexto.Texto9)) _
-                                     OrElse p_ValidaNuloVacio(eTexto.Texto10)
+                                     OrElse p_ValidaNuloVacio(eTexto.Texto10) _
+                                     OrElse p_ValidaNuloVacio(eTexto.Texto11) _
+                                     OrElse p_ValidaNuloVacio(eTexto.Texto12) _
+                                     OrElse p_ValidaNuloVacio(eTexto.Texto13) _
+                                     OrElse p_ValidaNuloVacio(eTexto.Texto14) _
+                                     OrElse p_ValidaNuloVacio(eTexto.Texto15)
                                      Select eTexto).ToList
                         'Si la lista no existe objetos o existe pero sus propiedades son vacias, lbtextoVacio=True
                         If Ltexto.Count > 0 Then lbtextoVacio = False
