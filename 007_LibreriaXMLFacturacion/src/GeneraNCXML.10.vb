@@ -25,7 +25,7 @@ Partial Public Class GeneraNCXML
                     ' Only properties whose Codigo equals "1000" exactly are written. The compare
                     ' is untrimmed and case-sensitive, so " 1000" is skipped even though Codigo is
                     ' trimmed on output.
-                    listado = (From eTexto As ENComprobantePropiedadesAdicionales In comprobante.ComprobantePropiedadesAdicionales _
+                    listado = (From eTexto As ENComprobantePropiedadesAdicionales In listaComprobantePropiedadesAdicionales _
                                Where eTexto.Codigo = "1000").ToList()
                     If listado.Count > 0 Then
                         bolGeneraXML = True
