@@ -194,7 +194,7 @@ Partial Public Class GeneraNCXML
                     p_WriteValues(writer, _objProcesaFactura.f_transformar_decimales(objNComercioExterior.TamanhoMercaderia), "TamanhoMercaderia", "M")
                     d_writer.WriteEndElement()
                 Else
-                    p_WriteElementString(writer, objNComercioExterior.TamanhoMercaderia, "cbc:merchandiseSize", "TamanhoMercaderia", "C")
+                    p_WriteElementString(writer, _objProcesaFactura.f_transformar_decimales(objNComercioExterior.TamanhoMercaderia), "cbc:merchandiseSize", "TamanhoMercaderia", "C")
                 End If
             End If
             If p_ValidaNuloVacio_Cadena(objNComercioExterior.PackingList) Then
