@@ -19,9 +19,9 @@ Partial Public Class GeneraNCXML
 
                 .WriteStartElement("ext:UBLExtensions")
 
-                ' Everything inside UBLExtensions is written only when there is at least one
-                ' general additional amount. Without one, the element is written empty and has no
-                ' signature block.
+                ' The AdditionalInformation extension is written only when there is at least one
+                ' general additional amount. The other extensions and the signature block are
+                ' written in every case.
                 If comprobante.Comprobante_MontosAdicionalesGeneral.Count > 0 Then
                     .WriteStartElement("ext:UBLExtension")
 
@@ -39,6 +39,8 @@ Partial Public Class GeneraNCXML
                     .WriteEndElement()
 
                     .WriteEndElement()
+
+                End If
 
                     p_Genera_EVDARIA(writer, comprobante)
                     p_Genera_IntegracionExtension(writer, comprobante)
@@ -72,8 +74,6 @@ Partial Public Class GeneraNCXML
                     If blnUtilizaFirmaNativa Then
                         p_Genera_BloqueFirma(writer, comprobante)
                     End If
-
-                End If
 
                 .WriteEndElement() 'UBLExtensions
 
@@ -216,7 +216,7 @@ Partial Public Class GeneraNCXML
                 .WriteAttributeString("xmlns:sac", "urn:sunat:names:specification:ubl:peru:schema:xsd:SunatAggregateComponents-1")
 
 
-                .WriteAttributeString("xmlns:schemaLocation", "urn:oasis:names:specification:ubl:schema:xsd:CreditNote-2 ..\xsd\maindoc\UBLPE-CreditNote-1.0.xsd")
+                .WriteAttributeString("xsi:schemaLocation", "urn:oasis:names:specification:ubl:schema:xsd:CreditNote-2 ..\xsd\maindoc\UBLPE-CreditNote-1.0.xsd")
 
 
                 ' These calls follow the element order of the CreditNote schema, with
@@ -261,8 +261,8 @@ Partial Public Class GeneraNCXML
 
             Dim signatureBean As New org.evdaria.comprobanteelectronico.model.xml.ctr.SignatureBean()
 
-            ' A signing failure is only logged and returns False. strMsgError is not set in that
-            ' case, and the unsigned file stays on disk.
+            ' A signing failure is logged, sets strMsgError, removes the unsigned file and
+            ' returns False.
             Try
 
                 '--------------------------Genera Firma---------------------------------
@@ -305,6 +305,10 @@ Partial Public Class GeneraNCXML
 
             Catch ex As Exception
                 log.Error(ex.Message, ex)
+                strMsgError = "Grupo:" & _strGrupo & "| Mensaje:" & ex.Message
+                If File.Exists(strRutaArchivo & "\" & strNombreArchivo) Then
+                    File.Delete(strRutaArchivo & "\" & strNombreArchivo)
+                End If
                 Return False
             End Try
 
