@@ -33,9 +33,8 @@ Partial Public Class GeneraNCXML
                 Dim _valoresReferenciales As New List(Of ENValorReferencial)
                 If _detraccion.ValorReferencial IsNot Nothing Then _valoresReferenciales = (From eValor In _detraccion.ValorReferencial Where p_ValidaNuloVacio(eValor.Codigo) = True And eValor.Valor > 0).ToList
 
-                ' The filtered lists only decide whether AdditionalMonetaryTotal is written at
-                ' all. The values written below come from the first entry of each list as given,
-                ' not from the filtered lists.
+                ' The filtered lists decide whether AdditionalMonetaryTotal is written at all.
+                ' The values written below come from the first entry of each filtered list.
                 If _montos.Count > 0 Or _porcentajes.Count > 0 Or _valoresReferenciales.Count > 0 Then
                   ' The cbc:ID is written once per detraction, with the code of the first list
                   ' that has an entry. The lists are checked in the order ValorReferencial, Monto,
@@ -44,9 +43,9 @@ Partial Public Class GeneraNCXML
                   .WriteStartElement("sac:AdditionalMonetaryTotal")
 
                   'valor referencial
-                  If _detraccion.ValorReferencial IsNot Nothing AndAlso Not _detraccion.ValorReferencial.Count < 1 Then
+                  If _valoresReferenciales.Count > 0 Then
                     ' Only the first entry is used, even when the list holds more.
-                    Dim _valorReferencial = _detraccion.ValorReferencial(0)
+                    Dim _valorReferencial = _valoresReferenciales(0)
                     If flagTotTaxDetraccion = False Then
                       p_WriteElementString(writer, _valorReferencial.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
                       flagTotTaxDetraccion = True
@@ -61,8 +60,8 @@ Partial Public Class GeneraNCXML
                   End If
 
                   'monto
-                  If _detraccion.Monto IsNot Nothing AndAlso Not _detraccion.Monto.Count < 1 Then
-                    Dim _Monto = _detraccion.Monto(0)
+                  If _montos.Count > 0 Then
+                    Dim _Monto = _montos(0)
                     If flagTotTaxDetraccion = False Then
                       p_WriteElementString(writer, _Monto.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
                       flagTotTaxDetraccion = True
@@ -77,8 +76,8 @@ Partial Public Class GeneraNCXML
                   End If
 
                   'porcentaje
-                  If _detraccion.Porcentaje IsNot Nothing AndAlso Not _detraccion.Porcentaje.Count < 1 Then
-                    Dim _Percent = _detraccion.Porcentaje(0)
+                  If _porcentajes.Count > 0 Then
+                    Dim _Percent = _porcentajes(0)
                     If flagTotTaxDetraccion = False Then
                       p_WriteElementString(writer, _Percent.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
                       flagTotTaxDetraccion = True
