@@ -88,10 +88,10 @@ Partial Public Class GeneraNCXML
             If Not listaNotaCreditoDocRef Is Nothing AndAlso listaNotaCreditoDocRef.Count > 0 Then
                 For Each facturaDocRef As ENComprobanteNotaDocRef In listaNotaCreditoDocRef
                     With writer
-                        ' The joined string always contains the hyphen, even when Serie and Numero
-                        ' are both empty. Either check passing writes the reference, and Or
+                        ' Serie and Numero are checked joined without the hyphen, so both empty
+                        ' fails. Either check passing writes the reference, and Or
                         ' evaluates both calls.
-                        If p_ValidaNuloVacio(facturaDocRef.Serie & "-" & facturaDocRef.Numero) = True Or p_ValidaNuloVacio(facturaDocRef.TipoComprobante) = True Then
+                        If p_ValidaNuloVacio(facturaDocRef.Serie & facturaDocRef.Numero) = True Or p_ValidaNuloVacio(facturaDocRef.TipoComprobante) = True Then
                             .WriteStartElement("cac:BillingReference")
                             .WriteStartElement("cac:InvoiceDocumentReference")
                             p_WriteElementString(writer, facturaDocRef.Serie & "-" & facturaDocRef.Numero, "cbc:ID", "SerieNumero", "M")
