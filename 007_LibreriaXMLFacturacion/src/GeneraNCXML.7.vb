@@ -46,10 +46,9 @@ Partial Public Class GeneraNCXML
                         End If
                         writerd.WriteEndElement()
 
-                        ' This test passes for every Descripcion that is not Nothing, empty
-                        ' included, so an empty reason element can be written. A Nothing
-                        ' Descripcion throws at ToString.
-                        If oENDatoSunat.Descripcion.ToString.Length >= 0 Then
+                        ' The reason element is written only for a Descripcion that is set and
+                        ' not empty.
+                        If oENDatoSunat.Descripcion IsNot Nothing AndAlso oENDatoSunat.Descripcion.ToString.Length > 0 Then
                             writerd.WriteStartElement("cbc:AllowanceChargeReason")
                             p_WriteValues(writer, oENDatoSunat.Descripcion, "MotivoDescuentoCargoCabecera", "C")
                             writerd.WriteEndElement()
@@ -435,9 +434,9 @@ Partial Public Class GeneraNCXML
                 For Each oENGuia As ENComprobanteGuia In listaGuiaRemision
                     writerd = writer
 
-                    ' Either TipoDocReferencia or Numero passing is enough. The ID joins Serie and
+                    ' Both TipoDocReferencia and Numero must pass. The ID joins Serie and
                     ' Numero with a hyphen: Serie "T001" and Numero "45" give "T001-45".
-                    If p_ValidaNuloVacio(oENGuia.TipoDocReferencia) = True Or p_ValidaNuloVacio(oENGuia.Numero) = True Then
+                    If p_ValidaNuloVacio(oENGuia.TipoDocReferencia) = True And p_ValidaNuloVacio(oENGuia.Numero) = True Then
                         writerd.WriteStartElement("cac:DespatchDocumentReference")
 
                         p_WriteElementString(writer, oENGuia.Serie & "-" & oENGuia.Numero, "cbc:ID", "NumeroGuia", "M")
