@@ -352,8 +352,8 @@ Partial Public Class GeneraNCXML
                                                               "Monto3001", "M")
 
                                     .WriteEndElement()
-                                    .WriteEndElement()
                                 End If
+                                .WriteEndElement()
                             Next
                         End If
                     End If
