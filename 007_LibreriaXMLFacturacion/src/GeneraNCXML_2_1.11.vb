@@ -20,9 +20,9 @@ Partial Public Class GeneraNCXML_2_1
 
                     With writer
 
-                        ' Or evaluates both checks, so TipoDocReferencia and Numero are both
-                        ' tested on every guide.
-                        If ModUtil.p_ValidaNuloVacio(lComprobanteGuia.TipoDocReferencia) Or ModUtil.p_ValidaNuloVacio(lComprobanteGuia.Numero) Then
+                        ' The reference is written only when both TipoDocReferencia and Numero
+                        ' are present. And evaluates both checks on every guide.
+                        If ModUtil.p_ValidaNuloVacio(lComprobanteGuia.TipoDocReferencia) And ModUtil.p_ValidaNuloVacio(lComprobanteGuia.Numero) Then
 
                             .WriteStartElement("cac:DespatchDocumentReference")
 
@@ -125,7 +125,7 @@ Partial Public Class GeneraNCXML_2_1
                             ModUtil.p_WriteValues(writer, Math.Round(ComprobanteDetalleImpuesto.ImporteTributo, 2).ToString("#0.00"), "Importe", "C")
                             .WriteEndElement()
 
-                            If ModUtil.p_ValidaMontos(ComprobanteDetalleImpuesto.ImpuestoPorcentual) > 0 Then
+                            If ModUtil.p_ValidaMontos(ComprobanteDetalleImpuesto.ImpuestoPorcentual) = True Then
                                 ModUtil.p_WriteElementString(writer, ComprobanteDetalleImpuesto.ImpuestoPorcentual, "cbc:Percent", "ImpuestoPorcentual", "C")
                             End If
 
