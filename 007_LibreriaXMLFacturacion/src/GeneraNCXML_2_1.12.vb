@@ -362,12 +362,11 @@ Partial Public Class GeneraNCXML_2_1
                     If Not lstrSalida Is Nothing Then
                         If lstrSalida.Count > 0 Then
                             For i As Integer = 0 To lstrSalida.Count - 1
-                                .WriteStartElement("evdaria:AdditionalMonetaryTotal")
-
                                 ' Each entry that passes the code filter must have a non-empty
-                                ' Codigo and a Monto of zero or more. Only then are its ID and
-                                ' PayableAmount written and its element closed.
+                                ' Codigo and a Monto of zero or more. Only then is its element
+                                ' written, with its ID and PayableAmount.
                                 If p_ValidaNuloVacio_Cadena(lstrSalida.Item(i).Codigo) And lstrSalida.Item(i).Monto >= 0 Then
+                                    .WriteStartElement("evdaria:AdditionalMonetaryTotal")
 
                                     p_WriteElementString(writer, lstrSalida.Item(i).Codigo, "evdaria:ID", "Codigo3001", "C")
 
