@@ -192,7 +192,7 @@ Partial Public Class GeneraNCXML_2_1
                 Dim oFormaPago As New List(Of ENFormaPago)
                 Dim isFormaPago As Boolean = False
 
-                oFormaPago = (From ePar In comprobante.FormaPago Where ModUtil.p_ValidaNuloVacio(CStr(ePar.FechaVencimiento))).ToList
+                oFormaPago = (From ePar In comprobante.FormaPago Where ePar.FechaVencimiento.ToString("yyyy-MM-dd") <> "0001-01-01").ToList
 
                 ' If no entry is left after the filter, no extension is written at all.
                 If oFormaPago.Count = 0 Then
@@ -207,9 +207,8 @@ Partial Public Class GeneraNCXML_2_1
                         .WriteStartElement("sac:AdditionalPaymentMeans")
 
                         ' This loop makes a single pass, so only the first entry that passed the
-                        ' filter is written. When its date is 0001-01-01, the
-                        ' AdditionalPaymentMeans element is still written, but with no due date
-                        ' inside.
+                        ' filter is written. The filter drops entries dated 0001-01-01, so the
+                        ' AdditionalPaymentMeans element always holds a due date.
                         For i = 0 To 0
                             If oFormaPago(0).FechaVencimiento.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                                 ModUtil.p_WriteElementString(writer, oFormaPago(0).FechaVencimiento.ToString("yyyy-MM-dd"), "cbc:PaymentDueDate", "FechaVencimiento", _
