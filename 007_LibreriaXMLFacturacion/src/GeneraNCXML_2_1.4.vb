@@ -67,7 +67,7 @@ Partial Public Class GeneraNCXML_2_1
             oXmlTW.WriteAttributeString("xmlns:sac", "urn:sunat:names:specification:ubl:peru:schema:xsd:SunatAggregateComponents-1")
 
             ' EST-103 agregar prefijo xmlns:evdaria a elementos adicionales.
-            oXmlTW.WriteAttributeString("xmlns:schemaLocation", "urn:oasis:names:specification:ubl:schema:xsd:CreditNote-2 ..\xsd\maindoc\UBLPE-CreditNote-1.0.xsd")
+            oXmlTW.WriteAttributeString("xsi:schemaLocation", "urn:oasis:names:specification:ubl:schema:xsd:CreditNote-2 ..\xsd\maindoc\UBLPE-CreditNote-1.0.xsd")
 
 
 
@@ -153,6 +153,7 @@ Partial Public Class GeneraNCXML_2_1
 
                 Return True
             Catch ex As Exception
+                strMsgError = "Grupo:" & _strGrupo & "| Mensaje:" & ex.Message
                 log.Error(ex.Message, ex)
                 Return False
             End Try
