@@ -44,13 +44,13 @@ Partial Public Class GeneraNCXML_2_1
                                 If Porcentajes.Count > 0 Or ValorReferenciales.Count > 0 Then
                                     Dim mostroCodigos As Boolean = False
                                     .WriteStartElement("evdaria:AdditionalMonetaryTotal")
-                                    ' The filtered lists above only decide whether this element is
+                                    ' The filtered lists above decide whether this element is
                                     ' written at all. The values written below come from the first
-                                    ' item of each unfiltered list, and any later items are
+                                    ' item of each filtered list, and any later items are
                                     ' ignored.
                                     If Not oDetraccion.ValorReferencial Is Nothing Then
-                                        If oDetraccion.ValorReferencial.Count >= 1 Then
-                                            Dim eValorReferencial As ENValorReferencial = oDetraccion.ValorReferencial.Item(0)
+                                        If ValorReferenciales.Count >= 1 Then
+                                            Dim eValorReferencial As ENValorReferencial = ValorReferenciales.Item(0)
                                             ' evdaria:ID is written only once per element. It takes
                                             ' the reference value's code when one exists and falls
                                             ' back to the percentage's code otherwise, and it is
@@ -69,8 +69,8 @@ Partial Public Class GeneraNCXML_2_1
                                         End If
                                     End If
                                     If Not oDetraccion.Porcentaje Is Nothing Then
-                                        If oDetraccion.Porcentaje.Count >= 1 Then
-                                            Dim ePorcentaje As ENPorcentaje = oDetraccion.Porcentaje.Item(0)
+                                        If Porcentajes.Count >= 1 Then
+                                            Dim ePorcentaje As ENPorcentaje = Porcentajes.Item(0)
                                             If mostroCodigos = False Then
                                                 p_WriteElementString(writer, ePorcentaje.Codigo, "evdaria:ID", "CodigoMontoDetraccion", "M")
                                                 mostroCodigos = True
