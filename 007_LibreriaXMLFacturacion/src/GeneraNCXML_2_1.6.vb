@@ -86,7 +86,7 @@ Partial Public Class GeneraNCXML_2_1
                 If listaNotaCreditoDocRef.Count > 0 Then
                     For Each reg As ENComprobanteNotaDocRef In listaNotaCreditoDocRef
                         With writer
-                            If p_ValidaNuloVacio(reg.Serie & "-" & reg.Numero) Or p_ValidaNuloVacio(reg.TipoComprobante) Then
+                            If p_ValidaNuloVacio(reg.Serie & reg.Numero) Or p_ValidaNuloVacio(reg.TipoComprobante) Then
                                 .WriteStartElement("cac:BillingReference")
                                 .WriteStartElement("cac:InvoiceDocumentReference")
                                 ' Uses the same Serie-Numero form as the motivo's ReferenceID.
