@@ -122,10 +122,9 @@ Partial Public Class GeneraNCXML_2_1
                     If comprobante.Texto.Count > 0 Then
                         Dim lstTextos As New List(Of ENTexto)
                         ' An entry is kept when any of Texto1 to Texto9 passes p_ValidaNuloVacio,
-                        ' or when Texto10 does. Texto11 to Texto15 play no part in this test, so
-                        ' an entry whose only content is in Texto11 to Texto15 is dropped and
-                        ' never written. For example, an entry with only Texto12 set is filtered
-                        ' out, while one with Texto3 and Texto12 set keeps both.
+                        ' or when any of Texto10 to Texto15 does. An entry with no such field is
+                        ' dropped and never written. For example, an entry with only Texto12 set
+                        ' is kept, and one with Texto3 and Texto12 set keeps both.
                         lstTextos = (From eTexto As ENTexto In comprobante.Texto _
                                     Where Not (p_ValidaNuloVacio(eTexto.Texto1) = False _
                                     AndAlso p_ValidaNuloVacio(eTexto.Texto2) = False _
@@ -136,7 +135,12 @@ Partial Public Class GeneraNCXML_2_1
                                     AndAlso p_ValidaNuloVacio(eTexto.Texto7) = False _
                                     AndAlso p_ValidaNuloVacio(eTexto.Texto8) = False _
                                     AndAlso p_ValidaNuloVacio(eTexto.Texto9) = False) _
-                                    OrElse p_ValidaNuloVacio(eTexto.Texto10) = True).ToList
+                                    OrElse p_ValidaNuloVacio(eTexto.Texto10) = True _
+                                    OrElse p_ValidaNuloVacio(eTexto.Texto11) = True _
+                                    OrElse p_ValidaNuloVacio(eTexto.Texto12) = True _
+                                    OrElse p_ValidaNuloVacio(eTexto.Texto13) = True _
+                                    OrElse p_ValidaNuloVacio(eTexto.Texto14) = True _
+                                    OrElse p_ValidaNuloVacio(eTexto.Texto15) = True).ToList
 
                         If lstTextos.Count > 0 Then
                             blleliminar = False
