@@ -29,8 +29,8 @@ Partial Public Class GeneraNDXML
                             If bDetraccion = True Then
                                 Dim lMonto As New List(Of ENMonto)
                                 If iDetraccion.Monto IsNot Nothing Then
-                                    ' The filtered lists only decide whether the total below is
-                                    ' opened. An entry passes when p_ValidaNuloVacio accepts its
+                                    ' The filtered lists decide whether the total below is opened
+                                    ' and supply its entries. An entry passes when p_ValidaNuloVacio accepts its
                                     ' code and its value is above zero.
                                     lMonto = iDetraccion.Monto.Where(Function(eMonto As ENMonto) p_ValidaNuloVacio(eMonto.Codigo) And eMonto.Valor > 0).ToList
                                 End If
@@ -58,10 +58,10 @@ Partial Public Class GeneraNDXML
 
                                     .WriteStartElement("sac:AdditionalMonetaryTotal")
                                     If iDetraccion.ValorReferencial IsNot Nothing Then
-                                        If iDetraccion.ValorReferencial.Count >= 1 Then
-                                            ' Only the first item of each list is written; further
-                                            ' items are ignored.
-                                            Dim eSubTotalValorReferencial As ENValorReferencial = iDetraccion.ValorReferencial.Item(0)
+                                        If lValorRef.Count >= 1 Then
+                                            ' Only the first accepted item of each list is written;
+                                            ' further items are ignored.
+                                            Dim eSubTotalValorReferencial As ENValorReferencial = lValorRef.Item(0)
                                             'codigo de monto de detraccion
                                             If bMonto = False Then
                                                 p_WriteElementString(writer, eSubTotalValorReferencial.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
@@ -79,8 +79,8 @@ Partial Public Class GeneraNDXML
                                         End If
                                     End If
                                     If iDetraccion.Monto IsNot Nothing Then
-                                        If iDetraccion.Monto.Count >= 1 Then
-                                            Dim eSubTotalMonto As ENMonto = iDetraccion.Monto.Item(0)
+                                        If lMonto.Count >= 1 Then
+                                            Dim eSubTotalMonto As ENMonto = lMonto.Item(0)
                                             If bMonto = False Then
                                                 p_WriteElementString(writer, eSubTotalMonto.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
                                                 bMonto = True
@@ -94,8 +94,8 @@ Partial Public Class GeneraNDXML
                                         End If
                                     End If
                                     If iDetraccion.Porcentaje IsNot Nothing Then
-                                        If iDetraccion.Porcentaje.Count >= 1 Then
-                                            Dim eSubTotalPorcentaje As ENPorcentaje = iDetraccion.Porcentaje.Item(0)
+                                        If lPorcentaje.Count >= 1 Then
+                                            Dim eSubTotalPorcentaje As ENPorcentaje = lPorcentaje.Item(0)
                                             If bMonto = False Then
                                                 p_WriteElementString(writer, eSubTotalPorcentaje.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
                                                 bMonto = True
