@@ -30,6 +30,7 @@ Partial Public Class GeneraNDXML
                             ' The descriptions must follow ReferenceID and ResponseCode and be
                             ' written before this DiscrepancyResponse is closed.
                             p_Genera_MotivoEmisionSustentos(writer, Item.Sustentos)
+                            _strGrupo = "p_Genera_MotivoEmision"
                             .WriteEndElement()
                         End With
                     Next
@@ -74,7 +75,7 @@ Partial Public Class GeneraNDXML
             If listaNotaCreditoDocRef IsNot Nothing AndAlso listaNotaCreditoDocRef.Count > 0 Then
                 For Each item As ENComprobanteNotaDocRef In listaNotaCreditoDocRef
                     With writer
-                        If p_ValidaNuloVacio(item.Serie & "-" & item.Numero) Or p_ValidaNuloVacio(item.TipoComprobante) Then
+                        If p_ValidaNuloVacio(item.Serie & item.Numero) Or p_ValidaNuloVacio(item.TipoComprobante) Then
                             .WriteStartElement("cac:BillingReference")
                             .WriteStartElement("cac:InvoiceDocumentReference")
                             ' Same series rule as ReferenceID: a blank series writes only the
