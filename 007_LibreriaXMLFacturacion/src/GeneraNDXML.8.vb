@@ -372,9 +372,7 @@ Partial Public Class GeneraNDXML
             If Not comprobante.Salud Is Nothing Then
                 With comprobante.Salud
                     ' The health block is opened if any listed field has text, or if
-                    ' CodigoAsegurado has text. Aseguradora, Historia, Coaseguro, Medico,
-                    ' Consultorio, Usuario and Transaccion are not in this test. If only those are
-                    ' set, nothing is written.
+                    ' CodigoAsegurado has text.
                     If Not (p_ValidaNuloVacio_Cadena(.CartaGarantia) = False AndAlso
                         p_ValidaNuloVacio_Cadena(.Empresa) = False AndAlso
                         p_ValidaNuloVacio_Cadena(.OAM) = False AndAlso
@@ -395,6 +393,13 @@ Partial Public Class GeneraNDXML
                         p_ValidaNuloVacio_Cadena(.PagoPaciente) = False AndAlso
                         p_ValidaNuloVacio_Cadena(.CopagoVariable) = False AndAlso
                         p_ValidaNuloVacio_Cadena(.Cobertura) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Aseguradora) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Historia) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Coaseguro) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Medico) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Consultorio) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Usuario) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Transaccion) = False AndAlso
                         p_ValidaNuloVacio_Cadena(.FechaCita) = False) OrElse p_ValidaNuloVacio_Cadena(.CodigoAsegurado) Then
                         ' From here on, the inner With refers to writer. Salud fields are
                         ' therefore read through the full comprobante.Salud path.
