@@ -47,7 +47,7 @@ Partial Public Class GeneraNDXML
     ''' has no items.
     ''' </summary>
     Private Sub p_Genera_Vehiculo(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
-        Me._strGrupo = "pg_Genera_Vehiculo"
+        Me._strGrupo = "p_Genera_Vehiculo"
         Try
             With writer
                 If comprobante.Vehiculo IsNot Nothing Then
@@ -122,8 +122,8 @@ Partial Public Class GeneraNDXML
                         ' Optional string fields are written only when
                         ' p_ValidaNuloVacio_Cadena accepts them.
                         If p_ValidaNuloVacio_Cadena(d.Placa) Then p_WriteElementString(writer, d.Placa, "cbc:Plate", "Placa", "C")
-                        If p_ValidaNuloVacio_Cadena(d.Modelo) Then p_WriteElementString(writer, d.Modelo, "cbc:Model", "Placa", "C")
-                        If p_ValidaNuloVacio_Cadena(d.Marca) Then p_WriteElementString(writer, d.Marca, "cbc:BrandName", "Placa", "C")
+                        If p_ValidaNuloVacio_Cadena(d.Modelo) Then p_WriteElementString(writer, d.Modelo, "cbc:Model", "Modelo", "C")
+                        If p_ValidaNuloVacio_Cadena(d.Marca) Then p_WriteElementString(writer, d.Marca, "cbc:BrandName", "Marca", "C")
                         If d.Kilometro > 0 Then p_WriteElementString(writer, d.Kilometro, "cbc:Kilometres", "Kilometro", "C")
                         If p_ValidaNuloVacio_Cadena(d.NroOrdenTrabajo) Then p_WriteElementString(writer, d.NroOrdenTrabajo, "cbc:workorder", "NroOrdenTrabajo", "C")
                         If p_ValidaNuloVacio_Cadena(d.Zona) Then p_WriteElementString(writer, d.Zona, "cbc:zone", "Zona", "C")
@@ -178,15 +178,16 @@ Partial Public Class GeneraNDXML
                     If comprobante.Texto.Count > 0 Then
                         Dim ListaTextoCopia As New List(Of ENTexto)
                         ' Keeps an entry when p_ValidaNuloVacio accepts at least one of Texto1
-                        ' to Texto10. Not(Not a AndAlso ... AndAlso Not i) equals a OrElse ...
-                        ' OrElse i. Texto11 to Texto15 are not tested here, though the loop
-                        ' below writes them.
+                        ' to Texto15. Not(Not a AndAlso ... AndAlso Not i) equals a OrElse ...
+                        ' OrElse i.
                         ListaTextoCopia = comprobante.Texto.Where(Function(eTexto) Not (Not p_ValidaNuloVacio(eTexto.Texto1) _
                                     AndAlso Not p_ValidaNuloVacio(eTexto.Texto2) AndAlso Not p_ValidaNuloVacio(eTexto.Texto3) _
                                     AndAlso Not p_ValidaNuloVacio(eTexto.Texto4) AndAlso Not p_ValidaNuloVacio(eTexto.Texto5) _
                                     AndAlso Not p_ValidaNuloVacio(eTexto.Texto6) AndAlso Not p_ValidaNuloVacio(eTexto.Texto7) _
                                     AndAlso Not p_ValidaNuloVacio(eTexto.Texto8) AndAlso Not p_ValidaNuloVacio(eTexto.Texto9)) _
-                                    OrElse p_ValidaNuloVacio(eTexto.Texto10)).ToList
+                                    OrElse p_ValidaNuloVacio(eTexto.Texto10) OrElse p_ValidaNuloVacio(eTexto.Texto11) _
+                                    OrElse p_ValidaNuloVacio(eTexto.Texto12) OrElse p_ValidaNuloVacio(eTexto.Texto13) _
+                                    OrElse p_ValidaNuloVacio(eTexto.Texto14) OrElse p_ValidaNuloVacio(eTexto.Texto15)).ToList
 
                         If ListaTextoCopia.Count > 0 Then
                             sinTextos = False
