@@ -89,13 +89,12 @@ Partial Public Class GeneraNDXML_2_1
                             p_WriteValues(writer, cM.CodigoMotivoEmision, "CodigoMotivoEmision", "M")
                             .WriteEndElement()
 
-                            ' This call overwrites _strGrupo, so an error raised after it, or
-                            ' caught by this method's handler, carries the name
-                            ' p_Genera_MotivoEmisionSustentos. A failure inside it is therefore
-                            ' wrapped twice with the same group:
+                            ' This call overwrites _strGrupo, so it is set back right after it.
+                            ' A failure inside it is still wrapped twice with the same group:
                             ' "|Grupo;p_Genera_MotivoEmisionSustentos
                             ' Motivo;|Grupo;p_Genera_MotivoEmisionSustentos Motivo;<message>".
                             p_Genera_MotivoEmisionSustentos(writer, cM.Sustentos)
+                            _strGrupo = "p_Genera_MotivoEmision"
                             ' This closes DiscrepancyResponse only after the Description elements,
                             ' so the supporting texts sit inside the reason they belong to.
                             .WriteEndElement()
@@ -134,7 +133,7 @@ Partial Public Class GeneraNDXML_2_1
 
                     For Each nCDR In listaNotaCreditoDocRef
                         With writer
-                            If (p_ValidaNuloVacio(nCDR.Serie & "-" & nCDR.Numero) = True) Or (p_ValidaNuloVacio(nCDR.TipoComprobante) = True) Then
+                            If (p_ValidaNuloVacio(nCDR.Serie) = True) Or (p_ValidaNuloVacio(nCDR.Numero) = True) Or (p_ValidaNuloVacio(nCDR.TipoComprobante) = True) Then
                                 .WriteStartElement("cac:BillingReference")
                                 .WriteStartElement("cac:InvoiceDocumentReference")
                                 ' A blank series writes the number alone, with no leading dash.
