@@ -68,6 +68,7 @@ Partial Public Class GeneraNDXML_2_1
 
                     'imporducto
                     p_Genera_ImpuestoDetalles(writer, x.ComprobanteDetalleImpuestos, comprobante, x)
+                    _strGrupo = "p_Genera_Detalles"
 
                     'Item
                     If p_ValidaNuloVacio(x.Descripcion) Or p_ValidaNuloVacio_Cadena(x.Codigo) Then
@@ -382,7 +383,7 @@ Partial Public Class GeneraNDXML_2_1
                             p_WriteValues(writer, Math.Round(x.ImporteTributo, 2).ToString("#0.00"), "Importe", "C")
                             .WriteEndElement()
 
-                            If p_ValidaMontos(x.ImpuestoPorcentual) > 0 Then
+                            If p_ValidaMontos(x.ImpuestoPorcentual) = True Then
                                 p_WriteElementString(writer, x.ImpuestoPorcentual, "cbc:Percent", "ImpuestoPorcentual", "C")
                             End If
 
