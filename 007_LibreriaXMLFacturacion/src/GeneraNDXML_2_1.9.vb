@@ -122,11 +122,11 @@ Partial Public Class GeneraNDXML_2_1
                     If Not lstCargos Is Nothing Then
                         If lstCargos.Count > 0 Then
                             For lnPos As Integer = 0 To lstCargos.Count - 1
-                                .WriteStartElement("evdaria:AdditionalMonetaryTotal")
                                 ' Code and amount are checked before PayableAmount is written.
                                 ' Codes other than "3001" never reach this loop because of the
                                 ' filter above.
                                 If p_ValidaNuloVacio_Cadena(lstCargos(lnPos).Codigo) And lstCargos(lnPos).Monto >= 0 Then
+                                    .WriteStartElement("evdaria:AdditionalMonetaryTotal")
                                     p_WriteElementString(writer, lstCargos(lnPos).Codigo, "evdaria:ID", "Codigo3001", "C")
                                     .WriteStartElement("evdaria:PayableAmount")
                                     p_WriteAtributotString(writer, comprobante.Moneda, "currencyID", "CodigoMoneda", "M")
