@@ -50,7 +50,7 @@ Partial Public Class GeneraNDXML_2_1
     ''' nothing at all.
     ''' </summary>
     Private Sub p_Genera_Vehiculo(ByRef writer As System.Xml.XmlTextWriter, comprobante As ENComprobante)
-        _strGrupo = "pg_Genera_Vehiculo"
+        _strGrupo = "p_Genera_Vehiculo"
         Try
 
             With writer
@@ -160,11 +160,11 @@ Partial Public Class GeneraNDXML_2_1
                         End If
 
                         If p_ValidaNuloVacio_Cadena(item.Modelo) Then
-                            p_WriteElementString(writer, item.Modelo, "evdaria:Model", "Placa", "C")
+                            p_WriteElementString(writer, item.Modelo, "evdaria:Model", "Modelo", "C")
                         End If
 
                         If p_ValidaNuloVacio_Cadena(item.Marca) Then
-                            p_WriteElementString(writer, item.Marca, "evdaria:BrandName", "Placa", "C")
+                            p_WriteElementString(writer, item.Marca, "evdaria:BrandName", "Marca", "C")
                         End If
 
                         ' The same greater-than-zero rule applies as for the other numeric
@@ -249,9 +249,7 @@ Partial Public Class GeneraNDXML_2_1
                         Dim lTexto As List(Of ENTexto) = New List(Of ENTexto)
 
                         ' An entry is kept when any of Texto1 to Texto9 passes
-                        ' p_ValidaNuloVacio, or when Texto10 passes it. Texto11 to Texto15
-                        ' play no part here, so an entry whose only filled texts are 11 to 15
-                        ' is dropped and its texts are never written.
+                        ' p_ValidaNuloVacio, or when any of Texto10 to Texto15 passes it.
                         lTexto = comprobante.Texto.Where(Function(eTexto) Not (Not p_ValidaNuloVacio(
                                             eTexto.Texto1) AndAlso
                                             Not p_ValidaNuloVacio(eTexto.Texto2) AndAlso
@@ -262,7 +260,12 @@ Partial Public Class GeneraNDXML_2_1
                                             Not p_ValidaNuloVacio(eTexto.Texto7) AndAlso
                                             Not p_ValidaNuloVacio(eTexto.Texto8) AndAlso
                                             Not p_ValidaNuloVacio(eTexto.Texto9)) OrElse
-                                            p_ValidaNuloVacio(eTexto.Texto10)).ToList
+                                            p_ValidaNuloVacio(eTexto.Texto10) OrElse
+                                            p_ValidaNuloVacio(eTexto.Texto11) OrElse
+                                            p_ValidaNuloVacio(eTexto.Texto12) OrElse
+                                            p_ValidaNuloVacio(eTexto.Texto13) OrElse
+                                            p_ValidaNuloVacio(eTexto.Texto14) OrElse
+                                            p_ValidaNuloVacio(eTexto.Texto15)).ToList
 
                         ' The FreeText extension is written only when at least one entry
                         ' survived the filter, so an all-empty text list adds no empty
