@@ -410,7 +410,7 @@ Partial Public Class GeneraXML
                             p_WriteValues(writer, Math.Round(item.ImporteTributo, Constantes.NUMERO_RONDEO_DECIMALES).ToString("#0.00"), "Importe", Constantes.TipoMensaje.condicional)
                             .WriteEndElement()
 
-                            If CType(p_ValidaMontos(item.ImpuestoPorcentual), Integer) > 0 Then
+                            If p_ValidaMontos(item.ImpuestoPorcentual) = True Then
                                 p_WriteElementString(writer, item.ImpuestoPorcentual, "cbc:Percent", "ImpuestoPorcentual", Constantes.TipoMensaje.condicional)
                             End If
 
