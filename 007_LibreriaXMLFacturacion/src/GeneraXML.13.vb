@@ -103,13 +103,15 @@ Public Class ErrorLog
     Public Shared Sub GuardarErrores(ByVal oError As ErrorLog, Optional ByVal TipoError As Mensaje = Mensaje.MiError)
 
         ' When no log path is set, nothing is written and no file is created.
-        If oError.ArchivoLog Is Nothing Then Exit Sub
+        Dim rutaLog As String = If(ErrorLogVariables.oErrorLog.ArchivoLog, oError.ArchivoLog)
+        If rutaLog Is Nothing Then Exit Sub
 
         With oError
             Dim pwErr As StreamWriter
-            ' The path, application, user and machine come from the shared ErrorLogVariables
-            ' instance, not from oError. True appends to the file and creates it if it is missing.
-            pwErr = New StreamWriter(ErrorLogVariables.oErrorLog.ArchivoLog, True)
+            ' The application, user and machine come from the shared ErrorLogVariables
+            ' instance, not from oError; so does the path when set there, else oError's path is
+            ' used. True appends to the file and creates it if it is missing.
+            pwErr = New StreamWriter(rutaLog, True)
 
             Try
                 Dim Texto As String
