@@ -138,15 +138,16 @@ Partial Public Class GeneraXML
                 If comprobante.Texto IsNot Nothing Then
                     If comprobante.Texto.Count > 0 Then
                         Dim lstTexto As New List(Of ENTexto)
-                        ' The filter tests only Texto1 to Texto10, with p_ValidaNuloVacio. An
-                        ' entry whose only content is in Texto11 to Texto15 is dropped, and those
-                        ' fields are never written for it.
+                        ' The filter tests Texto1 to Texto15, with p_ValidaNuloVacio. An entry
+                        ' with no content in any of them is dropped.
                         lstTexto = comprobante.Texto.Where(Function(eTexto As ENTexto) p_ValidaNuloVacio(eTexto.Texto1) _
                                      OrElse p_ValidaNuloVacio(eTexto.Texto2) OrElse p_ValidaNuloVacio(eTexto.Texto3) _
                                      OrElse p_ValidaNuloVacio(eTexto.Texto4) OrElse p_ValidaNuloVacio(eTexto.Texto5) _
                                      OrElse p_ValidaNuloVacio(eTexto.Texto6) OrElse p_ValidaNuloVacio(eTexto.Texto7) _
                                      OrElse p_ValidaNuloVacio(eTexto.Texto8) OrElse p_ValidaNuloVacio(eTexto.Texto9) _
-                                     OrElse p_ValidaNuloVacio(eTexto.Texto10)).ToList()
+                                     OrElse p_ValidaNuloVacio(eTexto.Texto10) OrElse p_ValidaNuloVacio(eTexto.Texto11) _
+                                     OrElse p_ValidaNuloVacio(eTexto.Texto12) OrElse p_ValidaNuloVacio(eTexto.Texto13) _
+                                     OrElse p_ValidaNuloVacio(eTexto.Texto14) OrElse p_ValidaNuloVacio(eTexto.Texto15)).ToList()
                         ' bVal stays True, and nothing is written, when the list is Nothing,
                         ' empty, or no entry passes the filter.
                         If lstTexto.Count > 0 Then bVal = False
