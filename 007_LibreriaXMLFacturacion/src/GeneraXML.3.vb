@@ -178,8 +178,8 @@ Partial Public Class GeneraXML
 
     ''' <summary>
     ''' Writes cac:SellerSupplierParty, with the first delivery address as Party and one
-    ''' SellerContact for each seller that has data. The element is opened only when some address or
-    ''' seller has at least one field set.
+    ''' SellerContact for each seller that has data. The element is opened only when the first
+    ''' address or some seller has at least one field set.
     ''' </summary>
     Private Sub p_Genera_DatosVendedor(ByRef writer As XmlTextWriter, comprobante As ENComprobante)
         _strGrupo = "p_Genera_DatosVendedor"
@@ -190,13 +190,13 @@ Partial Public Class GeneraXML
 
             If comprobante.DireccionEntregaBienServicio IsNot Nothing Then
                 If comprobante.DireccionEntregaBienServicio.Count > 0 Then
-                    For Each item As ENDireccionEntregaBienServicio In comprobante.DireccionEntregaBienServicio
+                    ' Only the first delivery address is written, so only it is checked.
+                    Dim item As ENDireccionEntregaBienServicio = comprobante.DireccionEntregaBienServicio.Item(0)
                         If p_ValidaNuloVacio_Cadena(item.Calle) Or p_ValidaNuloVacio_Cadena(item.CodDistrito) Or p_ValidaNuloVacio_Cadena(item.CodPais) Or _
                                p_ValidaNuloVacio_Cadena(item.Departamento) Or p_ValidaNuloVacio_Cadena(item.Distrito) Or p_ValidaNuloVacio_Cadena(item.Provincia) Or _
                                p_ValidaNuloVacio_Cadena(item.Urbanizacion) Then
                             lExistenDatos = True
                         End If
-                    Next
                 End If
             End If
             If comprobante.Vendedor IsNot Nothing Then
