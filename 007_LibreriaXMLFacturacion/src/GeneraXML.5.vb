@@ -125,7 +125,7 @@ Partial Public Class GeneraXML
                         If comprobante.dtTerminosFormaPago.Rows(a)("NumerodeCheque").ToString <> "" OrElse comprobante.dtTerminosFormaPago.Rows(a)("NombreBanco").ToString <> "" Then
                             .WriteStartElement("cac:PayerFinancialAccount")
                             p_WriteElementString(writer, comprobante.dtTerminosFormaPago.Rows(a)("NumerodeCheque").ToString, "cbc:PaymentNote", "NumerodeCheque", "C")
-                            If comprobante.dtTerminosFormaPago.Rows(a)("NombreBanco") <> "" Then
+                            If comprobante.dtTerminosFormaPago.Rows(a)("NombreBanco").ToString <> "" Then
                                 .WriteStartElement("cac:FinancialInstitutionBranch")
                                 p_WriteElementString(writer, comprobante.dtTerminosFormaPago.Rows(a)("NombreBanco").ToString, "cbc:Name", "NombreBanco", "C")
                                 .WriteEndElement()
