@@ -263,18 +263,18 @@ Partial Public Class GeneraXML
                               End If
                            End If
                         Next
+                     End If
 
-                        ' Without a regime, the ID is plain. With one, the regime goes into the
-                        ' schemeID attribute of the same ID element.
-                        If strCodRegimen.Trim.Length = 0 Then
-                           p_WriteElementString(writer, oCMA.Codigo, "cbc:ID", "Codigo", "M")
-                        Else
-                           If p_ValidaNuloVacio_Cadena(oCMA.Codigo) Then
-                              .WriteStartElement("cbc:ID")
-                              p_WriteAtributotString(writer, strCodRegimen, "schemeID", "CodigoMoneda", "C")
-                              p_WriteValues(writer, oCMA.Codigo, "BasePercepcion", "C")
-                              .WriteEndElement()
-                           End If
+                     ' Without a regime, the ID is plain. With one, the regime goes into the
+                     ' schemeID attribute of the same ID element.
+                     If strCodRegimen.Trim.Length = 0 Then
+                        p_WriteElementString(writer, oCMA.Codigo, "cbc:ID", "Codigo", "M")
+                     Else
+                        If p_ValidaNuloVacio_Cadena(oCMA.Codigo) Then
+                           .WriteStartElement("cbc:ID")
+                           p_WriteAtributotString(writer, strCodRegimen, "schemeID", "CodigoMoneda", "C")
+                           p_WriteValues(writer, oCMA.Codigo, "BasePercepcion", "C")
+                           .WriteEndElement()
                         End If
                      End If
                   Else
@@ -416,7 +416,7 @@ Partial Public Class GeneraXML
                With writer
                   ' <cbc:ID>
                   '-----------
-                  If (p_ValidaNuloVacio(GuiaRemision.TipoDocReferencia) Or p_ValidaNuloVacio(GuiaRemision.Numero)) Then
+                  If (p_ValidaNuloVacio(GuiaRemision.TipoDocReferencia) And p_ValidaNuloVacio(GuiaRemision.Numero)) Then
                      .WriteStartElement("cac:DespatchDocumentReference")
 
                      p_WriteElementString(writer, GuiaRemision.Serie & "-" & GuiaRemision.Numero, "cbc:ID", "NumeroGuia", "M")
