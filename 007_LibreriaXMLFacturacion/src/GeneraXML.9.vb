@@ -521,7 +521,7 @@ Partial Public Class GeneraXML
                             End If
                             .WriteEndElement()
 
-                            If descuentoCargoCabecera.Descripcion.ToString.Length >= 0 Then
+                            If p_ValidaNuloVacio_Cadena(descuentoCargoCabecera.Descripcion) Then
 
                                 .WriteStartElement("cbc:AllowanceChargeReason")
                                 p_WriteValues(writer, descuentoCargoCabecera.Descripcion, "MotivoDescuentoCargoCabecera", "C")
