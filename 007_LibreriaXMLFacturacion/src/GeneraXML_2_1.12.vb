@@ -84,7 +84,7 @@ Partial Public Class GeneraXML_2_1
 
                             ' This Percent belongs to the subtotal and is skipped at zero. The
                             ' category Percent below is different and keeps zero.
-                            If p_ValidaMontos(item.ImpuestoPorcentual) > 0 Then p_WriteElementString(writer, item.ImpuestoPorcentual, "cbc:Percent", "ImpuestoPorcentual", "C")
+                            If p_ValidaMontos(item.ImpuestoPorcentual) = True Then p_WriteElementString(writer, item.ImpuestoPorcentual, "cbc:Percent", "ImpuestoPorcentual", "C")
 
                             If (tieneAfectacionIgv Or tieneSistemaISC) And tieneCodigoTributo And tieneDesTributo And tieneCodigoUN Then
                                 .WriteStartElement("cac:TaxCategory")
@@ -408,6 +408,7 @@ Partial Public Class GeneraXML_2_1
                 End With
             End If
         Catch ex As Exception
+            Throw New Exception("|Proc;" & _strGrupo & " Motivo;" & ex.Message)
         End Try
 
     End Sub
