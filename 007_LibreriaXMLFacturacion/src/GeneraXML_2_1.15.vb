@@ -194,16 +194,17 @@ Partial Public Class GeneraXML_2_1
                 ' Nothing qualifies here, even when all its other fields are empty.
                 Dim iCount_CargaVehiculoDetalle As Integer = If(ctp.CargaVehiculoDetalle Is Nothing, 0, ctp.CargaVehiculoDetalle.Where(Function(cvd) If(cvd Is Nothing, False, cvd.ValorPreliminar > 0 OrElse p_ValidaNuloVacio_Cadena(cvd.CodigoMTC) OrElse Not cvd.Indicador <= 0 OrElse cvd.ValorTM > 0 OrElse cvd.CargaUtil >= 0 OrElse cvd.CargaTM >= 0)).ToList.Count)
 
-                ' The Shipment has as many positions as the longer of the two lists. With 3
-                ' qualifying stretches and 1 qualifying vehicle there are 3 positions, and
-                ' positions 2 and 3 carry stretch data only.
+                ' The Shipment is written only when some entry qualifies. It then has as many
+                ' positions as the longer of the two lists, qualifying or not. With 3 stretches
+                ' and 1 vehicle there are 3 positions, and positions 2 and 3 carry stretch data
+                ' only.
                 Dim iCount_Shipment As Integer = IIf(iCount_CargaTramoDetalle > iCount_CargaVehiculoDetalle, iCount_CargaTramoDetalle, iCount_CargaVehiculoDetalle)
                 If iCount_Shipment > 0 Then
                     .WriteStartElement("cac:Shipment")
                     ' The Shipment ID is always "01". Each transport entry gets its own Delivery,
                     ' so each Delivery holds a single Shipment.
                     p_WriteElementString(writer, "01", "cbc:ID", "Correlativo", "M")
-                    For i As Integer = 0 To iCount_Shipment - 1
+                    For i As Integer = 0 To Math.Max(If(ctp.CargaTramoDetalle Is Nothing, 0, ctp.CargaTramoDetalle.Count), If(ctp.CargaVehiculoDetalle Is Nothing, 0, ctp.CargaVehiculoDetalle.Count)) - 1
                         Dim ctd As ENCargaTramoDetalle = Nothing
                         ' Item(i) throws when the list is Nothing or shorter than i + 1. The empty
                         ' Catch turns that into Nothing, so one list running short never stops the
@@ -316,7 +317,7 @@ Partial Public Class GeneraXML_2_1
 
                                     p_WriteAtributotString(writer, "Ubigeos", "schemeName", "Ubigeos", "M")
                                     p_WriteAtributotString(writer, "PE:INEI", "schemeAgencyName", "PE:INEI", "M")
-                                    p_WriteValues(writer, ctd.CodigoUbigeoDestino, "CodigoUbigeoOrigen", "M")
+                                    p_WriteValues(writer, ctd.CodigoUbigeoDestino, "CodigoUbigeoDestino", "M")
                                     .WriteEndElement()
                                     .WriteEndElement()
                                     .WriteEndElement()
