@@ -44,10 +44,9 @@ Partial Public Class GeneraXML_2_1
                                     .WriteStartElement("evdaria:AdditionalMonetaryTotal")
                                     If Not IsNothing(detraccion.ValorReferencial) Then
                                         If detraccion.ValorReferencial.Count >= 1 Then
-                                            ' Only the first ValorReferencial entry is written.
-                                            ' The filtered list above decides only whether the
-                                            ' AdditionalMonetaryTotal is opened at all.
-                                            With detraccion.ValorReferencial(0)
+                                            ' Only the first entry of the filtered list above is
+                                            ' written.
+                                            With _ListaValoresREf(0)
                                                 If Not blnVariosDato Then
                                                     ModUtil.p_WriteElementString(writer, .Codigo, "evdaria:ID", "CodigoMontoDetraccion", "M")
                                                     blnVariosDato = True
