@@ -7,8 +7,8 @@ Partial Public Class GeneraXML_2_1
 #Region "Procedimientos"
 
     ''' <summary>
-    ''' Writes in this fixed order: one cac:AllowanceCharge per FISE entry, per qualifying
-    ''' perception entry and per qualifying header discount or charge, then whatever
+    ''' Writes in this fixed order: one cac:AllowanceCharge per qualifying FISE entry, per
+    ''' qualifying perception entry and per qualifying header discount or charge, then whatever
     ''' p_Genera_TipoCambio writes, then a single cac:TaxTotal. Every element started here is also
     ''' closed here, so the writer's depth on return matches its depth on entry unless an exception
     ''' is raised.
@@ -26,8 +26,8 @@ Partial Public Class GeneraXML_2_1
             If Not comprobante.Fise Is Nothing Then
                 Dim existeRango As Boolean = False
                 Dim fise As New List(Of ENFise)
-                ' The filtered list only decides whether the block below runs, and its contents
-                ' are not used afterwards. An entry passes when its reason code passes
+                ' The filtered list decides whether the block below runs and which entries are
+                ' written. An entry passes when its reason code passes
                 ' p_ValidaNuloVacio, when Monto is zero or more, or when MontoBase is above zero.
                 fise = (From ePar In comprobante.Fise Where p_ValidaNuloVacio(ePar.CodigoMotivo) OrElse ePar.Monto >= 0 OrElse ePar.MontoBase > 0).ToList
 
@@ -38,16 +38,14 @@ Partial Public Class GeneraXML_2_1
                 If existeRango Then
                     With writer
 
-                        ' The loop walks comprobante.Fise itself, not the filtered list. Once any
-                        ' entry passes the filter, every entry gets an AllowanceCharge, including
-                        ' entries that fail it.
-                        For Each eFise As ENFise In comprobante.Fise
+                        ' The loop walks the filtered list, so only entries that pass the filter
+                        ' get an AllowanceCharge.
+                        For Each eFise As ENFise In fise
                             .WriteStartElement("cac:AllowanceCharge")
-                            ' ChargeIndicator is written only inside this branch. An entry whose
-                            ' reason code fails the check gets neither ChargeIndicator nor
-                            ' AllowanceChargeReasonCode.
+                            ' ChargeIndicator is always written. An entry whose reason code fails
+                            ' the check gets no AllowanceChargeReasonCode.
+                            p_WriteElementString(writer, "true", "cbc:ChargeIndicator", "True", "M")
                             If p_ValidaNuloVacio_Cadena(eFise.CodigoMotivo) Then
-                                p_WriteElementString(writer, "true", "cbc:ChargeIndicator", "True", "M")
 
                                 .WriteStartElement("cbc:AllowanceChargeReasonCode")
                                 p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName", "M")
@@ -78,9 +76,8 @@ Partial Public Class GeneraXML_2_1
                                 .WriteEndElement() 'cbc:BaseAmount
                             End If
 
-                            ' Each FISE entry always produces an AllowanceCharge. When Monto is
-                            ' negative, MontoBase is not above zero and the code check fails, the
-                            ' element is written empty.
+                            ' Each filtered FISE entry produces an AllowanceCharge holding at least
+                            ' its ChargeIndicator.
                             .WriteEndElement()  'cac:AllowanceCharge
                         Next
                     End With
@@ -105,7 +102,7 @@ Partial Public Class GeneraXML_2_1
                 End If
                 If noExisterango = False Then
                     With writer
-                        ' Unlike the FISE block, this loop walks the filtered list. Entries that
+                        ' Like the FISE block, this loop walks the filtered list. Entries that
                         ' meet none of the six conditions produce no element.
                         For Each eMontos As ENComprobanteMontosAdicionalesPercepcion In montosadicionalesper
                             .WriteStartElement("cac:AllowanceCharge")
@@ -384,8 +381,8 @@ Partial Public Class GeneraXML_2_1
                                         p_WriteValues(writer, "9999", "9999", "M")
                                         .WriteEndElement()  '</cbc:_ID>
 
-                                        p_WriteElementString(writer, "OTH", "cbc:Name", "OTH", "C")
-                                        p_WriteElementString(writer, "OTR", "cbc:TaxTypeCode", "OTR", "C")
+                                        p_WriteElementString(writer, "OTROS", "cbc:Name", "OTH", "C")
+                                        p_WriteElementString(writer, "OTH", "cbc:TaxTypeCode", "OTR", "C")
 
                                         .WriteEndElement()  '</cac:_TaxScheme>
                                         .WriteEndElement()  '</cac:_TaxCategory>
