@@ -163,10 +163,9 @@ Partial Public Class GeneraXML_2_1
                     If comprobante.Texto.Count > 0 Then
                         Dim lListTexto As New List(Of ENTexto)
 
-                        ' Entries are kept only when one of Texto1 to Texto10 passes
-                        ' p_ValidaNuloVacio; an entry with text only in Texto11 to Texto15 is
-                        ' dropped here, so those fields are never written for it.
-                        lListTexto = comprobante.Texto.Where(Function(eTexto) p_ValidaNuloVacio(eTexto.Texto1) = True OrElse p_ValidaNuloVacio(eTexto.Texto2) = True OrElse p_ValidaNuloVacio(eTexto.Texto3) = True OrElse p_ValidaNuloVacio(eTexto.Texto4) = True OrElse p_ValidaNuloVacio(eTexto.Texto5) = True OrElse p_ValidaNuloVacio(eTexto.Texto6) = True OrElse p_ValidaNuloVacio(eTexto.Texto7) = True OrElse p_ValidaNuloVacio(eTexto.Texto8) = True OrElse p_ValidaNuloVacio(eTexto.Texto9) = True OrElse p_ValidaNuloVacio(eTexto.Texto10) = True).ToList
+                        ' Entries are kept only when one of Texto1 to Texto15 passes
+                        ' p_ValidaNuloVacio.
+                        lListTexto = comprobante.Texto.Where(Function(eTexto) p_ValidaNuloVacio(eTexto.Texto1) = True OrElse p_ValidaNuloVacio(eTexto.Texto2) = True OrElse p_ValidaNuloVacio(eTexto.Texto3) = True OrElse p_ValidaNuloVacio(eTexto.Texto4) = True OrElse p_ValidaNuloVacio(eTexto.Texto5) = True OrElse p_ValidaNuloVacio(eTexto.Texto6) = True OrElse p_ValidaNuloVacio(eTexto.Texto7) = True OrElse p_ValidaNuloVacio(eTexto.Texto8) = True OrElse p_ValidaNuloVacio(eTexto.Texto9) = True OrElse p_ValidaNuloVacio(eTexto.Texto10) = True OrElse p_ValidaNuloVacio(eTexto.Texto11) = True OrElse p_ValidaNuloVacio(eTexto.Texto12) = True OrElse p_ValidaNuloVacio(eTexto.Texto13) = True OrElse p_ValidaNuloVacio(eTexto.Texto14) = True OrElse p_ValidaNuloVacio(eTexto.Texto15) = True).ToList
                         If lListTexto.Count > 0 Then
                             lValida = False
                         End If
