@@ -30,15 +30,17 @@ Public Class LogEVDARIA
     End Sub
 
     Public Sub New(ByVal solucion As String, ByVal esServicio As Boolean)
-        ' This also attaches a console appender to the root logger. Events from this logger reach
-        ' it through additivity.
-        log4net.Config.BasicConfigurator.Configure()
+        ' While log4net is not configured yet, this also attaches a console appender to the root
+        ' logger. Events from this logger reach it through additivity.
+        If Not log4net.LogManager.GetRepository().Configured Then
+            log4net.Config.BasicConfigurator.Configure()
+        End If
 
 
         'LOG v3.0
         Dim appSQLServer As EntidadLog = ConfigLog.CargarConfiguracion(False)
         ' GetLogger returns the same logger for the same name. A second instance with the same
-        ' solucion adds a second set of appenders to it, and Cerrar on either instance removes
+        ' solucion replaces the appenders on it, and Cerrar on either instance removes
         ' them for both.
         _objetoLog = log4net.LogManager.GetLogger(solucion)
         _esServicio = esServicio
@@ -91,6 +93,7 @@ Public Class LogEVDARIA
         fl.ActivateOptions()
         fl.Threshold = logger.Hierarchy.LevelMap.Item("all")
 
+        logger.RemoveAllAppenders()
         logger.AddAppender(fl)
 
         ' Only non-service callers send rows to the database.
@@ -422,7 +425,7 @@ Public Class LogEVDARIA
 
         If oENPeticionConfirmacion IsNot Nothing Then
             Dim p = oENPeticionConfirmacion
-            parametros = "Ruc: " & EsVacio(p.RucEmpresa) & "| ListaConfirmacionComprobante: " & IIf(IsNothing(p.ListaConfirmacionComprobante), "", p.ListaConfirmacionComprobante.Count.ToString())
+            parametros = "Ruc: " & EsVacio(p.RucEmpresa) & "| ListaConfirmacionComprobante: " & If(IsNothing(p.ListaConfirmacionComprobante), "", p.ListaConfirmacionComprobante.Count.ToString())
         End If
 
         If oENComprobante IsNot Nothing Then
@@ -449,7 +452,7 @@ Public Class LogEVDARIA
 
         If oENSRegistrarAdjunto IsNot Nothing Then
             Dim p = oENSRegistrarAdjunto
-            parametros = "Ruc: " & EsVacio(p.Ruc) & "| TipoComprobante: " & EsVacio(p.TipoComprobante) & "| Serie: " & EsVacio(p.Serie) & "| Numero: " & EsVacio(p.Numero) & "| ListaAdjunto: " & IIf(IsNothing(p.ListaAdjunto), "", p.ListaAdjunto.Count.ToString())
+            parametros = "Ruc: " & EsVacio(p.Ruc) & "| TipoComprobante: " & EsVacio(p.TipoComprobante) & "| Serie: " & EsVacio(p.Serie) & "| Numero: " & EsVacio(p.Numero) & "| ListaAdjunto: " & If(IsNothing(p.ListaAdjunto), "", p.ListaAdjunto.Count.ToString())
         End If
 
         If oENPeticionComprobanteAdjunto IsNot Nothing Then
@@ -462,7 +465,7 @@ Public Class LogEVDARIA
         End If
         If oENPeticionOtorgamiento IsNot Nothing Then
             Dim p = oENPeticionOtorgamiento
-            parametros = "Ruc: " & EsVacio(p.RucEmpresa) & "| ListaAdjunto: " & IIf(IsNothing(p.ENComprobanteOtorgar), "", p.ENComprobanteOtorgar.Count.ToString())
+            parametros = "Ruc: " & EsVacio(p.RucEmpresa) & "| ListaAdjunto: " & If(IsNothing(p.ENComprobanteOtorgar), "", p.ENComprobanteOtorgar.Count.ToString())
         End If
         If oENPeticionInformacionComprobante IsNot Nothing Then
             Dim p = oENPeticionInformacionComprobante
