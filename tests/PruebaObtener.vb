@@ -19,7 +19,7 @@ Public Class PruebaObtener
             "<RptCDR></RptCDR><Rpt_Anulacion>false</Rpt_Anulacion><strError></strError>")
     End Function
 
-    ' El XML de cada factura es el guardado (sin el byte 0 final), con la marca de orden de bytes que pide su Encoding UTF-8.
+    ' El XML de cada factura es el guardado, con la marca de orden de bytes que pide su Encoding UTF-8.
     <Fact>
     Public Sub DevuelveElXmlGuardadoDeDosFacturas()
         For Each numero In {RegistrarFactura("F181"), RegistrarFactura("F181")}
@@ -28,8 +28,8 @@ Public Class PruebaObtener
             Assert.Equal("", Valor(respuesta, "Cadena"))
             Assert.Equal(nombre, Valor(respuesta, "NombreXML"))
             Dim guardado = BytesDeHex(Psql("SELECT encode(x.archivoxml, 'hex') FROM facturacion.comprobantexml x WHERE x.nombrearchivoxml = '" & nombre & "'"))
-            Assert.Equal(0, guardado.Last())
-            Assert.Equal(New Byte() {&HEF, &HBB, &HBF}.Concat(guardado.Take(guardado.Length - 1)).ToArray(), Convert.FromBase64String(Valor(respuesta, "ArchivoXML")))
+            Assert.Equal(AscW(">"c), guardado.Last())
+            Assert.Equal(New Byte() {&HEF, &HBB, &HBF}.Concat(guardado).ToArray(), Convert.FromBase64String(Valor(respuesta, "ArchivoXML")))
         Next
     End Sub
 

@@ -3,10 +3,10 @@ Imports Xunit
 
 Public Class PruebaRegistrar
 
-    ''' <summary>El XML guardado (hex de la columna): el archivo firmado tal cual más el byte 0 final.</summary>
+    ''' <summary>El XML guardado (hex de la columna): el archivo firmado tal cual.</summary>
     Private Shared Function XmlGuardado(hex As String) As XmlDocument
         Dim documento As New XmlDocument With {.PreserveWhitespace = True}
-        documento.LoadXml(Text.Encoding.UTF8.GetString(BytesDeHex(hex)).TrimEnd(ChrW(0)).TrimStart(ChrW(&HFEFF)))
+        documento.LoadXml(Text.Encoding.UTF8.GetString(BytesDeHex(hex)).TrimStart(ChrW(&HFEFF)))
         Return documento
     End Function
 

@@ -115,9 +115,9 @@ Public Class PruebaRespuestaComprobante
         Dim xml = Llamar("ConsultarXMLComprobante", "<objENconsulta>" & Autenticacion() & consulta & "<TipoConsulta>XCE</TipoConsulta></objENconsulta>")
         Assert.Equal("true", Valor(xml, "Resultado"))
         Assert.Equal(nombre, Valor(xml, "NombreXML"))
-        ' Guardado: el XML firmado y un byte 0 final; se devuelve el XML solo.
+        ' Guardado: el XML firmado, sin byte 0 final; se devuelve tal cual.
         Dim guardado = BytesDeHex(Psql("SELECT encode(x.archivoxml, 'hex') FROM facturacion.comprobantexml x WHERE x.nombrearchivoxml = '" & nombre & "'"))
-        Assert.Equal(guardado.Take(guardado.Length - 1).ToArray(), Convert.FromBase64String(Valor(xml, "ArchivoXML")))
+        Assert.Equal(guardado, Convert.FromBase64String(Valor(xml, "ArchivoXML")))
 
         Dim respuesta = Llamar("ConsultarXMLComprobante", "<objENconsulta>" & Autenticacion() & consulta & "<TipoConsulta>RCE</TipoConsulta></objENconsulta>")
         Assert.Equal("true", Valor(respuesta, "Resultado"))

@@ -218,12 +218,11 @@ Public Module Servicio
     End Function
 
     ''' <summary>
-    ''' El XML cifrado tal como quedó guardado (hex de la columna): el archivo cifrado más un byte 0 final, que
+    ''' El XML cifrado tal como quedó guardado (hex de la columna): el archivo cifrado tal cual, que
     ''' se descifra con la función del propio código (ModUtil de LibreriaXMLFacturacion).
     ''' </summary>
     Public Function XmlCifradoGuardado(hex As String) As XmlDocument
-        Dim bytes = BytesDeHex(hex)
-        Dim cifrado = Text.Encoding.UTF8.GetString(bytes, 0, bytes.Length - 1).Trim()
+        Dim cifrado = Text.Encoding.UTF8.GetString(BytesDeHex(hex)).Trim()
         Dim libreria = Assembly.LoadFrom(Path.Combine(Raiz(), "006_eReceptorWS", "src", "bin", "LibreriaXMLFacturacion.dll"))
         Dim descifrar = libreria.GetType("Libreria.XML.Facturacion.ModUtil").GetMethod("fstr_Desencriptar", BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
         Dim documento As New XmlDocument With {.PreserveWhitespace = True}

@@ -334,7 +334,7 @@ Public Class ProcesaFactura
         EliminarArchivo(strRutaDestinoXml & "\" & strNombre)
         CrearArchivo(strRutaDestinoXml & "\" & strNombre, strEncriptado)
         Dim fs As New FileStream(strRutaDestinoXml & "\" & strNombre, FileMode.Open)
-        ReDim byt(fs.Length)
+        ReDim byt(fs.Length - 1)
         fs.Read(byt, 0, fs.Length)
         fs.Close()
         fs.Dispose()
@@ -376,7 +376,7 @@ Public Class ProcesaFactura
                 oENError.Numero_Documento = "CB-" & objGeneral.oENNumeradosNoEmitidosCab.Codigo
         End Select
         Dim fs As New FileStream(strRutaDestinoXml & "\" & strNombre, FileMode.Open)
-        ReDim byt(fs.Length)
+        ReDim byt(fs.Length - 1)
         fs.Read(byt, 0, fs.Length)
         fs.Close()
         fs.Dispose()
@@ -411,7 +411,7 @@ Public Class ProcesaFactura
         End Select
 
         Dim fs As New FileStream(strRutaDestinoXml, FileMode.Open)
-        ReDim byt(fs.Length)
+        ReDim byt(fs.Length - 1)
         fs.Read(byt, 0, fs.Length)
         fs.Close()
         fs.Dispose()
@@ -443,7 +443,7 @@ Public Class ProcesaFactura
         End Select
 
         Dim fs As New FileStream(strRutaDestinoXml, FileMode.Open)
-        ReDim byt(fs.Length)
+        ReDim byt(fs.Length - 1)
         fs.Read(byt, 0, fs.Length)
         fs.Close()
         fs.Dispose()
