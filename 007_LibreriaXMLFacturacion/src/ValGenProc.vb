@@ -119,7 +119,7 @@ Public Class ValGenProc
                 Dim xdata As String = LeerArchivo(archivo)
 
                 Dim nodoFirma As XmlNode = xmlDoc.SelectSingleNode("*/ext:UBLExtensions/ext:UBLExtension/ext:ExtensionContent/ds:Signature/ds:SignatureValue", namespaceManager)
-                Dim strFirmaValor As String = nodoFirma.InnerText
+                Dim strFirmaValor As String = If(nodoFirma Is Nothing, Nothing, nodoFirma.InnerText)
 
                 If strFirmaValor = Nothing Then
                     Return 11
@@ -133,7 +133,7 @@ Public Class ValGenProc
                 Dim xdata As String = LeerArchivo(archivo)
 
                 Dim nodoFirma As XmlNode = xmlDoc.SelectSingleNode("*/ext:UBLExtensions/ext:UBLExtension/ext:ExtensionContent/ds:Signature/ds:SignatureValue", namespaceManager)
-                Dim strFirmaValor As String = nodoFirma.InnerText
+                Dim strFirmaValor As String = If(nodoFirma Is Nothing, Nothing, nodoFirma.InnerText)
 
                 If strFirmaValor = Nothing Then
                     Return 11
@@ -155,12 +155,15 @@ Public Class ValGenProc
                 End If
 
 
-                If rucEmisor.Length <= 0 Then
+                If rucEmisor Is Nothing OrElse rucEmisor.Length <= 0 Then
                     Return 1
                 End If
 
                 ' Se obtiene el tipo de documento asi como la serie y correlativo del comprobante
                 cadena = xmlDoc.DocumentElement.Item("cbc:ID").InnerText.Split("-"c)
+                If cadena.GetUpperBound(0) < 1 Then
+                    Return 12
+                End If
                 Dim tipoComprobante As String = cadena(0)
                 Dim serieCorrelativo As String = cadena(1)
 
@@ -203,7 +206,8 @@ Public Class ValGenProc
                 If objGeneral.oENComprobante.VersionUbl = "2.1" Then
                     Dim nav As XPath.XPathNavigator = xmlDoc.CreateNavigator()
                     Dim resolver As XmlNamespaceManager = ObtenerXmlNamespaces(nav)
-                    tipoReceptor = nav.SelectSingleNode("*/cac:AccountingCustomerParty/cac:Party/cac:PartyIdentification/cbc:ID", resolver).GetAttribute("schemeID", "")
+                    Dim nodoReceptor As XPath.XPathNavigator = nav.SelectSingleNode("*/cac:AccountingCustomerParty/cac:Party/cac:PartyIdentification/cbc:ID", resolver)
+                    If nodoReceptor IsNot Nothing Then tipoReceptor = nodoReceptor.GetAttribute("schemeID", "")
                 Else
                     xnode = xmlDoc.DocumentElement.Item("cac:AccountingCustomerParty")
                     tipoReceptor = RecuperarValorHijo(xnode, "cbc:AdditionalAccountID")
@@ -337,7 +341,7 @@ Public Class ValGenProc
             rucEmisor = RecuperarValorHijo(xnode, "cbc:CustomerAssignedAccountID")
         End If
 
-        If rucEmisor.Length <= 0 Then
+        If rucEmisor Is Nothing OrElse rucEmisor.Length <= 0 Then
             Return 1
         End If
 
@@ -408,7 +412,8 @@ Public Class ValGenProc
                 numeroReceptor = NodeValue(nav.SelectSingleNode("*/cac:AccountingCustomerParty/cac:Party/cac:PartyTaxScheme/cbc:CompanyID", resolver), "")
 
                 If tipoReceptor.Trim.Length = 0 Then
-                    tipoReceptor = nav.SelectSingleNode("*/cac:AccountingCustomerParty/cac:Party/cac:PartyTaxScheme/cbc:CompanyID", resolver).GetAttribute("schemeID", "")
+                    Dim nodoReceptor As XPath.XPathNavigator = nav.SelectSingleNode("*/cac:AccountingCustomerParty/cac:Party/cac:PartyTaxScheme/cbc:CompanyID", resolver)
+                    If nodoReceptor IsNot Nothing Then tipoReceptor = nodoReceptor.GetAttribute("schemeID", "")
                 End If
 
             End If
@@ -501,7 +506,10 @@ Public Class ValGenProc
                     Return resultado
                 ElseIf CType(hijo, XmlElement).ChildNodes.Count > 0 Then
                     'Consultamos en los nodos hijos
-                    RecuperarValorHijo(CType(hijo, XmlElement), tagBuscar)
+                    Dim valorHijo As String = RecuperarValorHijo(CType(hijo, XmlElement), tagBuscar)
+                    If valorHijo IsNot Nothing Then
+                        Return valorHijo
+                    End If
                 End If
             End If
         Next
@@ -590,6 +598,7 @@ Public Class ValGenProc
 
         Dim reader As XmlValidatingReader
         Dim linea As Integer = 0
+        strErr = String.Empty
 
         Try
             ' Declaramos el documento a validar
@@ -672,7 +681,6 @@ Public Class ValGenProc
 
     Private Sub MyvalidationEventHandle(ByVal sender As Object, ByVal args As ValidationEventArgs)
 
-        strErr = String.Empty
         bol_ValidacionXml = False
         strErr = strErr & "Validation error" & vbCr
         strErr = strErr & String.Format("Severity:{0}", args.Severity) & vbCrLf
@@ -689,21 +697,23 @@ Public Class ValGenProc
     Private Sub ComprimirArchivo(ByVal archivoEntrada As String, ByVal archivoSalida As String)
 
         Try
-            Dim zipSalida As New ZipOutputStream(File.Create(archivoSalida))
-            zipSalida.SetLevel(9)
-            Dim fsEntrada As FileStream = File.OpenRead(archivoEntrada)
-            Dim buffer(CInt(fsEntrada.Length - 1)) As Byte
-            fsEntrada.Read(buffer, 0, buffer.Length)
-            archivoEntrada = archivoEntrada.Substring(archivoEntrada.LastIndexOf("\", StringComparison.Ordinal) + 1)
-            Dim entrada As New ZipEntry(archivoEntrada)
-            entrada.DateTime = DateTime.Now
-            entrada.Size = fsEntrada.Length
-            fsEntrada.Close()
-            zipSalida.PutNextEntry(entrada)
-            zipSalida.Write(buffer, 0, buffer.Length)
-            zipSalida.Finish()
-            zipSalida.Flush()
-            zipSalida.Close()
+            Using zipSalida As New ZipOutputStream(File.Create(archivoSalida))
+                zipSalida.SetLevel(9)
+                Using fsEntrada As FileStream = File.OpenRead(archivoEntrada)
+                    Dim buffer(CInt(fsEntrada.Length - 1)) As Byte
+                    fsEntrada.Read(buffer, 0, buffer.Length)
+                    archivoEntrada = archivoEntrada.Substring(archivoEntrada.LastIndexOf("\", StringComparison.Ordinal) + 1)
+                    Dim entrada As New ZipEntry(archivoEntrada)
+                    entrada.DateTime = DateTime.Now
+                    entrada.Size = fsEntrada.Length
+                    fsEntrada.Close()
+                    zipSalida.PutNextEntry(entrada)
+                    zipSalida.Write(buffer, 0, buffer.Length)
+                    zipSalida.Finish()
+                    zipSalida.Flush()
+                    zipSalida.Close()
+                End Using
+            End Using
 
         Catch ex As Exception
             log.Error("Ocurrio un error al comprimir un archivo. Catch: " & ex.Message, ex)
