@@ -22,6 +22,8 @@ Public Class LNConfirmarRespuestaComprobante
                 DetalleRespuestaError.Numero = 0
                 DetalleRespuestaError.TipoComprobante = ""
                 DetalleRespuestaError.DescripcionError = "El Comprobante de la posicion " & i & ", no contiene datos"
+                CantidadFallos = CantidadFallos + 1
+                ListaDetaleError.Add(DetalleRespuestaError)
             Else
                 DetalleRespuestaError.Serie = oComprobante.Serie
                 DetalleRespuestaError.Numero = oComprobante.Numero
