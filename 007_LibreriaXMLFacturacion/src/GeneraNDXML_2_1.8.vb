@@ -384,9 +384,6 @@ Partial Public Class GeneraNDXML_2_1
             If comprobante.Salud IsNot Nothing Then
                 With comprobante.Salud
                     ' The section opens only if at least one of these fields has a value.
-                    ' Aseguradora, Historia, Coaseguro, Medico, Consultorio, Usuario and
-                    ' Transaccion are not in this test. They are written only when one of the
-                    ' listed fields is also present.
                     If p_ValidaNuloVacio_Cadena(.CartaGarantia) = False AndAlso _
                        p_ValidaNuloVacio_Cadena(.Empresa) = False AndAlso _
                        p_ValidaNuloVacio_Cadena(.OAM) = False AndAlso _
@@ -407,6 +404,13 @@ Partial Public Class GeneraNDXML_2_1
                        p_ValidaNuloVacio_Cadena(.PagoPaciente) = False AndAlso _
                        p_ValidaNuloVacio_Cadena(.CopagoVariable) = False AndAlso _
                        p_ValidaNuloVacio_Cadena(.Cobertura) = False AndAlso _
+                       p_ValidaNuloVacio_Cadena(.Aseguradora) = False AndAlso _
+                       p_ValidaNuloVacio_Cadena(.Historia) = False AndAlso _
+                       p_ValidaNuloVacio_Cadena(.Coaseguro) = False AndAlso _
+                       p_ValidaNuloVacio_Cadena(.Medico) = False AndAlso _
+                       p_ValidaNuloVacio_Cadena(.Consultorio) = False AndAlso _
+                       p_ValidaNuloVacio_Cadena(.Usuario) = False AndAlso _
+                       p_ValidaNuloVacio_Cadena(.Transaccion) = False AndAlso _
                        p_ValidaNuloVacio_Cadena(.FechaCita) = False AndAlso _
                        p_ValidaNuloVacio_Cadena(.CodigoAsegurado) = False Then
                     Else
