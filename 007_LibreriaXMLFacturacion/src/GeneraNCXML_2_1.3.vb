@@ -92,7 +92,7 @@ Partial Public Class GeneraNCXML_2_1
                         p_WriteValues(writer, objProcezaFactura.f_transformar_decimales(objComercioExterior.TamanhoMercaderia), "TamanhoMercaderia", "M")
                         .WriteEndElement()
                     Else
-                        p_WriteElementString(writer, objComercioExterior.TamanhoMercaderia, "evdaria:merchandiseSize", "TamanhoMercaderia", "C")
+                        p_WriteElementString(writer, objProcezaFactura.f_transformar_decimales(objComercioExterior.TamanhoMercaderia), "evdaria:merchandiseSize", "TamanhoMercaderia", "C")
                     End If
                 End If
 
