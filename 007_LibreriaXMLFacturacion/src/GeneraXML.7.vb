@@ -46,11 +46,10 @@ Partial Public Class GeneraXML
 
                             If flagAdditionalMonetary Then
 
-                                ' These filtered lists only decide whether
-                                ' sac:AdditionalMonetaryTotal is opened. The values written below
-                                ' come from Item(0) of the unfiltered lists. So a first entry with
-                                ' Valor 0 is still written if any entry in any of the three lists
-                                ' passed the filter.
+                                ' These filtered lists decide whether
+                                ' sac:AdditionalMonetaryTotal is opened, and the values written
+                                ' below come from Item(0) of each filtered list, so an entry with
+                                ' no code or with Valor 0 is never written.
                                 Dim listaCuentas As New List(Of ENMonto)
                                 If (Not eDet.Monto Is Nothing) Then
                                     listaCuentas = eDet.Monto.Where(Function(eMonto) (ModUtil.p_ValidaNuloVacio(eMonto.Codigo) And eMonto.Valor > 0)).ToList
@@ -79,8 +78,8 @@ Partial Public Class GeneraXML
 
                                     'Valores Referenciales
                                     If (Not eDet.ValorReferencial Is Nothing) Then
-                                        If eDet.ValorReferencial.Count >= 1 Then
-                                            Dim eValor As ENValorReferencial = eDet.ValorReferencial.Item(0)
+                                        If listaValor.Count >= 1 Then
+                                            Dim eValor As ENValorReferencial = listaValor.Item(0)
                                             ' flagID is declared inside the loop, so each
                                             ' detraction gets at most one cbc:ID. It comes from
                                             ' the first available list in the order
@@ -103,8 +102,8 @@ Partial Public Class GeneraXML
 
                                     'Montos
                                     If (Not eDet.Monto Is Nothing) Then
-                                        If eDet.Monto.Count >= 1 Then
-                                            Dim eMonto As ENMonto = eDet.Monto.Item(0)
+                                        If listaCuentas.Count >= 1 Then
+                                            Dim eMonto As ENMonto = listaCuentas.Item(0)
                                             If Not flagID Then
                                                 ModUtil.p_WriteElementString(writer, eMonto.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
                                                 flagID = True
@@ -121,8 +120,8 @@ Partial Public Class GeneraXML
 
                                     'Porcentaje
                                     If (Not eDet.Porcentaje Is Nothing) Then
-                                        If eDet.Porcentaje.Count >= 1 Then
-                                            Dim ePor As ENPorcentaje = eDet.Porcentaje.Item(0)
+                                        If listaPorcentaje.Count >= 1 Then
+                                            Dim ePor As ENPorcentaje = listaPorcentaje.Item(0)
                                             If Not flagID Then
                                                 ModUtil.p_WriteElementString(writer, ePor.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
                                                 flagID = True

@@ -117,10 +117,10 @@ Partial Public Class GeneraXML_2_1
             If listaGuiaRemision IsNot Nothing Then
                 For Each edcr In listaGuiaRemision
                     With writer
-                        ' Either the type or the number is enough to write the reference. The ID
+                        ' Both the type and the number are needed to write the reference. The ID
                         ' is always Serie & "-" & Numero, so Serie "T001" and Numero "123" give
                         ' "T001-123".
-                        If p_ValidaNuloVacio(edcr.TipoDocReferencia) Or p_ValidaNuloVacio(edcr.Numero) Then
+                        If p_ValidaNuloVacio(edcr.TipoDocReferencia) And p_ValidaNuloVacio(edcr.Numero) Then
                             .WriteStartElement("cac:DespatchDocumentReference")
                             Call p_WriteElementString(writer, edcr.Serie & "-" & edcr.Numero, "cbc:ID", "NumeroGuia", "M")
                             If edcr.Fecha.ToString("yyyy-MM-dd") <> "0001-01-01" Then
