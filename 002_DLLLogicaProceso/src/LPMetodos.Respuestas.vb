@@ -83,8 +83,8 @@ Partial Public Class LPMetodos
                 Dim oENRespuestaResumen As New ENRespuestaResumen
                 With oENRespuestaResumen
                     .NombreResumen = dtResumenes.Rows(i)("Nombre").ToString
-                    .FechaEmisionResumen = CDate(Format(CDate(dtResumenes.Rows(i)("FechaEmision")), oENMaestrosActivos.Formatos.FormatoFecha))
-                    .FechaRespuesta = CDate(Format(CDate(dtResumenes.Rows(i)("FechaRespuesta")), oENMaestrosActivos.Formatos.FormatoFecha))
+                    .FechaEmisionResumen = Date.ParseExact(Format(CDate(dtResumenes.Rows(i)("FechaEmision")), oENMaestrosActivos.Formatos.FormatoFecha), oENMaestrosActivos.Formatos.FormatoFecha, System.Globalization.CultureInfo.CurrentCulture)
+                    .FechaRespuesta = Date.ParseExact(Format(CDate(dtResumenes.Rows(i)("FechaRespuesta")), oENMaestrosActivos.Formatos.FormatoFecha), oENMaestrosActivos.Formatos.FormatoFecha, System.Globalization.CultureInfo.CurrentCulture)
                     .IdResumenCliente = CInt(dtResumenes.Rows(i)("IdComprobanteCliente").ToString)
                     .TipoResumen = dtResumenes.Rows(i)("TipoResumen").ToString
                     .CodigoRespuesta = CInt(dtResumenes.Rows(i)("Respuesta").ToString)
