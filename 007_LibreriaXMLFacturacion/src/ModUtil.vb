@@ -172,7 +172,7 @@ Module ModUtil
 
         Try
             If zipFic.ToLower.EndsWith(".zip") = False Then
-                zipFic = System.IO.Directory.GetFiles(zipFic, "*.zip")(0)
+                zipFic = System.IO.Path.GetFileName(System.IO.Directory.GetFiles(If(directorio = "", ".", directorio), "*.zip")(0))
             End If
 
             If directorio = "" Then
