@@ -31,10 +31,10 @@ Partial Public Class GeneraBXML
                         End If
                         If existeDetraccion Then
 
-                            ' These filtered lists only decide whether sac:AdditionalMonetaryTotal
+                            ' These filtered lists decide whether sac:AdditionalMonetaryTotal
                             ' is opened. They keep items with a non-empty code and a value above
                             ' zero. The values actually written below come from the first item of
-                            ' the unfiltered lists.
+                            ' each filtered list.
                             Dim montos As New List(Of ENMonto)
                             If Not detraccion.Monto Is Nothing Then
                                 montos = detraccion.Monto.Where(Function(eMonto) p_ValidaNuloVacio(eMonto.Codigo) And eMonto.Valor > 0).ToList
@@ -61,10 +61,10 @@ Partial Public Class GeneraBXML
                                 ' branches may emit it before its own amount element.
                                 writer.WriteStartElement("sac:AdditionalMonetaryTotal")
                                 If Not detraccion.ValorReferencial Is Nothing Then
-                                    If detraccion.ValorReferencial.Count >= 1 Then
-                                        ' Only the first item is used. Any further items in the
-                                        ' list are ignored.
-                                        Dim valorReferencial As ENValorReferencial = detraccion.ValorReferencial(0)
+                                    If valoresRef.Count >= 1 Then
+                                        ' Only the first filtered item is used. Any further items
+                                        ' in the list are ignored.
+                                        Dim valorReferencial As ENValorReferencial = valoresRef(0)
 
                                         If Not existeEtiqueta Then
                                             p_WriteElementString(writer, valorReferencial.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
@@ -87,8 +87,8 @@ Partial Public Class GeneraBXML
 
                                 'CONTINUAR CON MONTO DE DETRACCION
                                 If Not detraccion.Monto Is Nothing Then
-                                    If detraccion.Monto.Count >= 1 Then
-                                        Dim monto As ENMonto = detraccion.Monto(0)
+                                    If montos.Count >= 1 Then
+                                        Dim monto As ENMonto = montos(0)
 
                                         If Not existeEtiqueta Then
                                             p_WriteElementString(writer, monto.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")
@@ -106,8 +106,8 @@ Partial Public Class GeneraBXML
 
                                 'FINALIZAR CON PORCENTAJE DE DETRACCION
                                 If Not detraccion.Porcentaje Is Nothing Then
-                                    If detraccion.Porcentaje.Count >= 1 Then
-                                        Dim porcentaje As ENPorcentaje = detraccion.Porcentaje(0)
+                                    If porcentajes.Count >= 1 Then
+                                        Dim porcentaje As ENPorcentaje = porcentajes(0)
 
                                         If Not existeEtiqueta Then
                                             p_WriteElementString(writer, porcentaje.Codigo, "cbc:ID", "CodigoMontoDetraccion", "M")

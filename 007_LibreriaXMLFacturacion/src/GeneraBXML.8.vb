@@ -295,8 +295,8 @@ Partial Public Class GeneraBXML
             If listaGuiaRemision Is Nothing Then Exit Sub
             For Each g As ENComprobanteGuia In listaGuiaRemision
                 With writer
-                    ' A reference is written when either the type or the number has a value.
-                    If ModUtil.p_ValidaNuloVacio(g.TipoDocReferencia) Or ModUtil.p_ValidaNuloVacio(g.Numero) Then
+                    ' A reference is written only when both the type and the number have a value.
+                    If ModUtil.p_ValidaNuloVacio(g.TipoDocReferencia) And ModUtil.p_ValidaNuloVacio(g.Numero) Then
                         .WriteStartElement("cac:DespatchDocumentReference")
                         p_WriteElementString(writer, g.Serie + "-" + g.Numero, "cbc:ID", "NumeroGuia", "M")
                         ' An unset Date holds DateTime.MinValue, and its formatted form is used as

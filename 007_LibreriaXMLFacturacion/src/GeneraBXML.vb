@@ -123,7 +123,7 @@ Partial Public Class GeneraBXML
     ''' nothing.
     ''' </summary>
     Private Sub p_Genera_Vehiculo(ByRef writer As XmlTextWriter, comprobante As ENComprobante)
-        _strGrupo = "pg_Genera_Vehiculo"
+        _strGrupo = "p_Genera_Vehiculo"
         Try
             With writer
                 If comprobante.Vehiculo IsNot Nothing Then

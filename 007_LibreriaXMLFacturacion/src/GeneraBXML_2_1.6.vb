@@ -87,10 +87,8 @@ Partial Public Class GeneraBXML_2_1
                                 If oDetra.ValorReferencial IsNot Nothing Then
                                     If oDetra.ValorReferencial.Count >= 1 Then
                                         ' The ID and the amount both come from the first entry of
-                                        ' ValorReferencial as given, not from the filtered list;
-                                        ' the filtered list only decides whether this element is
-                                        ' written.
-                                        Dim objEValorReferencial As ENValorReferencial = oDetra.ValorReferencial(0)
+                                        ' the filtered list above.
+                                        Dim objEValorReferencial As ENValorReferencial = colEValorReferencial(0)
 
                                         ' bolCodigo keeps the ID to one per
                                         ' AdditionalMonetaryTotal and is reset for every

@@ -104,9 +104,9 @@ Partial Public Class GeneraBXML_2_1
             If Not listaGuiaRemision Is Nothing Then
                 For Each GuiaRemision As ENComprobanteGuia In listaGuiaRemision
                     With writer
-                        ' The reference is written when either the document type or the number is
-                        ' present. Its ID is always "Serie-Numero", even if one of them is blank.
-                        If p_ValidaNuloVacio(GuiaRemision.TipoDocReferencia) Or p_ValidaNuloVacio(GuiaRemision.Numero) Then
+                        ' The reference is written only when both the document type and the number
+                        ' are present. Its ID is always "Serie-Numero".
+                        If p_ValidaNuloVacio(GuiaRemision.TipoDocReferencia) And p_ValidaNuloVacio(GuiaRemision.Numero) Then
 
                             .WriteStartElement("cac:DespatchDocumentReference")
 
@@ -117,8 +117,7 @@ Partial Public Class GeneraBXML_2_1
                                 p_WriteElementString(writer, GuiaRemision.Fecha.ToString("yyyy-MM-dd"), "cbc:IssueDate", "Fecha", "C")
                             End If
 
-                            ' DocumentTypeCode is written only when the type is present, even if
-                            ' the reference itself was written.
+                            ' DocumentTypeCode is written only when the type is present.
                             If p_ValidaNuloVacio_Cadena(GuiaRemision.TipoDocReferencia) Then
                                 .WriteStartElement("cbc:DocumentTypeCode")
 

@@ -198,7 +198,7 @@ Partial Public Class GeneraBXML_2_1
                         With comprobante.MontosTotales.Gravado.GravadoOTROS
                             ' Unlike the other categories, the tax amount for OTROS is flagged
                             ' "C" instead of "M".
-                            p_Genera_SubTotal(writer, "9999", "OTH", "OTR", comprobante.Moneda, .ValorImpuesto, "C", .Base, "M", False, 0, "C")
+                            p_Genera_SubTotal(writer, "9999", "OTROS", "OTH", comprobante.Moneda, .ValorImpuesto, "C", .Base, "M", False, 0, "C")
                         End With
                     End If
 

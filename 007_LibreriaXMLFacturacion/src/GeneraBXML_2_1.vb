@@ -114,7 +114,7 @@ Partial Public Class GeneraBXML_2_1
 
     Private Sub p_Genera_Vehiculo(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
 
-        _strGrupo = "pg_Genera_Vehiculo"
+        _strGrupo = "p_Genera_Vehiculo"
 
         Try
 

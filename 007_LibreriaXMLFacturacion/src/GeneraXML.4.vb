@@ -225,14 +225,14 @@ Partial Public Class GeneraXML
 
                 If .TamanhoMercaderia > 0 Then
                     If p_ValidaNuloVacio_Cadena(.TamanhoMercaderiaUnidad) Then
-                        ' The layout is the same as Volume. In the no-unit branch below, the size
-                        ' is passed as it stands, without f_transformar_decimales.
+                        ' The layout is the same as Volume. The no-unit branch below also passes
+                        ' the size through f_transformar_decimales.
                         writer.WriteStartElement("cbc:merchandiseSize")
                         p_WriteAtributotString(writer, .TamanhoMercaderiaUnidad, "UnitCode", "TamanhoMercaderiaUnidad", "M")
                         p_WriteValues(writer, cls_funcFactura.f_transformar_decimales(.TamanhoMercaderia), "TamanhoMercaderia", "M")
                         writer.WriteEndElement()
                     Else
-                        p_WriteElementString(writer, .TamanhoMercaderia, "cbc:merchandiseSize", "TamanhoMercaderia", "C")
+                        p_WriteElementString(writer, cls_funcFactura.f_transformar_decimales(.TamanhoMercaderia), "cbc:merchandiseSize", "TamanhoMercaderia", "C")
                     End If
                 End If
 

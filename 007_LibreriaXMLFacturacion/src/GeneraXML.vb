@@ -107,7 +107,7 @@ Partial Public Class GeneraXML
 
     ''' <summary>Agrega datos del vehiculo a la factura</summary>
     Private Sub p_Genera_Vehiculo(ByRef writer As XmlTextWriter, comprobante As ENComprobante)
-        _strGrupo = "pg_Genera_Vehiculo"
+        _strGrupo = "p_Genera_Vehiculo"
         Try
             With writer
                 If comprobante.Vehiculo Is Nothing Then

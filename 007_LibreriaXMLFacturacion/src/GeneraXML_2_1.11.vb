@@ -600,9 +600,9 @@ Partial Public Class GeneraXML_2_1
                         If Not parDetalle.HospedajeDetalle Is Nothing Then
                             '4000 .- Coódigo Pais de Emisión del Pasaporte 
                             If (p_ValidaNuloVacio_Cadena(parDetalle.HospedajeDetalle.CodigoPaisPasaporte)) Then
-                                ' The lodging codes run from 4000 to 4009. The four dates (4002,
-                                ' 4003, 4004, 4006) all go in UsabilityPeriod/StartDate, including
-                                ' the departure date 4004.
+                                ' The lodging codes run from 4000 to 4009. The dates 4002, 4003
+                                ' and 4006 go in UsabilityPeriod/StartDate; the departure date
+                                ' 4004 goes in UsabilityPeriod/EndDate.
                                 .WriteStartElement("cac:AdditionalItemProperty")
                                 p_WriteElementString(writer, "Beneficio Hospedajes: Código de país de emisión del pasaporte", "cbc:Name", "Name", "C")
                                 .WriteStartElement("cbc:NameCode")
@@ -670,7 +670,7 @@ Partial Public Class GeneraXML_2_1
                                 p_WriteValues(writer, "4004", "4004", "M")
                                 .WriteEndElement()
                                 .WriteStartElement("cac:UsabilityPeriod")
-                                p_WriteElementString(writer, parDetalle.HospedajeDetalle.FechaSalida, "cbc:StartDate", "FechaSalida", "C")
+                                p_WriteElementString(writer, parDetalle.HospedajeDetalle.FechaSalida, "cbc:EndDate", "FechaSalida", "C")
                                 .WriteEndElement()
                                 .WriteEndElement()
                             End If

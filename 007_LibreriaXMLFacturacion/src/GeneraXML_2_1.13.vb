@@ -23,8 +23,7 @@ Partial Public Class GeneraXML_2_1
 
                     ' The negated chain of AndAlso is true as soon as any one of the listed fields
                     ' has a value, so the block opens when at least one of them, or
-                    ' CodigoAsegurado, is filled. Aseguradora, Historia, Coaseguro, Medico,
-                    ' Consultorio, Usuario and Transaccion are not part of this test.
+                    ' CodigoAsegurado, is filled.
                     If Not (ModUtil.p_ValidaNuloVacio_Cadena(.CartaGarantia) = False AndAlso
                            ModUtil.p_ValidaNuloVacio_Cadena(.Empresa) = False AndAlso
                            ModUtil.p_ValidaNuloVacio_Cadena(.OAM) = False AndAlso
@@ -45,6 +44,13 @@ Partial Public Class GeneraXML_2_1
                            ModUtil.p_ValidaNuloVacio_Cadena(.PagoPaciente) = False AndAlso
                            ModUtil.p_ValidaNuloVacio_Cadena(.CopagoVariable) = False AndAlso
                            ModUtil.p_ValidaNuloVacio_Cadena(.Cobertura) = False AndAlso
+                           ModUtil.p_ValidaNuloVacio_Cadena(.Aseguradora) = False AndAlso
+                           ModUtil.p_ValidaNuloVacio_Cadena(.Historia) = False AndAlso
+                           ModUtil.p_ValidaNuloVacio_Cadena(.Coaseguro) = False AndAlso
+                           ModUtil.p_ValidaNuloVacio_Cadena(.Medico) = False AndAlso
+                           ModUtil.p_ValidaNuloVacio_Cadena(.Consultorio) = False AndAlso
+                           ModUtil.p_ValidaNuloVacio_Cadena(.Usuario) = False AndAlso
+                           ModUtil.p_ValidaNuloVacio_Cadena(.Transaccion) = False AndAlso
                            ModUtil.p_ValidaNuloVacio_Cadena(.FechaCita) = False) _
                            OrElse
                            ModUtil.p_ValidaNuloVacio_Cadena(.CodigoAsegurado) Then

@@ -105,7 +105,7 @@ Partial Public Class GeneraXML_2_1
                                         If p_ValidaNuloVacio_Cadena(numero.CodigoFormaPago) Then
                                             .WriteStartElement("cbc:PaymentMeansCode")
                                             p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName ", "M")
-                                            p_WriteAtributotString(writer, "Medio de pago", "listName ", "listName ", "M")
+                                            p_WriteAtributotString(writer, "Medio de pago", "listName", "listName ", "M")
                                             p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo59", "listURI", "schemeURI", "M")
                                             p_WriteValues(writer, numero.CodigoFormaPago, "Valor", "M")
                                             .WriteEndElement()
@@ -134,7 +134,7 @@ Partial Public Class GeneraXML_2_1
                             If p_ValidaNuloVacio_Cadena(comprobante.FormaPagoFerroviario.FormaPago) Then
                                 .WriteStartElement("cbc:PaymentMeansCode")
                                 p_WriteAtributotString(writer, "PE:SUNAT", "listAgencyName", "listAgencyName ", "M")
-                                p_WriteAtributotString(writer, "Medio de pago", "listName ", "listName ", "M")
+                                p_WriteAtributotString(writer, "Medio de pago", "listName", "listName ", "M")
                                 p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo59", "listURI", "schemeURI", "M")
                                 p_WriteValues(writer, comprobante.FormaPagoFerroviario.FormaPago, "Valor", "M")
                                 .WriteEndElement()

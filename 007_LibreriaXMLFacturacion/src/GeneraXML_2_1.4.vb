@@ -84,12 +84,12 @@ Partial Public Class GeneraXML_2_1
                                                      p_ValidaNuloVacio(ePar.Urbanizacion)).ToList
                         End If
                         If (objDireccionEntrega.Count > 0) Then
-                            ' All kept entries write their fields into this single cac:Address. No
-                            ' separate Address element is opened per entry.
+                            ' UBL allows one cac:Address in cac:DeliveryLocation, so only the
+                            ' first kept entry is written.
                             .WriteStartElement("cac:DeliveryLocation")
-                            .WriteStartElement("cac:Address")
 
-                            For Each ePar In objDireccionEntrega
+                            For Each ePar In objDireccionEntrega.Take(1)
+                                .WriteStartElement("cac:Address")
                                 ' UBL elements are ordered by schema sequence. Keep the order ID,
                                 ' CitySubdivisionName, CityName, CountrySubentity, District,
                                 ' AddressLine, Country when adding or moving fields.
@@ -132,8 +132,8 @@ Partial Public Class GeneraXML_2_1
                                     p_WriteElementString(writer, ePar.CodPais, "cbc:IdentificationCode", "Ubigeo", "C")
                                     .WriteEndElement()
                                 End If
+                                .WriteEndElement() 'cac:Address
                             Next
-                            .WriteEndElement() 'cac:Address
                             .WriteEndElement() 'cac:DeliveryLocation
                         End If
                     End If
@@ -343,7 +343,7 @@ Partial Public Class GeneraXML_2_1
                                     p_WriteAtributotString(writer, comprobante.InformacionGuia.CodigoTipoDocumento, "schemeID", "CodigoMoneda", "M")
                                     p_WriteAtributotString(writer, "Documento de Identidad", "schemeName", "schemeName", "M")
                                     p_WriteAtributotString(writer, "PE:SUNAT", "schemeAgencyName", "schemeAgencyName", "M")
-                                    p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI ", "schemeURI  ", "M")
+                                    p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI", "schemeURI  ", "M")
                                     p_WriteValues(writer, comprobante.InformacionGuia.NumeroDocumento, "NumeroDocumento", "C")
                                     .WriteEndElement()
                                     .WriteEndElement() 'cac:DriverPerson
@@ -362,7 +362,7 @@ Partial Public Class GeneraXML_2_1
                                         p_WriteAtributotString(writer, ePar.CodigoTipoDocumento, "schemeID", "CodigoMoneda", "M")
                                         p_WriteAtributotString(writer, "Documento de Identidad", "schemeName", "schemeName", "M")
                                         p_WriteAtributotString(writer, "PE:SUNAT", "schemeAgencyName", "schemeAgencyName", "M")
-                                        p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI ", "schemeURI  ", "M")
+                                        p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI", "schemeURI  ", "M")
                                         p_WriteValues(writer, ePar.NumeroDocumento, "NumeroDocumento", "C")
                                         .WriteEndElement()
                                         .WriteEndElement() 'cac:DriverPerson

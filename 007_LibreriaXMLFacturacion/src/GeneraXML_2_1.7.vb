@@ -37,7 +37,7 @@ Partial Public Class GeneraXML_2_1
 
                     listaFormaPago = New List(Of ENFormaPago)
                     Dim ListaNullo As Boolean = False
-                    listaFormaPago = comprobante.FormaPago.Where(Function(ePar As ENFormaPago) p_ValidaNuloVacio(CStr(ePar.FechaVencimiento))).ToList
+                    listaFormaPago = comprobante.FormaPago.Where(Function(ePar As ENFormaPago) ePar.FechaVencimiento.ToString("yyyy-MM-dd") <> "0001-01-01").ToList
 
                     If listaFormaPago.Count = 0 Then
                         ListaNullo = True

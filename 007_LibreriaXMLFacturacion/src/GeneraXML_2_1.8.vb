@@ -155,8 +155,8 @@ Partial Public Class GeneraXML_2_1
                      p_WriteAtributotString(writer, Comprobante.AgenteVenta.CodigoTipoDocumento, "schemeID", "schemeID", "M")
                      p_WriteAtributotString(writer, "Documento de Identidad", "schemeName", "schemeName", "M")
                   End If
-                  p_WriteAtributotString(writer, "PE:SUNAT", "schemeAgencyName ", "schemeAgencyName", "M")
-                  p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI ", "schemeURI", "M")
+                  p_WriteAtributotString(writer, "PE:SUNAT", "schemeAgencyName", "schemeAgencyName", "M")
+                  p_WriteAtributotString(writer, "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06", "schemeURI", "schemeURI", "M")
                   p_WriteValues(writer, Comprobante.AgenteVenta.NumeroDocumento, "NumeroDocumento", "M")
                   .WriteEndElement()
                   .WriteEndElement()

@@ -102,7 +102,7 @@ Partial Public Class GeneraXML_2_1
     ''' Vehiculo is Nothing or empty, nothing is written.
     ''' </summary>
     Private Sub p_Genera_Vehiculo(ByRef writer As XmlTextWriter, comprobante As ENComprobante)
-        _strGrupo = "pg_Genera_Vehiculo"
+        _strGrupo = "p_Genera_Vehiculo"
         Dim objwriter As XmlTextWriter
         Try
             ' objwriter refers to the same writer object as writer. Calls through either name

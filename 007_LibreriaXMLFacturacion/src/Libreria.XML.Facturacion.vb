@@ -156,7 +156,7 @@ Partial Public Class GeneraXML_2_1
                             p_WriteValues(writer, mod_proceso.f_transformar_decimales(comercioExterior.TamanhoMercaderia), "TamanhoMercaderia", "M")
                             Writer_tmp.WriteEndElement()
                         Else
-                            p_WriteElementString(writer, comercioExterior.TamanhoMercaderia, "evdaria:merchandiseSize", "TamanhoMercaderia", "C")
+                            p_WriteElementString(writer, mod_proceso.f_transformar_decimales(comercioExterior.TamanhoMercaderia), "evdaria:merchandiseSize", "TamanhoMercaderia", "C")
                         End If
                     End If
                     If p_ValidaNuloVacio_Cadena(comercioExterior.PackingList) Then

@@ -14,9 +14,6 @@ Partial Public Class GeneraXML
                 With comprobante.Salud
 
                     ' The block appears when any field named in this condition has content.
-                    ' Aseguradora, Historia, Coaseguro, Medico, Consultorio, Usuario and
-                    ' Transaccion are not in the condition, so they are written only when at least
-                    ' one listed field is also filled.
                     If Not (p_ValidaNuloVacio_Cadena(.CartaGarantia) = False AndAlso p_ValidaNuloVacio_Cadena(.Empresa) = False AndAlso
                    p_ValidaNuloVacio_Cadena(.OAM) = False AndAlso
                         p_ValidaNuloVacio_Cadena(.OrdenAtencion) = False AndAlso p_ValidaNuloVacio_Cadena(.Paciente) = False AndAlso
@@ -28,6 +25,10 @@ Partial Public Class GeneraXML
                         p_ValidaNuloVacio_Cadena(.VigenciaOa) = False AndAlso p_ValidaNuloVacio_Cadena(.TotalBruto) = False AndAlso
                         p_ValidaNuloVacio_Cadena(.PagoPaciente) = False AndAlso p_ValidaNuloVacio_Cadena(.CopagoVariable) = False AndAlso
                         p_ValidaNuloVacio_Cadena(.Cobertura) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Aseguradora) = False AndAlso p_ValidaNuloVacio_Cadena(.Historia) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Coaseguro) = False AndAlso p_ValidaNuloVacio_Cadena(.Medico) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Consultorio) = False AndAlso p_ValidaNuloVacio_Cadena(.Usuario) = False AndAlso
+                        p_ValidaNuloVacio_Cadena(.Transaccion) = False AndAlso
                         p_ValidaNuloVacio_Cadena(.FechaCita) = False AndAlso p_ValidaNuloVacio_Cadena(.CodigoAsegurado) = False) Then
 
 
