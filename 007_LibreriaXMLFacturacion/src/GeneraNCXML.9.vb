@@ -20,9 +20,7 @@ Partial Public Class GeneraNCXML
             If Not comprobante.Salud Is Nothing Then
                 Dim e As ENSalud = comprobante.Salud
                 ' The section is written when at least one field listed here has a value, or when
-                ' CodigoAsegurado has one. Aseguradora, Historia, Coaseguro, Medico, Consultorio,
-                ' Usuario and Transaccion are not part of this test. A value in only those fields
-                ' writes nothing.
+                ' CodigoAsegurado has one.
                 If Not (p_ValidaNuloVacio_Cadena(e.CartaGarantia) = False AndAlso
                     p_ValidaNuloVacio_Cadena(e.Empresa) = False AndAlso
                     p_ValidaNuloVacio_Cadena(e.OAM) = False AndAlso
@@ -43,6 +41,13 @@ Partial Public Class GeneraNCXML
                     p_ValidaNuloVacio_Cadena(e.PagoPaciente) = False AndAlso
                     p_ValidaNuloVacio_Cadena(e.CopagoVariable) = False AndAlso
                     p_ValidaNuloVacio_Cadena(e.Cobertura) = False AndAlso
+                    p_ValidaNuloVacio_Cadena(e.Aseguradora) = False AndAlso
+                    p_ValidaNuloVacio_Cadena(e.Historia) = False AndAlso
+                    p_ValidaNuloVacio_Cadena(e.Coaseguro) = False AndAlso
+                    p_ValidaNuloVacio_Cadena(e.Medico) = False AndAlso
+                    p_ValidaNuloVacio_Cadena(e.Consultorio) = False AndAlso
+                    p_ValidaNuloVacio_Cadena(e.Usuario) = False AndAlso
+                    p_ValidaNuloVacio_Cadena(e.Transaccion) = False AndAlso
                     p_ValidaNuloVacio_Cadena(e.FechaCita) = False) OrElse
                     p_ValidaNuloVacio_Cadena(e.CodigoAsegurado) Then
 

@@ -47,7 +47,7 @@ Partial Public Class GeneraNCXML
     ''' Writes one new-vehicle extension per vehicle in the list.
     ''' </summary>
     Private Sub p_Genera_Vehiculo(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
-        _strGrupo = "pg_Genera_Vehiculo"
+        _strGrupo = "p_Genera_Vehiculo"
 
         Try
             With writer
@@ -129,10 +129,10 @@ Partial Public Class GeneraNCXML
                             p_WriteElementString(writer, eVehiculo.Placa, "cbc:Plate", "Placa", "C")
                         End If
                         If p_ValidaNuloVacio_Cadena(eVehiculo.Modelo) Then
-                            p_WriteElementString(writer, eVehiculo.Modelo, "cbc:Model", "Placa", "C")
+                            p_WriteElementString(writer, eVehiculo.Modelo, "cbc:Model", "Modelo", "C")
                         End If
                         If p_ValidaNuloVacio_Cadena(eVehiculo.Marca) Then
-                            p_WriteElementString(writer, eVehiculo.Marca, "cbc:BrandName", "Placa", "C")
+                            p_WriteElementString(writer, eVehiculo.Marca, "cbc:BrandName", "Marca", "C")
                         End If
                         If (eVehiculo.Kilometro > 0) Then
                             p_WriteElementString(writer, eVehiculo.Kilometro, "cbc:Kilometres", "Kilometro", "C")

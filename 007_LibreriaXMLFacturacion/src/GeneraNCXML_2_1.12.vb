@@ -23,10 +23,7 @@ Partial Public Class GeneraNCXML_2_1
             If Not comprobante.Salud Is Nothing Then
                 With comprobante.Salud
                     ' The block opens only when at least one of these listed fields has a value,
-                    ' and those are the only fields that can open it. Aseguradora, Historia,
-                    ' Coaseguro, Medico, Consultorio, Usuario and Transaccion are not in this
-                    ' list. A receipt carrying only those fields therefore writes no health
-                    ' extension at all.
+                    ' and those are the only fields that can open it.
                     If p_ValidaNuloVacio_Cadena(.CartaGarantia) _
                         OrElse p_ValidaNuloVacio_Cadena(.Empresa) _
                         OrElse p_ValidaNuloVacio_Cadena(.OAM) _
@@ -47,6 +44,13 @@ Partial Public Class GeneraNCXML_2_1
                         OrElse p_ValidaNuloVacio_Cadena(.PagoPaciente) _
                         OrElse p_ValidaNuloVacio_Cadena(.CopagoVariable) _
                         OrElse p_ValidaNuloVacio_Cadena(.Cobertura) _
+                        OrElse p_ValidaNuloVacio_Cadena(.Aseguradora) _
+                        OrElse p_ValidaNuloVacio_Cadena(.Historia) _
+                        OrElse p_ValidaNuloVacio_Cadena(.Coaseguro) _
+                        OrElse p_ValidaNuloVacio_Cadena(.Medico) _
+                        OrElse p_ValidaNuloVacio_Cadena(.Consultorio) _
+                        OrElse p_ValidaNuloVacio_Cadena(.Usuario) _
+                        OrElse p_ValidaNuloVacio_Cadena(.Transaccion) _
                         OrElse p_ValidaNuloVacio_Cadena(.FechaCita) _
                         OrElse p_ValidaNuloVacio_Cadena(.CodigoAsegurado) Then
                         With writer
@@ -95,9 +99,6 @@ Partial Public Class GeneraNCXML_2_1
                                 p_WriteElementString(writer, comprobante.Salud.Vigencia, "evdaria:Validity", "Vigencia", "C")
                             End If
 
-                            ' This field and the six after it are written only when some field
-                            ' from the opening condition already opened the block. Adding a field
-                            ' here without adding it to that condition keeps the same behaviour.
                             If p_ValidaNuloVacio_Cadena(comprobante.Salud.Aseguradora) Then
                                 .WriteStartElement("evdaria:Insurance")
                                 p_WriteCData(writer, comprobante.Salud.Aseguradora, "Aseguradora", "C")

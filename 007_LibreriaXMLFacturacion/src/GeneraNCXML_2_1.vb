@@ -34,7 +34,7 @@ Partial Public Class GeneraNCXML_2_1
 
 
     Private Sub p_Genera_Vehiculo(ByRef writer As XmlTextWriter, ByVal comprobante As ENComprobante)
-        _strGrupo = "pg_Genera_Vehiculo"
+        _strGrupo = "p_Genera_Vehiculo"
         Try
             With writer
                 If Not comprobante.Vehiculo Is Nothing Then
@@ -83,8 +83,8 @@ Partial Public Class GeneraNCXML_2_1
                         ' p_WriteElementString.
                         p_WriteElementStringNulo(writer, vehiculo.MedidaLlantas, "evdaria:RimSize", "MedidaLlantas", "C")
                         If p_ValidaNuloVacio_Cadena(vehiculo.Placa) Then p_WriteElementString(writer, vehiculo.Placa, "evdaria:Plate", "Placa", "C")
-                        If p_ValidaNuloVacio_Cadena(vehiculo.Modelo) Then p_WriteElementString(writer, vehiculo.Modelo, "evdaria:Model", "Placa", "C")
-                        If p_ValidaNuloVacio_Cadena(vehiculo.Marca) Then p_WriteElementString(writer, vehiculo.Marca, "evdaria:BrandName", "Placa", "C")
+                        If p_ValidaNuloVacio_Cadena(vehiculo.Modelo) Then p_WriteElementString(writer, vehiculo.Modelo, "evdaria:Model", "Modelo", "C")
+                        If p_ValidaNuloVacio_Cadena(vehiculo.Marca) Then p_WriteElementString(writer, vehiculo.Marca, "evdaria:BrandName", "Marca", "C")
                         If vehiculo.Kilometro > 0.0 Then p_WriteElementString(writer, vehiculo.Kilometro, "evdaria:Kilometres", "Kilometro", "C")
                         If p_ValidaNuloVacio_Cadena(vehiculo.NroOrdenTrabajo) Then p_WriteElementString(writer, vehiculo.NroOrdenTrabajo, "evdaria:workorder", "NroOrdenTrabajo", "C")
                         If p_ValidaNuloVacio_Cadena(vehiculo.Zona) Then p_WriteElementString(writer, vehiculo.Zona, "evdaria:zone", "Zona", "C")

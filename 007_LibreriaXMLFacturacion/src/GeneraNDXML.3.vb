@@ -228,7 +228,7 @@ Partial Public Class GeneraNDXML
 
                         Else
 
-                            p_WriteElementString(writer, ce.TamanhoMercaderia, "cbc:merchandiseSize", "TamanhoMercaderia", "C")
+                            p_WriteElementString(writer, objProcesa.f_transformar_decimales(ce.TamanhoMercaderia), "cbc:merchandiseSize", "TamanhoMercaderia", "C")
 
                         End If
 

@@ -223,9 +223,9 @@ Partial Public Class GeneraNDXML
             With writer
                 .WriteStartElement("ext:UBLExtensions")
 
-                ' Comprobante_MontosAdicionalesGeneral must not be Nothing. When it is empty,
-                ' UBLExtensions is written with no children, and none of the extensions below
-                ' are written, including the signature block.
+                ' Comprobante_MontosAdicionalesGeneral must not be Nothing. Only the
+                ' AdditionalInformation extension depends on it having entries. The other extensions,
+                ' and the signature block when native signing applies, are written anyway.
                 If comprobante.Comprobante_MontosAdicionalesGeneral.Count > 0 Then
                     .WriteStartElement("ext:UBLExtension")
                     .WriteStartElement("ext:ExtensionContent")
@@ -248,6 +248,8 @@ Partial Public Class GeneraNDXML
                     ' extension.
                     .WriteEndElement()
                     .WriteEndElement()
+
+                End If
 
                     'Generación de Tipo de Cambio
                     p_Genera_EVDARIA(writer, comprobante)
@@ -308,7 +310,6 @@ Partial Public Class GeneraNDXML
                     If (ConfigLog.UtilizaFirmaNativa(ruc, nombreCertificado)) Then
                         p_Genera_BloqueFirma(writer, comprobante)
                     End If
-                End If
 
                 ' This closes UBLExtensions, which is always present even when it is empty.
                 .WriteEndElement()

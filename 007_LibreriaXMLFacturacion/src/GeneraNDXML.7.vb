@@ -11,6 +11,7 @@ Partial Public Class GeneraNDXML
         Try
             '***************************** INICIO: TIPO DE CAMBIO
             p_Genera_TipoCambio(writer, comprobante)
+            _strGrupo = "p_Genera_ImpuestoGlobales"
             '***************************** FIN: TIPO DE CAMBIO
             For Each itemImp As ENComprobanteImpuestos In listaImpuestoGlobales
                 With writer
@@ -172,6 +173,7 @@ Partial Public Class GeneraNDXML
                     ' changes the element order inside DebitNoteLine, which follows the UBL
                     ' sequence.
                     p_Genera_ImpuestoDetalles(writer, item.ComprobanteDetalleImpuestos, comprobante)
+                    _strGrupo = "p_Genera_Detalles"
                     If p_ValidaNuloVacio(item.Descripcion) Or p_ValidaNuloVacio_Cadena(item.Codigo) Then
                         .WriteStartElement("cac:Item")
                         If p_ValidaNuloVacio_Cadena(item.Descripcion) Then

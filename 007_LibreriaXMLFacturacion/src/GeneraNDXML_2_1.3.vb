@@ -187,7 +187,7 @@ Partial Public Class GeneraNDXML_2_1
                         p_WriteValues(writer, processFactura.f_transformar_decimales(CDec(comercioExterior.TamanhoMercaderia)), "TamanhoMercaderia", "M")
                         .WriteEndElement()
                     Else
-                        p_WriteElementString(writer, comercioExterior.TamanhoMercaderia, "evdaria:merchandiseSize", "TamanhoMercaderia", "C")
+                        p_WriteElementString(writer, processFactura.f_transformar_decimales(CDec(comercioExterior.TamanhoMercaderia)), "evdaria:merchandiseSize", "TamanhoMercaderia", "C")
                     End If
                 End If
 

@@ -307,8 +307,8 @@ Partial Public Class GeneraNDXML_2_1
                                 Dim bIdEnviado As Boolean = False
                                 mywriter.WriteStartElement("evdaria:AdditionalMonetaryTotal")
                                 If (detraccion.ValorReferencial IsNot Nothing) Then
-                                        If detraccion.ValorReferencial.Count >= 1 Then
-                                            Dim monto As ENValorReferencial = detraccion.ValorReferencial.Item(0)
+                                        If AdditionalMonetaryTotalVal.Count >= 1 Then
+                                            Dim monto As ENValorReferencial = AdditionalMonetaryTotalVal.Item(0)
                                             If Not bIdEnviado Then
                                                 p_WriteElementString(writer, monto.Codigo, "evdaria:ID", "CodigoMontoDetraccion", "M")
                                                 bIdEnviado = True
@@ -325,8 +325,8 @@ Partial Public Class GeneraNDXML_2_1
                                         End If
                                 End If
                                 If detraccion.Porcentaje IsNot Nothing Then
-                                    If detraccion.Porcentaje.Count >= 1 Then
-                                        Dim monto As ENPorcentaje = detraccion.Porcentaje.Item(0)
+                                    If AdditionalMonetaryTotalPor.Count >= 1 Then
+                                        Dim monto As ENPorcentaje = AdditionalMonetaryTotalPor.Item(0)
                                         If Not bIdEnviado Then
                                             p_WriteElementString(writer, monto.Codigo, "evdaria:ID", "CodigoMontoDetraccion", "M")
                                             bIdEnviado = True

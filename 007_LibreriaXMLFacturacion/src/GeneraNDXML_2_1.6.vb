@@ -262,7 +262,7 @@ Partial Public Class GeneraNDXML_2_1
                             ' Unlike IGV, ISC and IVAP, this call passes False and 0 where those
                             ' pass the block's Porcentaje, and marks the tax amount "C" rather
                             ' than "M".
-                            p_Genera_SubTotal(writer, "9999", "OTH", "OTR", comprobante.Moneda, .ValorImpuesto, "C", .Base, "M", False, 0, "C")
+                            p_Genera_SubTotal(writer, "9999", "OTROS", "OTH", comprobante.Moneda, .ValorImpuesto, "C", .Base, "M", False, 0, "C")
                         End With
                     End If
                     If Not comprobante.MontosTotales.Gravado.GravadoIVAP Is Nothing Then
