@@ -11,10 +11,11 @@ Public Class PruebaRegistrar
     End Function
 
     ' La factura queda con sus dos líneas y su XML firmado; la respuesta trae el hash (DigestValue) y el código de barras (PNG).
+    ' El ImpuestoPorcentual de cada línea va como cbc:Percent de su TaxSubtotal.
     <Fact>
     Public Sub RegistraUnaFacturaDeDosLineasConSuXmlFirmado()
         Dim numero = NumeroNuevo()
-        Dim respuesta = Llamar("Registrar", Factura("F801", numero))
+        Dim respuesta = Llamar("Registrar", Factura("F801", numero).Replace("<AfectacionIGV>", "<ImpuestoPorcentual>18</ImpuestoPorcentual><AfectacionIGV>"))
         Assert.Equal("true", Valor(respuesta, "RegistrarResult"))
         Assert.Equal("Registrado Correctamente", Valor(respuesta, "Cadena"))
         Dim hash = Valor(respuesta, "CodigoHash")
@@ -32,6 +33,7 @@ Public Class PruebaRegistrar
         espacios.AddNamespace("ds", "http://www.w3.org/2000/09/xmldsig#")
         Assert.Equal("F801-" & numero, documento.SelectSingleNode("/i:Invoice/cbc:ID", espacios).InnerText)
         Assert.Equal(2, documento.SelectNodes("/i:Invoice/cac:InvoiceLine", espacios).Count)
+        Assert.Equal({"18", "18"}, documento.SelectNodes("/i:Invoice/cac:InvoiceLine/cac:TaxTotal/cac:TaxSubtotal/cbc:Percent", espacios).Cast(Of XmlNode)().Select(Function(n) n.InnerText))
         Assert.Equal(hash, documento.SelectSingleNode("//ds:DigestValue", espacios).InnerText)
         Assert.True(FirmaVerifica(documento))
     End Sub

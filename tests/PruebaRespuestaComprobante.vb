@@ -79,6 +79,7 @@ Public Class PruebaRespuestaComprobante
     End Sub
 
     ' El resumen respondido se lista con su motivo; confirmado con el nombre que da RecepcionarRespuestaResumen, ya no vuelve.
+    ' Un nombre de menos de 24 caracteres falla y se lista, sin confirmarse.
     <Fact>
     Public Sub ListaLaRespuestaDelResumenYConfirmadoYaNoVuelve()
         Dim nombre = RegistrarResumen()
@@ -96,13 +97,15 @@ Public Class PruebaRespuestaComprobante
             "NombreResumen").Single(Function(n) n = nombre)
         Dim confirmacion = Llamar("ConfirmarRespuestaResumen", "<objENConfirmarRespuestaResumen>" & Autenticacion() & "<RucEmisor>" & RucEmpresa &
             "</RucEmisor><DetalleResumen><ENDetalleResumen><NombreResumen>" & recibido & "</NombreResumen><TipoResumen>RC</TipoResumen>" &
+            "<IdResumenCliente>171</IdResumenCliente></ENDetalleResumen><ENDetalleResumen><NombreResumen>RC-171</NombreResumen><TipoResumen>RC</TipoResumen>" &
             "<IdResumenCliente>171</IdResumenCliente></ENDetalleResumen></DetalleResumen></objENConfirmarRespuestaResumen>")
-        Assert.Equal("1", Valor(confirmacion, "CodigoResultado"))
-        Assert.Equal("Procesados:(1) - Fallaron:(0)", Valor(confirmacion, "Descripcion"))
+        Assert.Equal("0", Valor(confirmacion, "CodigoResultado"))
+        Assert.Equal("Procesados:(1) - Fallaron:(1)", Valor(confirmacion, "Descripcion"))
+        Assert.Equal({"El nombre del resumen no es valido"}, Textos(confirmacion, "DescripcionError"))
         Assert.DoesNotContain(nombre, ConsultarResumenes().Select(Function(e) Valor(e, "NombreResumen")))
     End Sub
 
-    ' XCE devuelve el XML guardado de la factura; RCE su CDR, que llegó en zip.
+    ' XCE devuelve el XML guardado de la factura; RCE su CDR, que llegó en zip. Un zip cortado no da Resultado true.
     <Fact>
     Public Sub DevuelveElXmlGuardadoYElCdrDelZip()
         Dim numero = RegistrarFactura("F171")
@@ -124,6 +127,11 @@ Public Class PruebaRespuestaComprobante
         Assert.Equal("La Factura numero F171-" & numero & ", ha sido aceptada", Valor(respuesta, "Descripcion"))
         Assert.Equal("R-" & nombre, Valor(respuesta, "NombreXML"))
         Assert.Equal(New Byte() {&HEF, &HBB, &HBF}.Concat(Text.Encoding.UTF8.GetBytes(cdr)).ToArray(), Convert.FromBase64String(Valor(respuesta, "ArchivoXML")))
+
+        Dim otra = RegistrarFactura("F171")
+        Responder("F171", otra, "", 0, "La Factura numero F171-" & otra & ", ha sido aceptada", Zip("R-" & nombre, Text.Encoding.UTF8.GetBytes(cdr)).Take(20).ToArray())
+        Assert.Equal("false", Valor(Llamar("ConsultarXMLComprobante", "<objENconsulta>" & Autenticacion() & consulta.Replace(numero, otra) &
+            "<TipoConsulta>RCE</TipoConsulta></objENconsulta>"), "Resultado"))
     End Sub
 
     <Fact>
