@@ -35,7 +35,8 @@ Public Class LNConfirmarRespuestaResumen
                     CantidadFallos = CantidadFallos + 1
                     DetalleRespuestaError.DescripcionError = "El nombre del resumen no es valido"
                     ListaDetaleError.Add(DetalleRespuestaError)
-                Else
+                    Continue For
+                End If
                 valor = oADConfirmarRespuestaResumen.ConfirmarRespuestaResumen(Activo, oResumen)
                 ' Only negative results count as failures and are added to the error list. Any
                 ' other value counts as processed.
@@ -58,7 +59,6 @@ Public Class LNConfirmarRespuestaResumen
                     ListaDetaleError.Add(DetalleRespuestaError)
                 Else
                     CantidadProcesados = CantidadProcesados + 1
-                End If
                 End If
             End If
         Next
