@@ -42,38 +42,38 @@ Partial Public Class GeneraNCXML
 
                 End If
 
-                    p_Genera_EVDARIA(writer, comprobante)
-                    p_Genera_IntegracionExtension(writer, comprobante)
-                    p_Genera_Recargo(writer, comprobante)
-                    p_Genera_GrillaComprobante(writer, comprobante)
-                    p_Genera_GrillaComercial(writer, comprobante)
-                    p_Genera_ReceptorOpcionales(writer, comprobante)
-                    p_Genera_ComercioExterior(writer, comprobante)
-                    p_Genera_Vehiculo(writer, comprobante)
-                    p_Genera_Salud(writer, comprobante)
-                    p_Genera_TipoPlantilla(writer, comprobante)
-                    p_Genera_Texto(writer, comprobante)
-                    p_Genera_Sucursal(writer, comprobante)
-                    p_Genera_FondoGarantia(writer, comprobante)
-                    p_Genera_AliasCliente(writer, comprobante)
-                    p_Genera_TipoPago(writer, comprobante)
-                    p_Genera_PrecioVentaItem(writer, comprobante)
-                    p_Genera_redondeo(writer, comprobante)
-                    p_Genera_Educacion(writer, comprobante)
-                    p_Genera_AutenticacionCorreo(writer, comprobante, ruc)
-                    p_Genera_MontoLetrasAdicional(writer, comprobante)
+                p_Genera_EVDARIA(writer, comprobante)
+                p_Genera_IntegracionExtension(writer, comprobante)
+                p_Genera_Recargo(writer, comprobante)
+                p_Genera_GrillaComprobante(writer, comprobante)
+                p_Genera_GrillaComercial(writer, comprobante)
+                p_Genera_ReceptorOpcionales(writer, comprobante)
+                p_Genera_ComercioExterior(writer, comprobante)
+                p_Genera_Vehiculo(writer, comprobante)
+                p_Genera_Salud(writer, comprobante)
+                p_Genera_TipoPlantilla(writer, comprobante)
+                p_Genera_Texto(writer, comprobante)
+                p_Genera_Sucursal(writer, comprobante)
+                p_Genera_FondoGarantia(writer, comprobante)
+                p_Genera_AliasCliente(writer, comprobante)
+                p_Genera_TipoPago(writer, comprobante)
+                p_Genera_PrecioVentaItem(writer, comprobante)
+                p_Genera_redondeo(writer, comprobante)
+                p_Genera_Educacion(writer, comprobante)
+                p_Genera_AutenticacionCorreo(writer, comprobante, ruc)
+                p_Genera_MontoLetrasAdicional(writer, comprobante)
 
 
-                    Dim blnUtilizaFirmaNativa As Boolean
-                    Dim nombreCertificado As String = ""
-                    blnUtilizaFirmaNativa = ConfigLog.UtilizaFirmaNativa(ruc, nombreCertificado)
+                Dim blnUtilizaFirmaNativa As Boolean
+                Dim nombreCertificado As String = ""
+                blnUtilizaFirmaNativa = ConfigLog.UtilizaFirmaNativa(ruc, nombreCertificado)
 
-                    ' The signature placeholder block is written only when native signing is
-                    ' configured for this RUC. GeneraArchivoXml makes the same check before
-                    ' signing.
-                    If blnUtilizaFirmaNativa Then
-                        p_Genera_BloqueFirma(writer, comprobante)
-                    End If
+                ' The signature placeholder block is written only when native signing is
+                ' configured for this RUC. GeneraArchivoXml makes the same check before
+                ' signing.
+                If blnUtilizaFirmaNativa Then
+                    p_Genera_BloqueFirma(writer, comprobante)
+                End If
 
                 .WriteEndElement() 'UBLExtensions
 

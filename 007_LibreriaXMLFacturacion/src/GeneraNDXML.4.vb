@@ -251,65 +251,65 @@ Partial Public Class GeneraNDXML
 
                 End If
 
-                    'Generación de Tipo de Cambio
-                    p_Genera_EVDARIA(writer, comprobante)
+                'Generación de Tipo de Cambio
+                p_Genera_EVDARIA(writer, comprobante)
 
-                    'Generación de Datos de integración
-                    p_Genera_IntegracionExtension(writer, comprobante)
+                'Generación de Datos de integración
+                p_Genera_IntegracionExtension(writer, comprobante)
 
-                    'Generación de Cargos
-                    p_Genera_Recargo(writer, comprobante)
+                'Generación de Cargos
+                p_Genera_Recargo(writer, comprobante)
 
-                    'Generación de los Códigos de Autorización por SUNAT de los RH y RECEI
-                    p_Genera_GrillaComprobante(writer, comprobante)
+                'Generación de los Códigos de Autorización por SUNAT de los RH y RECEI
+                p_Genera_GrillaComprobante(writer, comprobante)
 
-                    'Comercial
-                    p_Genera_GrillaComercial(writer, comprobante)
+                'Comercial
+                p_Genera_GrillaComercial(writer, comprobante)
 
-                    'Campos Opcionales Cliente
-                    p_Genera_ReceptorOpcionales(writer, comprobante)
+                'Campos Opcionales Cliente
+                p_Genera_ReceptorOpcionales(writer, comprobante)
 
-                    'Comercio Exterior
-                    p_Genera_ComercioExterior(writer, comprobante)
+                'Comercio Exterior
+                p_Genera_ComercioExterior(writer, comprobante)
 
-                    'Vehículos
-                    p_Genera_Vehiculo(writer, comprobante)
+                'Vehículos
+                p_Genera_Vehiculo(writer, comprobante)
 
-                    'Campos Salud
-                    p_Genera_Salud(writer, comprobante)
+                'Campos Salud
+                p_Genera_Salud(writer, comprobante)
 
-                    'Código de plantilla
-                    p_Genera_TipoPlantilla(writer, comprobante)
+                'Código de plantilla
+                p_Genera_TipoPlantilla(writer, comprobante)
 
-                    'Código de texto
-                    p_Genera_Texto(writer, comprobante)
+                'Código de texto
+                p_Genera_Texto(writer, comprobante)
 
-                    'Sucursal
-                    p_Genera_Sucursal(writer, comprobante)
+                'Sucursal
+                p_Genera_Sucursal(writer, comprobante)
 
-                    'CONSTRUCTORA
-                    p_Genera_FondoGarantia(writer, comprobante)
+                'CONSTRUCTORA
+                p_Genera_FondoGarantia(writer, comprobante)
 
-                    p_Genera_AliasCliente(writer, comprobante)
+                p_Genera_AliasCliente(writer, comprobante)
 
-                    p_Genera_TipoPago(writer, comprobante)
+                p_Genera_TipoPago(writer, comprobante)
 
-                    p_Genera_PrecioVentaItem(writer, comprobante)
+                p_Genera_PrecioVentaItem(writer, comprobante)
 
-                    p_Genera_redondeo(writer, comprobante)
+                p_Genera_redondeo(writer, comprobante)
 
-                    p_Genera_Educacion(writer, comprobante)
+                p_Genera_Educacion(writer, comprobante)
 
-                    p_Genera_AutenticacionCorreo(writer, comprobante, ruc)
+                p_Genera_AutenticacionCorreo(writer, comprobante, ruc)
 
-                    p_Genera_MontoLetrasAdicional(writer, comprobante)
+                p_Genera_MontoLetrasAdicional(writer, comprobante)
 
-                    Dim nombreCertificado As String = ""
-                    ' This is the same check GeneraArchivoXml makes with the same RUC, so the
-                    ' signature block is written only when native signing will be tried first.
-                    If (ConfigLog.UtilizaFirmaNativa(ruc, nombreCertificado)) Then
-                        p_Genera_BloqueFirma(writer, comprobante)
-                    End If
+                Dim nombreCertificado As String = ""
+                ' This is the same check GeneraArchivoXml makes with the same RUC, so the
+                ' signature block is written only when native signing will be tried first.
+                If (ConfigLog.UtilizaFirmaNativa(ruc, nombreCertificado)) Then
+                    p_Genera_BloqueFirma(writer, comprobante)
+                End If
 
                 ' This closes UBLExtensions, which is always present even when it is empty.
                 .WriteEndElement()
