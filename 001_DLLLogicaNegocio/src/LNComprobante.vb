@@ -175,16 +175,14 @@ Public Class LNComprobante
             MsgError = "Registrado Correctamente"
             oSqlTransaction.Commit()
 
-            If cn.State = ConnectionState.Open Then cn.Close()
             Return True
 
         Catch ex As Exception
-            ' Closing the connection and rolling back are wrapped together. If either throws,
-            ' MsgError is replaced with the closing-error text before the database error is
-            ' appended.
+            ' The rollback has its own Try. If it throws, MsgError is replaced with the
+            ' closing-error text before the database error is appended. Finally closes the
+            ' connection on every path.
             Try
                 oSqlTransaction.Rollback()
-                If cn.State = ConnectionState.Open Then cn.Close()
             Catch ex2 As Exception
                 MsgError = "Error Al cerrar la conexion, "
             End Try
