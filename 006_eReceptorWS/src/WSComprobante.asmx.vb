@@ -239,7 +239,6 @@ Public Class WSComprobante
         ' This is evaluated once, before the try, so the temporary register and remove steps both
         ' follow the same setting.
         Dim ValidarDuplicado As Boolean = oLNComprobante.ValidarRegistroMapeo("EvitarDuplicado", oGeneral, Nothing)
-        Dim TemporalRegistrado As Boolean = False
 
         Try
 
@@ -264,18 +263,21 @@ Public Class WSComprobante
                     log.Error(DtResultado.Rows(0).Item(1).ToString)
                     Return False
                 Else
-                    TemporalRegistrado = True
                     log.Info(DtResultado.Rows(0).Item(1).ToString)
                 End If
             End If
 
             proceso = "Registro de comprobante"
             ' oxmlSoap may be empty here, and "WS" marks the web service as the origin of the
-            ' document.
-            Resultado = oLPMetodos.Registrar(oGeneral, oTipoComprobante, Cadena, TipoCodigo, CodigoBarras, CodigoHash, ListaError, IdComprobanteCliente, Otorgar, oxmlSoap, "WS")
+            ' document. An exception from Registrar is logged here and leaves False.
+            Try
+                Resultado = oLPMetodos.Registrar(oGeneral, oTipoComprobante, Cadena, TipoCodigo, CodigoBarras, CodigoHash, ListaError, IdComprobanteCliente, Otorgar, oxmlSoap, "WS")
+            Catch ex As Exception
+                log.Error("Ocurrió un error en el proceso: " & proceso & ", catch: " & ex.Message, ex)
+            End Try
 
-            ' The temporary record is removed after registration whether Registrar returned True
-            ' or False, so the same document can be sent again.
+            ' The temporary record is removed after registration whether Registrar returned True,
+            ' False or threw, so the same document can be sent again.
             proceso = "EliminarComprobanteTemporal"
             If ValidarDuplicado Then
                 DtResultado = oADComprobante.EliminarComprobanteTemporal(Ruc, TipoComprobante, Serie, Numero)
@@ -291,18 +293,6 @@ Public Class WSComprobante
             ' example in EliminarComprobanteTemporal, the caller still gets Registrar's result. A
             ' failure before it leaves False.
             log.Error("Ocurrió un error en el proceso: " & proceso & ", catch: " & ex.Message, ex)
-            If TemporalRegistrado AndAlso proceso = "Registro de comprobante" Then
-                Try
-                    Dim DtEliminar As DataTable = oADComprobante.EliminarComprobanteTemporal(oGeneral.oENEmpresa.Ruc, oGeneral.oENComprobante.TipoComprobante, oGeneral.oENComprobante.Serie, oGeneral.oENComprobante.Numero)
-                    If DtEliminar.Rows(0).Item(0).ToString = "1" Then
-                        log.Error(DtEliminar.Rows(0).Item(1).ToString)
-                    Else
-                        log.Info(DtEliminar.Rows(0).Item(1).ToString)
-                    End If
-                Catch ex2 As Exception
-                    log.Error("Ocurrió un error en el proceso: EliminarComprobanteTemporal, catch: " & ex2.Message, ex2)
-                End Try
-            End If
         End Try
 
         Return Resultado
