@@ -706,12 +706,10 @@ Public Class ValGenProc
                     Dim entrada As New ZipEntry(archivoEntrada)
                     entrada.DateTime = DateTime.Now
                     entrada.Size = fsEntrada.Length
-                    fsEntrada.Close()
                     zipSalida.PutNextEntry(entrada)
                     zipSalida.Write(buffer, 0, buffer.Length)
                     zipSalida.Finish()
                     zipSalida.Flush()
-                    zipSalida.Close()
                 End Using
             End Using
 
