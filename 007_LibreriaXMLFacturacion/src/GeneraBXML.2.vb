@@ -339,7 +339,7 @@ Partial Public Class GeneraBXML
                     .WriteEndElement()
                 End If
 
-                If comprobante.Hospedaje.FechaIngresoPais.Date <> Date.MinValue Then
+                If comprobante.Hospedaje.FechaIngresoPais.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                     .WriteStartElement("sac:AdditionalProperty")
                     p_WriteElementString(writer, "4002", "cbc:ID", "CodigoFechaIngresoPais", "M")
                     ' Dates are written as yyyy-MM-dd whatever the culture, for example 2023-05-04
@@ -348,14 +348,14 @@ Partial Public Class GeneraBXML
                     .WriteEndElement()
                 End If
 
-                If comprobante.Hospedaje.FechaIngresoHospedaje.Date <> Date.MinValue Then
+                If comprobante.Hospedaje.FechaIngresoHospedaje.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                     .WriteStartElement("sac:AdditionalProperty")
                     p_WriteElementString(writer, "4003", "cbc:ID", "CodigoFechaIngresoHospedaje", "M")
                     p_WriteElementString(writer, comprobante.Hospedaje.FechaIngresoHospedaje.ToString("yyyy-MM-dd"), "cbc:Value", "ValorFechaIngresoHospedaje", "M")
                     .WriteEndElement()
                 End If
 
-                If comprobante.Hospedaje.FechaSalidaHospedaje.Date <> Date.MinValue Then
+                If comprobante.Hospedaje.FechaSalidaHospedaje.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                     .WriteStartElement("sac:AdditionalProperty")
                     p_WriteElementString(writer, "4004", "cbc:ID", "CodigoFechaSalidaHospedaje", "M")
                     p_WriteElementString(writer, comprobante.Hospedaje.FechaSalidaHospedaje.ToString("yyyy-MM-dd"), "cbc:Value", "ValorFechaSalidaHospedaje", "M")
@@ -370,7 +370,7 @@ Partial Public Class GeneraBXML
                     .WriteEndElement()
                 End If
 
-                If comprobante.Hospedaje.FechaConsumo.Date <> Date.MinValue Then
+                If comprobante.Hospedaje.FechaConsumo.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                     .WriteStartElement("sac:AdditionalProperty")
                     p_WriteElementString(writer, "4006", "cbc:ID", "CodigoFechaConsumo", "M")
                     p_WriteElementString(writer, comprobante.Hospedaje.FechaConsumo.ToString("yyyy-MM-dd"), "cbc:Value", "FechaConsumo", "M")

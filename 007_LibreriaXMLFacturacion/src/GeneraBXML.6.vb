@@ -254,15 +254,15 @@ Partial Public Class GeneraBXML
 
             ' Compares the date part against the default Date value, so a date never
             ' assigned does not count as data.
-            If comprobante.Hospedaje.FechaIngresoPais.Date <> Date.MinValue Then
+            If comprobante.Hospedaje.FechaIngresoPais.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaIngresoHospedaje.Date <> Date.MinValue Then
+            If comprobante.Hospedaje.FechaIngresoHospedaje.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaSalidaHospedaje.Date <> Date.MinValue Then
+            If comprobante.Hospedaje.FechaSalidaHospedaje.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                 Return True
             End If
 
@@ -271,7 +271,7 @@ Partial Public Class GeneraBXML
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaConsumo.Date <> Date.MinValue Then
+            If comprobante.Hospedaje.FechaConsumo.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                 Return True
             End If
 

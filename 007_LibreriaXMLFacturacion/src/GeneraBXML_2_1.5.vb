@@ -394,15 +394,15 @@ Partial Public Class GeneraBXML_2_1
 
             ' A date that falls on Date.MinValue counts as unset. The same rule applies
             ' to the other dates of this group.
-            If comprobante.Hospedaje.FechaIngresoPais.Date <> Date.MinValue Then
+            If comprobante.Hospedaje.FechaIngresoPais.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaIngresoHospedaje.Date <> Date.MinValue Then
+            If comprobante.Hospedaje.FechaIngresoHospedaje.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaSalidaHospedaje.Date <> Date.MinValue Then
+            If comprobante.Hospedaje.FechaSalidaHospedaje.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                 Return True
             End If
 
@@ -411,7 +411,7 @@ Partial Public Class GeneraBXML_2_1
                 Return True
             End If
 
-            If comprobante.Hospedaje.FechaConsumo.Date <> Date.MinValue Then
+            If comprobante.Hospedaje.FechaConsumo.ToString("yyyy-MM-dd") <> "0001-01-01" Then
                 Return True
             End If
 
