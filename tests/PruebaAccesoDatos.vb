@@ -81,6 +81,15 @@ Public Class PruebaAccesoDatos
         Assert.Equal(0, Estado(numero, idEmpresa))
     End Sub
 
+    ' ADComprobante.ValidarEstadoComprobante dice si el comprobante ya está registrado, sin otorgarlo.
+    <Fact>
+    Public Sub ValidarEstadoComprobanteNoOtorgaElComprobante()
+        Dim numero = RegistrarFactura("F904")
+        Dim comprobante As New DLL_EntidadNegocio.ENComprobanteOtorgar With {.Serie = "F904", .Numero = numero, .TipoComprobante = "01", .FechaOtorgamiento = Date.Today}
+        Assert.Equal(1, CInt(New ADComprobante().ValidarEstadoComprobante(comprobante, 1S).Rows(0)("Resultado")))
+        Assert.Equal("", Psql("SELECT coalesce(c.fechaotorgamiento::text, '') FROM facturacion.comprobante c WHERE c.serie = 'F904' AND c.numero = '" & numero & "'"))
+    End Sub
+
     ' El error que levanta el procedimiento (empresa desconocida) llega como excepción con su mensaje
     ' (el SqlException de Mono repite el texto tras un salto de línea).
     <Fact>

@@ -448,12 +448,11 @@ Public Class ADComprobante
             .Add(New SqlParameter("@Serie", SqlDbType.VarChar, 4)).Value = oENComprobante.Serie
             .Add(New SqlParameter("@Numero", SqlDbType.VarChar, 8)).Value = oENComprobante.Numero
             .Add(New SqlParameter("@TipoComprobante", SqlDbType.VarChar, 2)).Value = oENComprobante.TipoComprobante
-            .Add(New SqlParameter("@FechaOtorgamiento", SqlDbType.DateTime)).Value = oENComprobante.FechaOtorgamiento
         End With
 
         Try
 
-            Return ADMetodosADO.FillDataTable("Facturacion.usp_comprobanteOtorgar_ins", oSqlCmd)
+            Return ADMetodosADO.FillDataTable("Facturacion.usp_ComprobanteValidarEstado_lst", oSqlCmd)
 
         Catch ex As Exception
             log.Error("Catch: " & ex.Message.ToString(), ex)
