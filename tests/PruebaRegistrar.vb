@@ -91,6 +91,31 @@ Public Class PruebaRegistrar
         Assert.Equal("La HoraProgramado de la entidad ENPasajeroItem no tiene el formato correcto (HH:mm:ss o HH:mm:ssZ).", Valor(rechazo, "Cadena"))
     End Sub
 
+    ' El puerto de embarque es la última salida del envío (LastExitPortLocation) y el de desembarque su primera llegada.
+    <Fact>
+    Public Sub RegistraLosPuertosDeEmbarqueYDesembarque()
+        Dim numero = NumeroNuevo()
+        Dim respuesta = Llamar("Registrar", Factura("F805", numero).Replace("</oENComprobante>", "<ComercioExterior><ENComercioExterior>" &
+            "<CodigoPuertoEmbarque>PECLL</CodigoPuertoEmbarque><CodigoPuertoDesembarque>USMIA</CodigoPuertoDesembarque></ENComercioExterior></ComercioExterior></oENComprobante>"))
+        Assert.Equal("Registrado Correctamente", Valor(respuesta, "Cadena"))
+        Dim xml = XmlGuardado(Psql("SELECT encode(x.archivoxml, 'hex') FROM facturacion.comprobantexml x JOIN facturacion.comprobante c USING (idcomprobante)" &
+            " WHERE c.tipocomprobante = '01' AND c.serie = 'F805' AND c.numero = '" & numero & "'"))
+        Assert.Equal("PECLL", xml.GetElementsByTagName("evdaria:LastExitPortLocation")(0).InnerText.Trim())
+        Assert.Equal("USMIA", xml.GetElementsByTagName("evdaria:FirstArrivalPortLocation")(0).InnerText.Trim())
+    End Sub
+
+    ' Las líneas de una boleta UBL 2.1 que solo llevan su lote lo escriben en la extensión de precios de venta.
+    <Fact>
+    Public Sub RegistraElLoteDeLasLineasDeUnaBoleta()
+        Dim numero = NumeroNuevo()
+        Dim respuesta = Llamar("Registrar", Factura("B805", numero).Replace("<TipoComprobante>01<", "<TipoComprobante>03<").Replace("<Ruc>" & RucCliente & "<", "<Ruc>12345678<").
+            Replace("<TipoDocumentoIdentidad>6<", "<TipoDocumentoIdentidad>1<").Replace("</Determinante>", "</Determinante><Lote>L-77</Lote>").Replace(">Factura</oTipoComprobante>", ">Boleta</oTipoComprobante>"))
+        Assert.Equal("Registrado Correctamente", Valor(respuesta, "Cadena"))
+        Dim xml = XmlGuardado(Psql("SELECT encode(x.archivoxml, 'hex') FROM facturacion.comprobantexml x JOIN facturacion.comprobante c USING (idcomprobante)" &
+            " WHERE c.tipocomprobante = '03' AND c.serie = 'B805' AND c.numero = '" & numero & "'"))
+        Assert.Equal({"L-77", "L-77"}, xml.GetElementsByTagName("evdaria:Lote").Cast(Of XmlNode)().Select(Function(n) n.InnerText))
+    End Sub
+
     ''' <summary>Una factura F804 con los campos de correo dados (elementos de oENComprobante).</summary>
     Private Shared Function ConCorreos(numero As String, correos As String) As String
         Return Factura("F804", numero).Replace("</oENComprobante>", correos & "</oENComprobante>")

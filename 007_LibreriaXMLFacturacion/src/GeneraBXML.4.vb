@@ -323,12 +323,12 @@ Partial Public Class GeneraBXML
                     ' Each port code gets its own location element carrying the code as its ID. A
                     ' Nothing or blank code skips it.
                     If (ce.CodigoPuertoDesembarque <> "") Then
-                        .WriteStartElement("cac:LastExitPortLocation")
+                        .WriteStartElement("cac:FirstArrivalPortLocation")
                         ModUtil.p_WriteElementString(writer, ce.CodigoPuertoDesembarque, "cbc:ID", "CodigoPuertoDesembarque", "C")
                         .WriteEndElement()
                     End If
                     If (ce.CodigoPuertoEmbarque <> "") Then
-                        .WriteStartElement("cac:FirstArrivalPortLocation")
+                        .WriteStartElement("cac:LastExitPortLocation")
                         ModUtil.p_WriteElementString(writer, ce.CodigoPuertoEmbarque, "cbc:ID", "CodigoPuertoEmbarque", "C")
                         .WriteEndElement()
                     End If

@@ -135,12 +135,8 @@ Partial Public Class GeneraBXML_2_1
                             ' te sale del ciclo for porque no hay mas objetos en la lista
                             If comprobante.ComprobanteDetalle(intCont) Is Nothing Then Exit For
 
-                            ' VB binds AndAlso tighter than OrElse. This reads as: (any listed
-                            ' field or positive amount, and no OrdenFabricacion, Lote,
-                            ' UnidadMedidaEmisor, Fecha or FechaCaducidad) OrElse
-                            ' OrdenCompraCliente. A line carrying Lote or one of those dates opens
-                            ' the block only through OrdenCompraCliente. Otherwise those values
-                            ' reach the output only when some other line opens it.
+                            ' Any listed field, positive amount or date other than 0001-01-01
+                            ' opens the block.
                             If (
                                  (
                                    (
@@ -161,11 +157,11 @@ Partial Public Class GeneraBXML_2_1
                                  ) Or
                                  p_ValidaNuloVacio_Cadena(comprobante.ComprobanteDetalle(intCont).OrigenDestino)
                                ) _
-                               AndAlso Not p_ValidaNuloVacio_Cadena(comprobante.ComprobanteDetalle(intCont).OrdenFabricacion) _
-                               AndAlso Not p_ValidaNuloVacio_Cadena(comprobante.ComprobanteDetalle(intCont).Lote) _
-                               AndAlso Not p_ValidaNuloVacio_Cadena(comprobante.ComprobanteDetalle(intCont).UnidadMedidaEmisor) _
-                               AndAlso comprobante.ComprobanteDetalle(intCont).Fecha.ToString("yyyy-MM-dd") = "0001-01-01" _
-                               AndAlso comprobante.ComprobanteDetalle(intCont).FechaCaducidad.ToString("yyyy-MM-dd") = "0001-01-01" _
+                               OrElse p_ValidaNuloVacio_Cadena(comprobante.ComprobanteDetalle(intCont).OrdenFabricacion) _
+                               OrElse p_ValidaNuloVacio_Cadena(comprobante.ComprobanteDetalle(intCont).Lote) _
+                               OrElse p_ValidaNuloVacio_Cadena(comprobante.ComprobanteDetalle(intCont).UnidadMedidaEmisor) _
+                               OrElse comprobante.ComprobanteDetalle(intCont).Fecha.ToString("yyyy-MM-dd") <> "0001-01-01" _
+                               OrElse comprobante.ComprobanteDetalle(intCont).FechaCaducidad.ToString("yyyy-MM-dd") <> "0001-01-01" _
                                OrElse (p_ValidaNuloVacio_Cadena(comprobante.ComprobanteDetalle(intCont).OrdenCompraCliente)) Then
 
                                 ' The ext and evdaria prefixes are part of the literal names, so

@@ -287,12 +287,12 @@ Partial Public Class GeneraNCXML
                     d_writer.WriteEndElement()
                 End If
                 If objNComercioExterior.CodigoPuertoDesembarque <> "" Then
-                    d_writer.WriteStartElement("cac:LastExitPortLocation")
+                    d_writer.WriteStartElement("cac:FirstArrivalPortLocation")
                     p_WriteElementString(writer, objNComercioExterior.CodigoPuertoDesembarque, "cbc:ID", "CodigoPuertoDesembarque", "C")
                     d_writer.WriteEndElement()
                 End If
                 If objNComercioExterior.CodigoPuertoEmbarque <> "" Then
-                    d_writer.WriteStartElement("cac:FirstArrivalPortLocation")
+                    d_writer.WriteStartElement("cac:LastExitPortLocation")
                     p_WriteElementString(writer, objNComercioExterior.CodigoPuertoEmbarque, "cbc:ID", "CodigoPuertoEmbarque", "C")
                     d_writer.WriteEndElement()
                 End If

@@ -140,13 +140,13 @@ Partial Public Class GeneraNCXML_2_1
                     End If
 
                     If objComercioExterior.CodigoPuertoDesembarque <> "" Then
-                        .WriteStartElement("evdaria:LastExitPortLocation")
+                        .WriteStartElement("evdaria:FirstArrivalPortLocation")
                         p_WriteElementString(writer, objComercioExterior.CodigoPuertoDesembarque, "evdaria:ID", "CodigoPuertoDesembarque", "C")
                         .WriteEndElement()
                     End If
 
                     If objComercioExterior.CodigoPuertoEmbarque <> "" Then
-                        .WriteStartElement("evdaria:FirstArrivalPortLocation")
+                        .WriteStartElement("evdaria:LastExitPortLocation")
                         p_WriteElementString(writer, objComercioExterior.CodigoPuertoEmbarque, "evdaria:ID", "CodigoPuertoEmbarque", "C")
                         .WriteEndElement()
                     End If

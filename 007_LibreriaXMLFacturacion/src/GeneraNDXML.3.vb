@@ -339,12 +339,12 @@ Partial Public Class GeneraNDXML
                         End If
 
                         If ce.CodigoPuertoDesembarque <> "" Then
-                            .WriteStartElement("cac:LastExitPortLocation")
+                            .WriteStartElement("cac:FirstArrivalPortLocation")
                             p_WriteElementString(writer, ce.CodigoPuertoDesembarque, "cbc:ID", "CodigoPuertoDesembarque", "C")
                             .WriteEndElement()
                         End If
                         If ce.CodigoPuertoEmbarque <> "" Then
-                            .WriteStartElement("cac:FirstArrivalPortLocation")
+                            .WriteStartElement("cac:LastExitPortLocation")
                             p_WriteElementString(writer, ce.CodigoPuertoEmbarque, "cbc:ID", "CodigoPuertoEmbarque", "C")
                             .WriteEndElement()
                         End If

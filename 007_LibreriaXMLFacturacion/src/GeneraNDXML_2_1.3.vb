@@ -261,12 +261,12 @@ Partial Public Class GeneraNDXML_2_1
                         .WriteEndElement()
                     End If
                     If comercioExterior.CodigoPuertoDesembarque <> "" Then
-                        .WriteStartElement("evdaria:LastExitPortLocation")
+                        .WriteStartElement("evdaria:FirstArrivalPortLocation")
                         p_WriteElementString(writer, comercioExterior.CodigoPuertoDesembarque, "evdaria:ID", "CodigoPuertoDesembarque", "C")
                         .WriteEndElement()
                     End If
                     If comercioExterior.CodigoPuertoEmbarque <> "" Then
-                        .WriteStartElement("evdaria:FirstArrivalPortLocation")
+                        .WriteStartElement("evdaria:LastExitPortLocation")
                         p_WriteElementString(writer, comercioExterior.CodigoPuertoEmbarque, "evdaria:ID", "CodigoPuertoEmbarque", "C")
                         .WriteEndElement()
                     End If

@@ -347,13 +347,13 @@ Partial Public Class GeneraXML
                     ' This test uses = "" while the Shipment condition above uses
                     ' p_ValidaNuloVacio_Cadena. Keep the two consistent when either one changes.
                     If Not .CodigoPuertoDesembarque = "" Then
-                        writer.WriteStartElement("cac:LastExitPortLocation")
+                        writer.WriteStartElement("cac:FirstArrivalPortLocation")
                         p_WriteElementString(writer, .CodigoPuertoDesembarque, "cbc:ID", "CodigoPuertoDesembarque", "C")
                         writer.WriteEndElement()
                     End If
 
                     If Not .CodigoPuertoEmbarque = "" Then
-                        writer.WriteStartElement("cac:FirstArrivalPortLocation")
+                        writer.WriteStartElement("cac:LastExitPortLocation")
                         p_WriteElementString(writer, .CodigoPuertoEmbarque, "cbc:ID", "CodigoPuertoEmbarque", "C")
                         writer.WriteEndElement()
 

@@ -210,12 +210,12 @@ Partial Public Class GeneraXML_2_1
                             Writer_tmp.WriteEndElement()
                         End If
                         If comercioExterior.CodigoPuertoDesembarque <> "" Then
-                            Writer_tmp.WriteStartElement("evdaria:LastExitPortLocation")
+                            Writer_tmp.WriteStartElement("evdaria:FirstArrivalPortLocation")
                             p_WriteElementString(writer, comercioExterior.CodigoPuertoDesembarque, "evdaria:ID", "CodigoPuertoDesembarque", "C")
                             Writer_tmp.WriteEndElement()
                         End If
                         If comercioExterior.CodigoPuertoEmbarque <> "" Then
-                            Writer_tmp.WriteStartElement("evdaria:FirstArrivalPortLocation")
+                            Writer_tmp.WriteStartElement("evdaria:LastExitPortLocation")
                             p_WriteElementString(writer, comercioExterior.CodigoPuertoEmbarque, "evdaria:ID", "CodigoPuertoEmbarque", "C")
                             Writer_tmp.WriteEndElement()
                         End If
