@@ -4,8 +4,9 @@ Imports Xunit
 Public Class PruebaResumen
 
     Private Const RucConCorte As String = "20100066611"
+    Private Const RucSinCertificado As String = "20100066612"
 
-    ''' <summary>La empresa con el corte vigente (PruebaResumen.sql).</summary>
+    ''' <summary>La empresa con el corte vigente y la que no tiene su certificado en el almacén (PruebaResumen.sql).</summary>
     Public Sub New()
         CargarSql("PruebaResumen.sql")
     End Sub
@@ -46,6 +47,14 @@ Public Class PruebaResumen
         Dim respuesta = Llamar("RegistrarResumen", Resumen("2031-03-06", 1, RucConCorte))
         Assert.Equal("false", Valor(respuesta, "RegistrarResumenResult"))
         Assert.Equal("El método 'RegistrarResumen' está desactivado", Valor(respuesta, "Cadena"))
+    End Sub
+
+    ' Un resumen cuyo XML no se firma (el certificado de la empresa no está en el almacén) no se da por generado.
+    <Fact>
+    Public Sub NoDaPorGeneradoUnResumenQueNoSeFirma()
+        Dim respuesta = Llamar("RegistrarResumen", Resumen("2031-03-08", 1, RucSinCertificado))
+        Assert.Equal("false", Valor(respuesta, "RegistrarResumenResult"))
+        Assert.StartsWith("Error al generar y firmar el archivo XML del resumen " & RucSinCertificado & "-RC-20310308-1.xml: ", Valor(respuesta, "Cadena"))
     End Sub
 
     <Fact>

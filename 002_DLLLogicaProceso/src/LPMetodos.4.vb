@@ -535,6 +535,12 @@ Partial Public Class LPMetodos
                 ' Generation and the following extraction both work on strArchivoXML inside
                 ' RutaOutputXML, so the name must stay the same between the two calls.
                 Dim strProcGeneraValida As String = oProcesarComprobante.Proceso_GeneraValida(oFacturacion, strArchivoXML, oENxmlFACT.RutaOutputXML, cTipoDocumento, strMensajeFinal, StrValiXML)
+                If String.IsNullOrEmpty(strProcGeneraValida) Then
+                    Cadena = "Error al generar y firmar el archivo XML del resumen " & strArchivoXML & ": " & StrValiXML
+                    log.Error(Cadena & " " & Proceso)
+                    log.Info("Proceso terminado.")
+                    Return False
+                End If
 
                 Proceso = "Extrae XML del resumen" & oResumen.RucEmpresa.ToString
                 Dim oByteComprobante As Byte() = oProcesarComprobante.Proceso_EncriptaMensajeEVDARIA(oFacturacion, strArchivoXML, oENxmlFACT.RutaOutputXML, cTipoDocumento)
