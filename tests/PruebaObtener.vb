@@ -71,6 +71,17 @@ Public Class PruebaObtener
         Assert.Equal("true", Valor(estados, "Rpt_Anulacion"))
     End Sub
 
+    ' Si el XML no se puede dejar en ProcesaOk (su nombre guardado pide una carpeta que no hay), no se devuelve una respuesta vacía.
+    <Fact>
+    Public Sub UnXmlQueNoSePuedeEscribirNoDaRespuesta()
+        Dim numero = RegistrarFactura("F181")
+        Psql("UPDATE facturacion.comprobantexml x SET nombrearchivoxml = 'sin-carpeta/' || x.nombrearchivoxml FROM facturacion.comprobante c" &
+             " WHERE c.idcomprobante = x.idcomprobante AND c.serie = 'F181' AND c.numero = '" & numero & "'")
+        Dim respuesta = Llamar("Obtener_XML", Peticion(numero))
+        Assert.Equal("Error en el archivo XML", Valor(respuesta, "Cadena"))
+        Assert.Equal(0, respuesta.GetElementsByTagName("Obtener_XMLResult", Ns).Count)
+    End Sub
+
     <Fact>
     Public Sub ElXmlDeUnNumeroNoRegistradoNoSeEncuentra()
         Dim respuesta = Llamar("Obtener_XML", Peticion("99999999"))

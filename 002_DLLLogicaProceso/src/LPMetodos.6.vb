@@ -316,7 +316,7 @@ Partial Public Class LPMetodos
                     ' string, so they carry the encoding chosen above.
                     oENRespuestaXML.ArchivoXML = System.IO.File.ReadAllBytes(ParamConfRutaProcesaOk & "\" & oENComprobante.NombreArchivoXML)
                     ' The retrieval is recorded only after the bytes were read back. If the write
-                    ' or read fails, this call is skipped and the error is only logged.
+                    ' or read fails, this call is skipped, and the outer handler returns Nothing.
                     oLnComprobante.ActualizarObtencionXML(oENComprobante)
                     Cadena = ""
                     ' The file in ProcesaOk only stages the XML, so it is deleted once its bytes
@@ -326,6 +326,7 @@ Partial Public Class LPMetodos
                     End If
                 Catch ex As Exception
                     log.Info(ParamConfRutaProcesaOk & "\" & oENComprobante.NombreArchivoXML & ":  " & ex.Message)
+                    Throw
                 End Try
 
                 log.Info("Proceso terminado.")
@@ -380,6 +381,7 @@ Partial Public Class LPMetodos
                 Cadena = ""
             Catch ex As Exception
                 log.Info(Libreria.XML.Facturacion.ModGeneral.ParamConfRutaProcesaOk & "\" & nombreArchivoXml & ":  " & ex.Message)
+                Throw
             End Try
 
             log.Info("Proceso terminado.")
