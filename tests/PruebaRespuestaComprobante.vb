@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports System.Xml
 Imports Xunit
 
@@ -25,18 +26,22 @@ Public Class PruebaRespuestaComprobante
                   "descripcion", descripcion, "archivo", BitConverter.ToString(archivo).Replace("-", ""), "errores", String.Join("|", errores))
     End Sub
 
-    ''' <summary>Un zip con una sola entrada (System.IO.Compression, que el proyecto de pruebas no referencia, se toma por su nombre).</summary>
+    ''' <summary>
+    ''' Un zip con una sola entrada (System.IO.Compression, que el proyecto de pruebas no referencia, se toma por su nombre),
+    ''' escrito al vuelo, por un flujo que no se puede posicionar (Base64): el tamaño de la entrada va tras sus datos, no en su cabecera.
+    ''' </summary>
     Private Shared Function Zip(nombre As String, contenido As Byte()) As Byte()
         Dim ensamblado = ", System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"
         Dim modo = [Enum].ToObject(Type.GetType("System.IO.Compression.ZipArchiveMode" & ensamblado, True), 1)
-        Using flujo As New MemoryStream()
-            Dim archivo As Object = Activator.CreateInstance(Type.GetType("System.IO.Compression.ZipArchive" & ensamblado, True), flujo, modo, True)
+        Dim flujo As New MemoryStream()
+        Using base64 As New Security.Cryptography.CryptoStream(flujo, New Security.Cryptography.ToBase64Transform(), Security.Cryptography.CryptoStreamMode.Write)
+            Dim archivo As Object = Activator.CreateInstance(Type.GetType("System.IO.Compression.ZipArchive" & ensamblado, True), base64, modo, True)
             Using entrada As Stream = archivo.CreateEntry(nombre).Open()
                 entrada.Write(contenido, 0, contenido.Length)
             End Using
             archivo.Dispose()
-            Return flujo.ToArray()
         End Using
+        Return Convert.FromBase64String(Text.Encoding.ASCII.GetString(flujo.ToArray()))
     End Function
 
     Private Shared Function ConsultarRespuestas() As List(Of XmlElement)
@@ -132,6 +137,23 @@ Public Class PruebaRespuestaComprobante
         Responder("F171", otra, "", 0, "La Factura numero F171-" & otra & ", ha sido aceptada", Zip("R-" & nombre, Text.Encoding.UTF8.GetBytes(cdr)).Take(20).ToArray())
         Assert.Equal("false", Valor(Llamar("ConsultarXMLComprobante", "<objENconsulta>" & Autenticacion() & consulta.Replace(numero, otra) &
             "<TipoConsulta>RCE</TipoConsulta></objENconsulta>"), "Resultado"))
+    End Sub
+
+    ' ModUtil (Friend): p_DescomprimirZip deja la entrada entera aunque la cabecera del zip no traiga su tamaño;
+    ' ComprimirUnArchivo no calla que falta el archivo de entrada.
+    <Fact>
+    Public Sub DescomprimeLaEntradaEnteraYNoCallaUnArchivoQueFalta()
+        Dim libreria = Assembly.LoadFrom(Path.Combine(Raiz(), "006_eReceptorWS", "src", "bin", "LibreriaXMLFacturacion.dll"))
+        Dim modulo = libreria.GetType("Libreria.XML.Facturacion.ModUtil")
+        Dim carpeta = Path.Combine(Path.GetTempPath(), "zip-" & NumeroNuevo())
+        Directory.CreateDirectory(carpeta)
+        Dim contenido = Text.Encoding.UTF8.GetBytes(String.Join(",", Enumerable.Range(0, 5000)))
+        File.WriteAllBytes(Path.Combine(carpeta, "R.zip"), Zip("R.xml", contenido))
+        Assert.Equal(True, modulo.GetMethod("p_DescomprimirZip").Invoke(Nothing, New Object() {carpeta, "R.zip"}))
+        Assert.Equal(contenido, File.ReadAllBytes(Path.Combine(carpeta, "R.xml")))
+
+        Dim fallo = Assert.Throws(Of TargetInvocationException)(Function() modulo.GetMethod("ComprimirUnArchivo").Invoke(Nothing, New Object() {Path.Combine(carpeta, "no-existe.xml"), Path.Combine(carpeta, "N.zip")}))
+        Assert.IsType(Of FileNotFoundException)(fallo.InnerException)
     End Sub
 
     <Fact>

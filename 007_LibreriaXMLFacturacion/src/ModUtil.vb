@@ -119,7 +119,7 @@ Module ModUtil
             osZip.Close()
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -150,15 +150,18 @@ Module ModUtil
                     Directory.CreateDirectory(Path.GetDirectoryName(rutaSalida))
                     If entryIn.IsFile Then
                         fsOut = File.Create(rutaSalida)
-                        size = CType(entryIn.Size, Integer)
-                        ReDim buffer(size)
+                        ReDim buffer(2048)
                         size = zipInStream.Read(buffer, 0, buffer.Length)
-                        fsOut.Write(buffer, 0, size)
+                        While size > 0
+                            fsOut.Write(buffer, 0, size)
+                            size = zipInStream.Read(buffer, 0, buffer.Length)
+                        End While
                         fsOut.Close()
                     End If
                 End If
                 entryIn = zipInStream.GetNextEntry
             End While
+            zipInStream.Close()
 
             Return True
 
