@@ -114,7 +114,7 @@ Partial Public Class GeneraNDXML
             writer.WriteAttributeString("xmlns:qdt", "urn:oasis:names:specification:ubl:schema:xsd:QualifiedDatatypes-2")
             writer.WriteAttributeString("xmlns:sac", "urn:sunat:names:specification:ubl:peru:schema:xsd:SunatAggregateComponents-1")
             writer.WriteAttributeString("xmlns:ds", "http://www.w3.org/2000/09/xmldsig#")
-            writer.WriteAttributeString("xmlns:schemaLocation", "urn:oasis:names:specification:ubl:schema:xsd:DebitNote-2 ..\xsd\maindoc\UBLPE-DebitNote-1.0.xsd")
+            writer.WriteAttributeString("xsi:schemaLocation", "urn:oasis:names:specification:ubl:schema:xsd:DebitNote-2 ..\xsd\maindoc\UBLPE-DebitNote-1.0.xsd")
 
             'Generacion del UBLExtension
             p_Genera_UBLExtensions(writer, oGeneral.oENComprobante, oGeneral.oENEmpresa.Ruc)
