@@ -143,8 +143,7 @@ Public Class PruebaRespuestaComprobante
     ' ComprimirUnArchivo no calla que falta el archivo de entrada.
     <Fact>
     Public Sub DescomprimeLaEntradaEnteraYNoCallaUnArchivoQueFalta()
-        Dim libreria = Assembly.LoadFrom(Path.Combine(Raiz(), "006_eReceptorWS", "src", "bin", "LibreriaXMLFacturacion.dll"))
-        Dim modulo = libreria.GetType("Libreria.XML.Facturacion.ModUtil")
+        Dim modulo = ModUtil()
         Dim carpeta = Path.Combine(Path.GetTempPath(), "zip-" & NumeroNuevo())
         Directory.CreateDirectory(carpeta)
         Dim contenido = Text.Encoding.UTF8.GetBytes(String.Join(",", Enumerable.Range(0, 5000)))

@@ -217,14 +217,18 @@ Public Module Servicio
         Return Enumerable.Range(0, hex.Length \ 2).Select(Function(i) Convert.ToByte(hex.Substring(i * 2, 2), 16)).ToArray()
     End Function
 
+    ''' <summary>El módulo ModUtil (Friend) de LibreriaXMLFacturacion, del ensamblado que usa el sitio.</summary>
+    Public Function ModUtil() As Type
+        Return Assembly.LoadFrom(Path.Combine(Raiz(), "006_eReceptorWS", "src", "bin", "LibreriaXMLFacturacion.dll")).GetType("Libreria.XML.Facturacion.ModUtil")
+    End Function
+
     ''' <summary>
     ''' El XML cifrado tal como quedó guardado (hex de la columna): el archivo cifrado tal cual, que
     ''' se descifra con la función del propio código (ModUtil de LibreriaXMLFacturacion).
     ''' </summary>
     Public Function XmlCifradoGuardado(hex As String) As XmlDocument
         Dim cifrado = Text.Encoding.UTF8.GetString(BytesDeHex(hex)).Trim()
-        Dim libreria = Assembly.LoadFrom(Path.Combine(Raiz(), "006_eReceptorWS", "src", "bin", "LibreriaXMLFacturacion.dll"))
-        Dim descifrar = libreria.GetType("Libreria.XML.Facturacion.ModUtil").GetMethod("fstr_Desencriptar", BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
+        Dim descifrar = ModUtil().GetMethod("fstr_Desencriptar", BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
         Dim documento As New XmlDocument With {.PreserveWhitespace = True}
         documento.LoadXml(CStr(descifrar.Invoke(Nothing, New Object() {cifrado})))
         Return documento
